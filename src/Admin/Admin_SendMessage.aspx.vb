@@ -140,7 +140,7 @@ Public Class Admin_SendMessage
             BBS.BBS_Error()
         End If
         Dim SqlStr As String
-        If SType.SelectedValue = "1" Then
+        If SelType.SelectedValue = "1" Then
             SqlStr = "delete from UserMessage where Title like '%" & Replace(KeyWord.Value, "'", "''") & "%'"
         Else
             SqlStr = "delete from UserMessage where Content like '%" & Replace(KeyWord.Value, "'", "''") & "%'"

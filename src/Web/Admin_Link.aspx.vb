@@ -53,7 +53,7 @@ Namespace Web
             Dim LinkListReV, LinkListReTopV As String
             Dim I As Integer
             LinkListReTopV = "<table width='95%' border='0' cellspacing='1' cellpadding='3' align='center' class='tableBorder'>"
-            LinkListReTopV = LinkListReTopV & "<form action='Admin_link.aspx?action=SaveEdit' method='post'>"
+            LinkListReTopV = LinkListReTopV & "<form action='Admin_Link.aspx?action=SaveEdit' method='post'>"
             LinkListReTopV = LinkListReTopV & "<tr>"
             LinkListReTopV = LinkListReTopV & "<th height='22' colspan='4'>友情链接列表批量修改 </th>"
             LinkListReTopV = LinkListReTopV & "</tr>"

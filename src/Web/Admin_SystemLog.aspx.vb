@@ -71,7 +71,7 @@ Namespace Web
             ' settings above.
             BBS.Pages.RecordCount = BBS.Admin_SystemLog(sType)
             mstr = BBS.Admin_SystemLog(sType, BBS.Pages.PageIndex, BBS.Pages.PageSize)
-            If mstr.Length = 1 Then
+            If mstr.Length = 0 Then
                 MakeSearch = "<tr align='left'><td height='23' colspan='5' class='Forumrow' align='center'>无相关记录。</td></tr>"
 
             Else

@@ -58,7 +58,7 @@ Public Class TopicSet
         ' These locals hide the class fields of the same names. They only fill the form's default
         ' amounts. The values actually applied are read back from the posted form in UpdateUser.
         Dim Moneys As Integer = 25, Charm As Integer = 15, Remark As Integer = 20, Temp As String
-        Dim TypeOne As Integer = 0, LoopTmp As String, BoardRow() As Data.DataRow, Rows() As Data.DataRow
+        Dim TypeOne As Integer = 0, LoopTmp As String, BoardRow() As System.Data.DataRow, Rows() As System.Data.DataRow
         Dim j As Integer, i As Integer, Template As String, TempLate2 As String
 
         BBS.Template.PageName = "TopicSet"
@@ -167,7 +167,7 @@ Public Class TopicSet
 
     '读取标题&操作用户&版块ID
     Private Sub GetTitleAndUserName(ByVal IsTopic As Integer)
-        Dim TitleAndName() As Data.DataRow = BBS.TopicSet_GetTitleAndUserName(BBS.BoardID, TID, ReplyID, IsTopic)
+        Dim TitleAndName() As System.Data.DataRow = BBS.TopicSet_GetTitleAndUserName(BBS.BoardID, TID, ReplyID, IsTopic)
         ' A first column of 1 means the post was not found.
         If TitleAndName(0)(0) = 1 Then BBS.GoToErr(5) '查找不到帖子
         Title = TitleAndName(0)(1)

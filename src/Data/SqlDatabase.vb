@@ -1,0 +1,191 @@
+Imports System.Configuration
+Imports System.Data
+Imports System.Data.SqlClient
+
+Namespace Data
+
+''' <summary>
+''' 论坛数据库的访问类，连接字符串取 Web.config 的 appSettings("ConnectionString")。
+''' 一个对象可以接连执行多条 SQL：每个方法各自打开并关闭连接，只有 ExecuteReader 返回的
+''' 读取器带着连接（CommandBehavior.CloseConnection），关闭读取器或 Dispose() 时关闭连接。
+''' 参数化 SQL：先设 ParametersSQL，再用 db("@名称", SqlDbType.类型) = 值 加参数，最后 ParametersUpdate()。
+''' </summary>
+Public Class SqlDatabase
+    Implements IDisposable
+
+    Private ConnectionString As String = ConfigurationManager.AppSettings("ConnectionString")
+    Private Readers As New System.Collections.Generic.List(Of SqlDataReader)
+    Private Params As New System.Collections.Generic.List(Of SqlParameter)
+
+#Region "参数化的SQL语句"
+    Public ParametersSQL As String
+#End Region
+
+    Private Function OpenConnection() As SqlConnection
+        Dim Conn As New SqlConnection(ConnectionString)
+        Conn.Open()
+        Return Conn
+    End Function
+
+#Region "返回 SqlDataReader"
+    Public Function ExecuteReader(ByVal SQL As String) As SqlDataReader
+        Dim Conn As SqlConnection = OpenConnection()
+        Try
+            Dim Cmd As New SqlCommand(SQL, Conn)
+            Dim Reader As SqlDataReader = Cmd.ExecuteReader(CommandBehavior.CloseConnection)
+            Readers.Add(Reader)
+            Return Reader
+        Catch
+            Conn.Close()
+            Throw
+        End Try
+    End Function
+#End Region
+
+#Region "返回 DataTable"
+    Public Function ExecuteTable(ByVal SQL As String) As DataTable
+        Dim Table As New DataTable
+        Dim Conn As SqlConnection = OpenConnection()
+        Try
+            Dim Adapter As New SqlDataAdapter(SQL, Conn)
+            Adapter.Fill(Table)
+        Finally
+            Conn.Close()
+        End Try
+        Return Table
+    End Function
+#End Region
+
+#Region "返回 DataRow 数组"
+    ''' <summary>查询结果的全部行，按结果的顺序；没有行时为空数组（Length = 0）。</summary>
+    Public Function GetDataRow(ByVal SQL As String) As DataRow()
+        Dim Table As DataTable = ExecuteTable(SQL)
+        Dim Rows(Table.Rows.Count - 1) As DataRow
+        Table.Rows.CopyTo(Rows, 0)
+        Return Rows
+    End Function
+#End Region
+
+#Region "执行SQL，返回受影响的行数"
+    Public Function ExecuteUpdate(ByVal SQL As String) As Integer
+        Dim Conn As SqlConnection = OpenConnection()
+        Try
+            Dim Cmd As New SqlCommand(SQL, Conn)
+            Return Cmd.ExecuteNonQuery()
+        Finally
+            Conn.Close()
+        End Try
+    End Function
+#End Region
+
+#Region "返回第一行第一列"
+    ''' <summary>第一行第一列的值；没有行时为 Nothing，值为 NULL 时为 DBNull。</summary>
+    Public Function ExecuteScalar(ByVal SQL As String) As Object
+        Dim Conn As SqlConnection = OpenConnection()
+        Try
+            Dim Cmd As New SqlCommand(SQL, Conn)
+            Return Cmd.ExecuteScalar()
+        Finally
+            Conn.Close()
+        End Try
+    End Function
+#End Region
+
+#Region "参数"
+    ''' <summary>
+    ''' 设值即给 ParametersSQL 加一个参数（同名的参数被换掉）；值为 Nothing 时传 NULL。
+    ''' 数字、日期、布尔类型的参数可以给字符串，会先转换成相应的类型。
+    ''' </summary>
+    Default Public Property Item(ByVal Name As String, ByVal DbType As SqlDbType) As Object
+        Get
+            Dim Param As SqlParameter = FindParam(Name)
+            If Param Is Nothing Then Return Nothing
+            Return Param.Value
+        End Get
+        Set(ByVal Value As Object)
+            Dim Param As SqlParameter = FindParam(Name)
+            If Not Param Is Nothing Then Params.Remove(Param)
+            Param = New SqlParameter(Name, DbType)
+            Param.Value = ConvertValue(Value, DbType)
+            Params.Add(Param)
+        End Set
+    End Property
+
+    Private Function FindParam(ByVal Name As String) As SqlParameter
+        Dim Param As SqlParameter
+        For Each Param In Params
+            If String.Compare(Param.ParameterName, Name, True) = 0 Then Return Param
+        Next
+        Return Nothing
+    End Function
+
+    Private Shared Function ConvertValue(ByVal Value As Object, ByVal DbType As SqlDbType) As Object
+        If Value Is Nothing OrElse TypeOf Value Is DBNull Then Return DBNull.Value
+        If Not TypeOf Value Is String Then Return Value
+        Dim S As String = CStr(Value)
+        Select Case DbType
+            Case SqlDbType.Int
+                Return CInt(S)
+            Case SqlDbType.BigInt
+                Return CLng(S)
+            Case SqlDbType.SmallInt
+                Return CShort(S)
+            Case SqlDbType.TinyInt
+                Return CByte(S)
+            Case SqlDbType.Bit
+                If S = "1" Then Return True
+                If S = "0" Then Return False
+                Return CBool(S)
+            Case SqlDbType.Decimal, SqlDbType.Money, SqlDbType.SmallMoney
+                Return CDec(S)
+            Case SqlDbType.Float
+                Return CDbl(S)
+            Case SqlDbType.Real
+                Return CSng(S)
+            Case SqlDbType.DateTime, SqlDbType.SmallDateTime
+                Return CDate(S)
+            Case Else
+                Return S
+        End Select
+    End Function
+#End Region
+
+#Region "执行参数化的SQL"
+    ''' <summary>用已加的参数执行 ParametersSQL，返回受影响的行数；执行后参数清空，可以再加新的。</summary>
+    Public Function ParametersUpdate() As Integer
+        Dim Conn As SqlConnection = OpenConnection()
+        Try
+            Dim Cmd As New SqlCommand(ParametersSQL, Conn)
+            Dim Param As SqlParameter
+            For Each Param In Params
+                Cmd.Parameters.Add(Param)
+            Next
+            Try
+                Return Cmd.ExecuteNonQuery()
+            Finally
+                Cmd.Parameters.Clear()
+                Params.Clear()
+            End Try
+        Finally
+            Conn.Close()
+        End Try
+    End Function
+#End Region
+
+#Region "释放"
+    ''' <summary>关闭还开着的读取器（连同连接），清空参数。之后仍可再用本对象。</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dim Reader As SqlDataReader
+        For Each Reader In Readers
+            Try
+                If Not Reader.IsClosed Then Reader.Close()
+            Catch
+            End Try
+        Next
+        Readers.Clear()
+        Params.Clear()
+    End Sub
+#End Region
+
+End Class
+End Namespace

@@ -1,0 +1,59 @@
+Imports System.Configuration
+Imports System.Data
+Imports System.Data.SqlClient
+
+Namespace Components
+
+''' <summary>
+''' 执行存储过程（Admin_Database 压缩数据库用），连接字符串取 appSettings("ConnectionString")。
+''' </summary>
+Public Class database
+
+#Region "生成输入参数"
+    ''' <summary>输入参数；Size 为 0 时不限定长度，Value 为 Nothing 时传 NULL。</summary>
+    Public Function MakeInParam(ByVal ParamName As String, ByVal DbType As SqlDbType, ByVal Size As Integer, ByVal Value As Object) As SqlParameter
+        Dim Param As SqlParameter
+        If Size > 0 Then
+            Param = New SqlParameter(ParamName, DbType, Size)
+        Else
+            Param = New SqlParameter(ParamName, DbType)
+        End If
+        Param.Direction = ParameterDirection.Input
+        If Value Is Nothing Then
+            Param.Value = DBNull.Value
+        Else
+            Param.Value = Value
+        End If
+        Return Param
+    End Function
+#End Region
+
+#Region "执行存储过程"
+    ''' <summary>执行存储过程 ProcName，返回受影响的行数。</summary>
+    Public Function RunProc(ByVal ProcName As String, ByVal Prams() As SqlParameter) As Integer
+        Dim Conn As New SqlConnection(ConfigurationManager.AppSettings("ConnectionString"))
+        Try
+            Conn.Open()
+            Dim Cmd As New SqlCommand(ProcName, Conn)
+            Cmd.CommandType = CommandType.StoredProcedure
+            ' 存储过程可能要运行很久（如压缩数据库），不限时。
+            Cmd.CommandTimeout = 0
+            If Not Prams Is Nothing Then
+                Dim Param As SqlParameter
+                For Each Param In Prams
+                    If Not Param Is Nothing Then Cmd.Parameters.Add(Param)
+                Next
+            End If
+            Try
+                Return Cmd.ExecuteNonQuery()
+            Finally
+                Cmd.Parameters.Clear()
+            End Try
+        Finally
+            Conn.Close()
+        End Try
+    End Function
+#End Region
+
+End Class
+End Namespace

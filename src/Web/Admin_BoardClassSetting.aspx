@@ -1,0 +1,5 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="ObvoTor.Forum.Web.Admin_BoardClassSetting" %>
+<body>
+<%= BoardSetting() %>
+</body>
+</html>

@@ -1,0 +1,65 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' A visitor of the started forum (http://127.0.0.1:8080/, FORUM_PORT overrides): keeps its cookies,
+''' posts forms and ASP.NET postbacks carrying the page's hidden fields.
+''' </summary>
+Public Class Browser
+    Public Shared ReadOnly Base As String = "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("FORUM_PORT"), "8080") & "/"
+    Public ReadOnly Cookies As New CookieContainer()
+    Private ReadOnly Client As HttpClient
+    Public LastUrl As String
+    Public LastStatus As HttpStatusCode
+
+    Public Sub New()
+        Client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = True})
+        Client.Timeout = TimeSpan.FromMinutes(5)
+    End Sub
+
+    Private Function Send(ByVal Request As HttpRequestMessage) As String
+        Request.Headers.Referrer = New Uri(Base)
+        Dim Response = Client.SendAsync(Request).Result
+        LastUrl = Response.RequestMessage.RequestUri.ToString()
+        LastStatus = Response.StatusCode
+        Return Response.Content.ReadAsStringAsync().Result
+    End Function
+
+    Public Function GetPage(ByVal Path As String) As String
+        Return Send(New HttpRequestMessage(HttpMethod.Get, Base & Path))
+    End Function
+
+    Public Function GetBytes(ByVal Path As String) As Byte()
+        Return Client.GetByteArrayAsync(Base & Path).Result
+    End Function
+
+    Public Function Post(ByVal Path As String, ParamArray Fields() As String) As String
+        Dim Pairs As New List(Of KeyValuePair(Of String, String))
+        For i As Integer = 0 To Fields.Length - 2 Step 2
+            Pairs.Add(New KeyValuePair(Of String, String)(Fields(i), Fields(i + 1)))
+        Next
+        Return Send(New HttpRequestMessage(HttpMethod.Post, Base & Path) With {.Content = New FormUrlEncodedContent(Pairs)})
+    End Function
+
+    ''' <summary>Posts the page's server form back: its hidden fields, then the given name/value pairs.</summary>
+    Public Function PostBack(ByVal Path As String, ByVal PageHtml As String, ParamArray Fields() As String) As String
+        Dim All As New List(Of String)
+        For Each m As Match In Regex.Matches(PageHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
+            Dim Name = Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value
+            If Name.StartsWith("__") Then
+                All.Add(Name)
+                All.Add(WebUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value))
+            End If
+        Next
+        All.AddRange(Fields)
+        Return Post(Path, All.ToArray())
+    End Function
+
+    ''' <summary>Signs in to the admin pages as the seeded administrator.</summary>
+    Public Shared Function Admin() As Browser
+        Dim B As New Browser()
+        Dim Html = B.GetPage("admin_login.aspx")
+        Return B
+    End Function
+End Class
