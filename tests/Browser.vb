@@ -1,6 +1,9 @@
+Imports Xunit
 Imports System.Net
 Imports System.Net.Http
 Imports System.Text.RegularExpressions
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' A visitor of the started forum (http://127.0.0.1:8080/, FORUM_PORT overrides): keeps its cookies,
@@ -59,7 +62,15 @@ Public Class Browser
     ''' <summary>Signs in to the admin pages as the seeded administrator.</summary>
     Public Shared Function Admin() As Browser
         Dim B As New Browser()
-        Dim Html = B.GetPage("admin_login.aspx")
+        B.PostBack("admin_login.aspx", B.GetPage("admin_login.aspx"), "AdminName", "admin", "Password", "admin888", "Submit1", "登录")
+        Return B
+    End Function
+
+    ''' <summary>A member signed in with the forum's own cookie "BBS" (UserName and the password's MD5).</summary>
+    Public Shared Function Member(ByVal Name As String, ByVal Password As String) As Browser
+        Dim B As New Browser()
+        Dim Hash = Convert.ToHexString(System.Security.Cryptography.MD5.HashData(System.Text.Encoding.UTF8.GetBytes(Password))).ToLowerInvariant()
+        B.Cookies.Add(New Uri(Base), New Cookie("BBS", "UserName=" & Uri.EscapeDataString(Name) & "&Password=" & Hash))
         Return B
     End Function
 End Class

@@ -347,7 +347,7 @@ Namespace Data
         Public Function Admin_UserEdit_ShowUser(ByVal UserID As String) As DataRow()
             If Not Model.Text.IsNumeric(UserID) OrElse Len(UserID) > 9 Then Return New DataRow() {}
             Return DbRows("Select U.UserID, U.UserName, U.Password, U.Question, U.Answer, U.ClassID, U.GradeID, U.Sex, U.Email, U.HomePage, U.OICQ, U.ICQ, U.MSN, U.City, " & _
-                          "U.HeadFile, U.HeadWidth, U.HeadHeight, U.Sign, U.Birthday, U.RegistTime, U.RegistIP, ISNULL(U.LastLoginTime, U.RegistTime) As LastLoginTime, U.LastLoginIP, " & _
+                          "U.HeadFile, U.HeadWidth, U.HeadHeight, U.Sign, U.Birthday, U.RegistTime, U.RegistIP, U.LastLoginTime, U.LastLoginIP, " & _
                           "U.LoginTimes, U.TopicNum, U.PostNum, U.DigestNum, U.DeletedNum, U.Moneys, U.Points, U.Charm, U.Remark, U.MessageCount, U.UserStatus, U.user_type, " & _
                           "ISNULL(G.GradeName, '') As GradeName, ISNULL(C.ClassName, '') As ClassName " & _
                           "From UserData U Left Join UserGrade G On G.GradeID=U.GradeID Left Join UserClass C On C.ClassID=U.ClassID Where U.UserID=@UserID", "@UserID", CInt(UserID))

@@ -8,7 +8,7 @@ Namespace Data
 ''' 论坛数据库的访问类，连接字符串取 Web.config 的 appSettings("ConnectionString")。
 ''' 一个对象可以接连执行多条 SQL：每个方法各自打开并关闭连接，只有 ExecuteReader 返回的
 ''' 读取器带着连接（CommandBehavior.CloseConnection），关闭读取器或 Dispose() 时关闭连接。
-''' 参数化 SQL：先设 ParametersSQL，再用 db("@名称", SqlDbType.类型) = 值 加参数，最后 ParametersUpdate()。
+''' 用 db("@名称", SqlDbType.类型) = 值 加的参数随下一次执行的 SQL 送出（ParametersUpdate() 执行 ParametersSQL）。
 ''' </summary>
 Public Class SqlDatabase
     Implements IDisposable
@@ -27,11 +27,19 @@ Public Class SqlDatabase
         Return Conn
     End Function
 
+    ' The command carries the parameters added since the last call; they are then cleared.
+    Private Function NewCommand(ByVal SQL As String, ByVal Conn As SqlConnection) As SqlCommand
+        Dim Cmd As New SqlCommand(SQL, Conn)
+        Cmd.Parameters.AddRange(Params.ToArray())
+        Params.Clear()
+        Return Cmd
+    End Function
+
 #Region "返回 SqlDataReader"
     Public Function ExecuteReader(ByVal SQL As String) As SqlDataReader
         Dim Conn As SqlConnection = OpenConnection()
         Try
-            Dim Cmd As New SqlCommand(SQL, Conn)
+            Dim Cmd As SqlCommand = NewCommand(SQL, Conn)
             Dim Reader As SqlDataReader = Cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Readers.Add(Reader)
             Return Reader
@@ -47,7 +55,7 @@ Public Class SqlDatabase
         Dim Table As New DataTable
         Dim Conn As SqlConnection = OpenConnection()
         Try
-            Dim Adapter As New SqlDataAdapter(SQL, Conn)
+            Dim Adapter As New SqlDataAdapter(NewCommand(SQL, Conn))
             Adapter.Fill(Table)
         Finally
             Conn.Close()
@@ -70,8 +78,7 @@ Public Class SqlDatabase
     Public Function ExecuteUpdate(ByVal SQL As String) As Integer
         Dim Conn As SqlConnection = OpenConnection()
         Try
-            Dim Cmd As New SqlCommand(SQL, Conn)
-            Return Cmd.ExecuteNonQuery()
+            Return NewCommand(SQL, Conn).ExecuteNonQuery()
         Finally
             Conn.Close()
         End Try
@@ -83,8 +90,7 @@ Public Class SqlDatabase
     Public Function ExecuteScalar(ByVal SQL As String) As Object
         Dim Conn As SqlConnection = OpenConnection()
         Try
-            Dim Cmd As New SqlCommand(SQL, Conn)
-            Return Cmd.ExecuteScalar()
+            Return NewCommand(SQL, Conn).ExecuteScalar()
         Finally
             Conn.Close()
         End Try
@@ -155,17 +161,7 @@ Public Class SqlDatabase
     Public Function ParametersUpdate() As Integer
         Dim Conn As SqlConnection = OpenConnection()
         Try
-            Dim Cmd As New SqlCommand(ParametersSQL, Conn)
-            Dim Param As SqlParameter
-            For Each Param In Params
-                Cmd.Parameters.Add(Param)
-            Next
-            Try
-                Return Cmd.ExecuteNonQuery()
-            Finally
-                Cmd.Parameters.Clear()
-                Params.Clear()
-            End Try
+            Return NewCommand(ParametersSQL, Conn).ExecuteNonQuery()
         Finally
             Conn.Close()
         End Try

@@ -48,6 +48,5 @@ UPDATE [Template] SET [Post] = N'[发贴头部]
 [存贴信息]
 {操作信息}成功！<br>
 <a href="BBSDisp.aspx?BoardID={版块ID}&ID={贴子ID}">查看贴子</a> |
-<a href="BBSList.aspx?BoardID={版块ID}">返回版块</a> |
-<a href="Index.aspx">返回首页</a>
+<a href="BBSList.aspx?BoardID={版块ID}">返回版块</a>
 [/存贴信息]' WHERE ID = 1

@@ -40,6 +40,5 @@ UPDATE [Template] SET [TopicSet] = N'[贴子操作]
 原因：{原因}<br>
 用户操作：{用户操作}<br>
 <a href="BBSDisp.aspx?BoardID={版块ID}&ID={贴子ID}">查看贴子</a> |
-<a href="BBSList.aspx?BoardID={版块ID}">返回版块</a> |
-<a href="Index.aspx">返回首页</a>
+<a href="BBSList.aspx?BoardID={版块ID}">返回版块</a>
 [/提示信息]' WHERE ID = 1
