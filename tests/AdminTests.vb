@@ -26,6 +26,11 @@ Public Class AdminTests
         Return Pairs.ToArray()
     End Function
 
+    ''' <summary>Opens Path and posts its form back with the fields F.</summary>
+    Private Shared Function Submit(ByVal B As Browser, ByVal Path As String, ParamArray F() As String) As String
+        Return B.PostBack(Path, B.GetPage(Path), F)
+    End Function
+
     ''' <summary>The value of the input named Name.</summary>
     Private Shared Function Value(ByVal Html As String, ByVal Name As String) As String
         Dim Pairs = Inputs(Html)
@@ -341,32 +346,32 @@ Public Class AdminTests
     <Fact>
     Public Sub SendMessage_DeleteBySenderReceiverAgeAndContent()
         Dim B = Browser.Admin()
-        Dim Send = Function(Group As String, Title As String, Body As String) B.PostBack("Admin_SendMessage.aspx", B.GetPage("Admin_SendMessage.aspx"), "SType", Group, "MessageTitle", Title, "Message", Body, "Submit4", "发送")
-        Dim Post = Function(ParamArray F() As String) B.PostBack("Admin_SendMessage.aspx", B.GetPage("Admin_SendMessage.aspx"), F)
+        Dim Send = Function(Group As String, T As String, C As String) Submit(B, "Admin_SendMessage.aspx", "SType", Group, "MessageTitle", T, "Message", C, "Submit4", "发送")
+        Dim Post = Function(F As String()) Submit(B, "Admin_SendMessage.aspx", F)
         Dim Admin = Browser.Member("admin", "admin888")
         Dim T1 = U("甲"), T2 = U("乙"), Body = U("内容")
         Send("1", T1, "x")          ' group 1: the administrators
         Send("1", T2, Body)
         Assert.Contains(T1, Admin.GetPage("Message.aspx?Action=Inbox"))
-        Assert.Contains("请输入要批量删除的用户名", Post("UserName", "", "SendType", "1", "Submit1", "删除"))
-        Assert.Contains("请输入关键字", Post("KeyWord", "", "SelType", "2", "Submit3", "删除"))
+        Assert.Contains("请输入要批量删除的用户名", Post({"UserName", "", "SendType", "1", "Submit1", "删除"}))
+        Assert.Contains("请输入关键字", Post({"KeyWord", "", "SelType", "2", "Submit3", "删除"}))
         ' by age: the messages are new (a week) and unread ("all" without unread)
-        Post("DelDate", "7", "IsRead", "on", "Submit2", "删除")
-        Post("DelDate", "all", "Submit2", "删除")
+        Post({"DelDate", "7", "IsRead", "on", "Submit2", "删除"})
+        Post({"DelDate", "all", "Submit2", "删除"})
         Assert.Contains(T2, Admin.GetPage("Message.aspx?Action=Inbox"))
         ' by keyword in the content
-        Assert.Matches("操作删除[1-9]\d*条论坛短信成功", Post("KeyWord", Body, "SelType", "2", "Submit3", "删除"))
+        Assert.Matches("操作删除[1-9]\d*条论坛短信成功", Post({"KeyWord", Body, "SelType", "2", "Submit3", "删除"}))
         Dim Inbox = Admin.GetPage("Message.aspx?Action=Inbox")
         Assert.DoesNotContain(T2, Inbox)
         Assert.Contains(T1, Inbox)
         ' by receiver, then by sender
-        Assert.Matches("成功删除admin所有的短信共[1-9]\d*条", Post("UserName", "admin", "SendType", "1", "Submit1", "删除"))
+        Assert.Matches("成功删除admin所有的短信共[1-9]\d*条", Post({"UserName", "admin", "SendType", "1", "Submit1", "删除"}))
         Assert.DoesNotContain(T1, Admin.GetPage("Message.aspx?Action=Inbox"))
         Send("1", T1, "x")
-        Assert.Matches("成功删除系统管理员发送的短信共[1-9]\d*条", Post("UserName", "系统管理员", "SendType", "0", "Submit1", "删除"))
+        Assert.Matches("成功删除系统管理员发送的短信共[1-9]\d*条", Post({"UserName", "系统管理员", "SendType", "0", "Submit1", "删除"}))
         Assert.DoesNotContain(T1, Admin.GetPage("Message.aspx?Action=Inbox"))
         Send("1", T1, "x")
-        Assert.Matches("操作删除[1-9]\d*条", Post("DelDate", "all", "IsRead", "on", "Submit2", "删除"))
+        Assert.Matches("操作删除[1-9]\d*条", Post({"DelDate", "all", "IsRead", "on", "Submit2", "删除"}))
         Assert.DoesNotContain(T1, Admin.GetPage("Message.aspx?Action=Inbox"))
     End Sub
 
@@ -419,27 +424,23 @@ Public Class AdminTests
             Select(Function(m) New String() {m.Groups(1).Value, m.Groups(2).Value, m.Groups(3).Value}).ToList()
     End Function
 
-    Private Shared Function TemplatePost(ByVal B As Browser, ParamArray F() As String) As String
-        Return B.PostBack("Admin_Template.aspx", B.GetPage("Admin_Template.aspx"), F)
-    End Function
-
     <Fact>
     Public Sub Templates_NewCloneRenameSetDefaultDelete()
         Dim B = Browser.Admin()
         Assert.Contains(Templates(B), Function(r) r(0) = "1" AndAlso r(2) = "√")
         Dim Name = U("模板")
-        Assert.Contains("新模板创建成功", TemplatePost(B, "New_TemplateName", Name, "New_DefID", "1", "Submit1", "新建"))
+        Assert.Contains("新模板创建成功", Submit(B, "Admin_Template.aspx", "New_TemplateName", Name, "New_DefID", "1", "Submit1", "新建"))
         Dim Id = Templates(B).Single(Function(r) r(1) = Name)(0)
-        Assert.Contains("模板克隆成功", TemplatePost(B, "OldID", "1", "NewID", Id, "Submit2", "克隆"))
-        Assert.Contains("模板名修改成功", TemplatePost(B, "Edit_ID", Id, "Edit_TemplateName", Name & "x", "Submit4", "修改"))
+        Assert.Contains("模板克隆成功", Submit(B, "Admin_Template.aspx", "OldID", "1", "NewID", Id, "Submit2", "克隆"))
+        Assert.Contains("模板名修改成功", Submit(B, "Admin_Template.aspx", "Edit_ID", Id, "Edit_TemplateName", Name & "x", "Submit4", "修改"))
         Try
-            Assert.Contains("成功设置模认模版", TemplatePost(B, "Default_ID", Id, "Submit3", "设为默认"))
+            Assert.Contains("成功设置模认模版", Submit(B, "Admin_Template.aspx", "Default_ID", Id, "Submit3", "设为默认"))
             Dim Rows = Templates(B)
             Assert.Equal("√", Rows.Single(Function(r) r(1) = Name & "x")(2))
             Assert.Equal("×", Rows.Single(Function(r) r(0) = "1")(2))
             Assert.Contains("此模版是正在使用中", B.GetPage("Admin_Template.aspx?Action=Del&ID=" & Id))
         Finally
-            TemplatePost(B, "Default_ID", "1", "Submit3", "设为默认")
+            Submit(B, "Admin_Template.aspx", "Default_ID", "1", "Submit3", "设为默认")
         End Try
         Assert.Contains("成功删除模版", B.GetPage("Admin_Template.aspx?Action=Del&ID=" & Id))
         Assert.DoesNotContain(Templates(B), Function(r) r(0) = Id)
@@ -448,9 +449,9 @@ Public Class AdminTests
     <Fact>
     Public Sub Templates_SameCloneEmptyNameAndDefaultDeleteRefused()
         Dim B = Browser.Admin()
-        Assert.Contains("目标模板和源模板不能相同", TemplatePost(B, "OldID", "1", "NewID", "1", "Submit2", "克隆"))
-        Assert.Contains("请输入模板名称", TemplatePost(B, "New_TemplateName", "", "New_DefID", "1", "Submit1", "新建"))
-        Assert.Contains("修改名称请输入新的模板名称", TemplatePost(B, "Edit_ID", "1", "Edit_TemplateName", "", "Submit4", "修改"))
+        Assert.Contains("目标模板和源模板不能相同", Submit(B, "Admin_Template.aspx", "OldID", "1", "NewID", "1", "Submit2", "克隆"))
+        Assert.Contains("请输入模板名称", Submit(B, "Admin_Template.aspx", "New_TemplateName", "", "New_DefID", "1", "Submit1", "新建"))
+        Assert.Contains("修改名称请输入新的模板名称", Submit(B, "Admin_Template.aspx", "Edit_ID", "1", "Edit_TemplateName", "", "Submit4", "修改"))
         Assert.Contains("此模版是正在使用中", B.GetPage("Admin_Template.aspx?Action=Del&ID=1"))
         Assert.Contains(Templates(B), Function(r) r(0) = "1" AndAlso r(2) = "√")
     End Sub

@@ -601,7 +601,7 @@ Partial Public Class Publics
     ''' <summary>SavePost 用 CheckStr 加倍的单引号还原（值作为参数保存，不需要加倍）。</summary>
     Private Shared Function TopicUnQuote(ByVal Str As String) As String
         If Str Is Nothing Then Return ""
-        Return Replace(Str, "''", "'")
+        Return Str.Replace("''", "'")
     End Function
 
     Private Shared Function TopicInt(ByVal Value As Object) As Integer
@@ -707,7 +707,7 @@ Partial Public Class Publics
             db("@TopicID", SqlDbType.Int) = CInt(Last(0)(0))
             Dim Title As Object = db.ExecuteScalar("Select Title From BBSTopic Where ID=@TopicID")
             If Title Is Nothing OrElse IsDBNull(Title) Then Title = ""
-            LastPost = Replace(CStr(Title), "|||", "|") & "|||" & CStr(Last(0)(1)) & "|||" & _
+            LastPost = CStr(Title).Replace("|||", "|") & "|||" & CStr(Last(0)(1)) & "|||" & _
                 CDate(Last(0)(2)).ToString("yyyy-MM-dd HH:mm:ss") & "|||" & CStr(Last(0)(0))
         End If
         db("@BoardID", SqlDbType.Int) = BoardID

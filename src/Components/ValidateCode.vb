@@ -64,7 +64,6 @@ Public Class ValidateCode
         Response.ContentType = "image/png"
         Response.Cache.SetCacheability(HttpCacheability.NoCache)
         Response.Cache.SetNoStore()
-        Response.AppendHeader("Expires", "0")
         Response.BinaryWrite(Bytes)
         Response.End()
     End Sub

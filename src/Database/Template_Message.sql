@@ -4,7 +4,6 @@ UPDATE [Template] SET [Message] = N'[短信部分]
 </table>
 <table width="98%" align="center" cellspacing="1" cellpadding="4" border="1">
 <tr><td>{控制面版导航}</td></tr>
-<tr><td align="center"><a href="Message.aspx?Action=Inbox">收件箱</a> | <a href="Message.aspx?Action=Outbox">发件箱</a> | <a href="Message.aspx?Action=Delbox">垃圾箱</a> | <a href="Message.aspx?Action=Send">发短信</a></td></tr>
 </table>
 {中间内容}
 [/短信部分]
