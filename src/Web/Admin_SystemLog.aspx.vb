@@ -100,7 +100,7 @@ Namespace Web
             If Request("Submit") = "删除" Then
                 ' Spaces are removed so that a list like "3, 7" becomes "3,7" and can match the
                 ' pattern.
-                Dim Checkbox As String = Replace(Request.Form("Checkbox"), " ", "")
+                Dim Checkbox As String = Replace(Request.Form("Checkbox"), " ", "") & ""
                 ' If no box is checked the value is empty and fails the pattern, so an error is
                 ' shown and nothing is deleted.
                 If Not System.Text.RegularExpressions.Regex.IsMatch(Checkbox, "^\d+(,\d+)*$") Then

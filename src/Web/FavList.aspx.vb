@@ -169,6 +169,7 @@ Public Class FavList
         BBS.Pages.PageSize = 20
         BBS.Pages.PageJs = "Pages"
         RootID = BBS.FavListCount(UserName)
+        BBS.Pages.RecordCount = RootID
         MyDataRow = BBS.FavListData(UserName, BBS.Pages.PageIndex, BBS.Pages.PageSize)
         If RootID <= 0 Or MyDataRow.Length = 0 Then
         Else

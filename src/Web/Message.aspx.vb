@@ -122,6 +122,7 @@ Public Class Message
         BBS.Pages.PageSize = 10
         BBS.Pages.PageJs = "Pages"
         TotalNum = BBS.MessageCount(UserName, BoxType)
+        BBS.Pages.RecordCount = TotalNum
 
         '读取分页记录代码
 
