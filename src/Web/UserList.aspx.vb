@@ -98,7 +98,7 @@ Public Class UserList
                 ' Only http or https addresses, or ones with no colon at all, become a link;
                 ' anything else, such as a mailto: address, shows a blank cell.
                 If UserInfo(i)(4) <> "" And IsWebLink(CStr(UserInfo(i)(4))) Then
-                    Str_List = Replace(Str_List, "{主页}", ("<a href=""" & Server.HtmlEncode(CStr(UserInfo(i)(4)).Trim())) & """><img src=images/site.gif border=0></a>")
+                    Str_List = Replace(Str_List, "{主页}", ("<a href=""" & Server.HtmlEncode(CStr(UserInfo(i)(4)).Trim())) & """><img src=Images/site.gif border=0></a>")
                 Else
                     Str_List = Replace(Str_List, "{主页}", "&nbsp;")
                 End If

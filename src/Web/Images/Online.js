@@ -36,7 +36,8 @@ function showonlist(list) {
 			// 游客与隐身会员只显示 ShowName
 			name = '<span title="' + title + '">' + (f[2] != '' ? f[2] : '游客') + '</span>';
 		}
-		html += '<td width="20%">' + name + '</td>';
+		// 名字下面写出所在的位置（页面名称或版块名称）
+		html += '<td width="20%" valign="top">' + name + (f[4] != '' ? '<br><span style="color:gray">' + f[4] + '</span>' : '') + '</td>';
 		n++;
 		if (n % 5 == 0) html += '</tr><tr>';
 	}
