@@ -44,7 +44,7 @@ start() {
     >logs/fastcgi.log 2>&1 &
   echo $! >fastcgi.pid
   wait_port $FCGIPORT 30 || exit 1
-  sed -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@FCGIPORT@#$FCGIPORT#g" "$ROOT/conf/nginx.conf" >nginx.conf
+  sed -e "s#@ROOT@#$ROOT#g" -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@FCGIPORT@#$FCGIPORT#g" "$ROOT/conf/nginx.conf" >nginx.conf
   nginx -c "$RUN/nginx.conf" -p "$RUN" -e "$RUN/logs/nginx-error.log" || exit 1
   curl -s -o /dev/null --max-time 300 "http://127.0.0.1:$PORT/FAQ.aspx" || true
   echo "forum: http://127.0.0.1:$PORT/  admin: http://127.0.0.1:$PORT/admin_login.aspx"

@@ -46,7 +46,7 @@ Namespace Admin
             If Directory.Exists("D:/DataBak/" & filefolder) = False Then
                 Directory.CreateDirectory("D:/DataBak/" & filefolder)
             End If
-            txtpath.Text = "D:/DataBak/" & filefolder & "/" & Now.Date.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second & ".bak"
+            If Not IsPostBack Then txtpath.Text = "D:/DataBak/" & filefolder & "/" & Now.Date.Year & Now.Month & Now.Day & Now.Hour & Now.Minute & Now.Second & ".bak"
             Submit1.Attributes.Add("OnClick", "javascript:return confirm('压缩数据库前请先备份，避免压缩过程出错数据丢失，确定压缩吗？');")
         End Sub
         Function cut(ByVal str As String, ByVal bg As String, ByVal ed As String) As String

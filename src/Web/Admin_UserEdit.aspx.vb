@@ -54,7 +54,7 @@ Public Class Admin_UserEdit
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
-        BBS.Head(9)
+        BBS.Head()
         If Not IsPostBack Then
             Dim iCount As Integer
             Dim sUserID As String = Request("UserID")

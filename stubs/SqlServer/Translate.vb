@@ -424,7 +424,7 @@ Public Module Translator
         For Each d In defs
             If d.Any(Function(t) t.IsW("IDENTITY")) Then idCol = Unquote(d(0)).ToUpperInvariant()
         Next
-        Dim parts As New List(Of String)
+        Dim parts As New List(Of String), dates As New List(Of Tk)
         For Each d In defs
             Dim f = d(0)
             If f.IsW("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK") Then
@@ -462,10 +462,23 @@ Public Module Translator
                 parts.Add((f.T & " INTEGER PRIMARY KEY AUTOINCREMENT " & Spaced(keep)).Trim())
             Else
                 Dim coll = If(TextTypes.Contains(Unquote(typ).ToUpperInvariant()), " COLLATE NOCASE", "")
+                If {"DATETIME", "SMALLDATETIME", "DATETIME2", "DATE"}.Contains(Unquote(typ).ToUpperInvariant()) Then dates.Add(f)
                 parts.Add((f.T & " " & typText & coll & " " & Spaced(tail)).Trim())
             End If
         Next
-        Return R(l.Take(gi).ToList(), True) & "(" & vbLf & "  " & String.Join("," & vbLf & "  ", parts) & vbLf & ")" & R(l.Skip(gi + 1).ToList(), True)
+        Dim sql = R(l.Take(gi).ToList(), True) & "(" & vbLf & "  " & String.Join("," & vbLf & "  ", parts) & vbLf & ")" & R(l.Skip(gi + 1).ToList(), True)
+        ' SQL Server converts a date sent as text in another form (e.g. '2025/1/2 13:04:05') on the way in:
+        ' triggers store such values as 'yyyy-MM-dd HH:mm:ss' so that they sort and compare alike.
+        Dim tbl = Unquote(Sigs(l.Take(gi).ToList()).Last())
+        For Each c In dates
+            Dim col = "[" & Unquote(c) & "]"
+            For Each ev In {"INSERT", "UPDATE OF " & col}
+                sql &= ";" & vbLf & "CREATE TRIGGER [tsqldate_" & tbl & "_" & Unquote(c) & "_" & ev(0) & "] AFTER " & ev & " ON [" & tbl &
+                    "] FOR EACH ROW WHEN NEW." & col & " <> tsqldate(NEW." & col & ") BEGIN UPDATE [" & tbl & "] SET " & col &
+                    " = tsqldate(NEW." & col & ") WHERE rowid = NEW.rowid; END"
+            Next
+        Next
+        Return sql
     End Function
 
     Function Spaced(toks As List(Of Tk)) As String
