@@ -73,4 +73,31 @@ Public Class Browser
         B.Cookies.Add(New Uri(Base), New Cookie("BBS", "UserName=" & Uri.EscapeDataString(Name) & "&Password=" & Hash))
         Return B
     End Function
+
+    ''' <summary>Posts a form with the given Referer (Nothing: none), as from another site or a typed address.</summary>
+    Public Function PostFrom(ByVal Referer As String, ByVal Path As String, ParamArray Fields() As String) As String
+        Dim Pairs As New List(Of KeyValuePair(Of String, String))
+        For i As Integer = 0 To Fields.Length - 2 Step 2
+            Pairs.Add(New KeyValuePair(Of String, String)(Fields(i), Fields(i + 1)))
+        Next
+        Dim Request As New HttpRequestMessage(HttpMethod.Post, Base & Path) With {.Content = New FormUrlEncodedContent(Pairs)}
+        If Referer IsNot Nothing Then Request.Headers.Referrer = New Uri(Referer)
+        Dim Response = Client.SendAsync(Request).Result
+        LastUrl = Response.RequestMessage.RequestUri.ToString()
+        Return Response.Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>Posts the page's server form back as multipart/form-data: its hidden fields, the name/value pairs and one file.</summary>
+    Public Function PostFile(ByVal Path As String, ByVal PageHtml As String, ByVal FileField As String, ByVal FileName As String, ByVal Data As Byte(), ParamArray Fields() As String) As String
+        Dim Form As New MultipartFormDataContent()
+        For Each m As Match In Regex.Matches(PageHtml, "<input[^>]*type=""hidden""[^>]*>", RegexOptions.IgnoreCase)
+            Dim Name = Regex.Match(m.Value, "name=""([^""]*)""").Groups(1).Value
+            If Name.StartsWith("__") Then Form.Add(New StringContent(WebUtility.HtmlDecode(Regex.Match(m.Value, "value=""([^""]*)""").Groups(1).Value)), Name)
+        Next
+        For i As Integer = 0 To Fields.Length - 2 Step 2
+            Form.Add(New StringContent(Fields(i + 1)), Fields(i))
+        Next
+        Form.Add(New ByteArrayContent(Data), FileField, FileName)
+        Return Send(New HttpRequestMessage(HttpMethod.Post, Base & Path) With {.Content = Form})
+    End Function
 End Class

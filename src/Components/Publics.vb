@@ -49,6 +49,8 @@ Partial Public Class Publics
     Private BBSLogo As String = ""
     Private Copyright As String = ""
     Private IsOpen As Integer = 1
+    ''' <summary>最高在线纪录的时间（SysConfig.MaxOnlineTime），页面底部与 MaxOnline 一起显示。</summary>
+    Private MaxOnlineTime As String = ""
 
     ''' <summary>在线记录保留的分钟数：超过这么久没有访问的记录被删除。</summary>
     Private Const OnlineMinutes As Integer = 20
@@ -167,7 +169,7 @@ Partial Public Class Publics
         Dim Row As DataRow
         CoreCache.Name = "SysConfig"
         If CoreCache.IsEmpty Then
-            Dim Rows As DataRow() = Db.GetDataRow("Select Top 1 BBSName, BBSLogo, Copyright, IsOpen, BadWords, MainTemplateID, MaxOnline From SysConfig Order By ID")
+            Dim Rows As DataRow() = Db.GetDataRow("Select Top 1 BBSName, BBSLogo, Copyright, IsOpen, BadWords, MainTemplateID, MaxOnline, MaxOnlineTime From SysConfig Order By ID")
             If Rows.Length = 0 Then
                 Template.TemplateID = 1
                 Exit Sub
@@ -184,6 +186,7 @@ Partial Public Class Publics
         IsOpen = IntOf(Row("IsOpen"))
         BadWords = StrOf(Row("BadWords"))
         MaxOnline = IntOf(Row("MaxOnline"))
+        MaxOnlineTime = FormatDate(Row("MaxOnlineTime"))
         Template.TemplateID = IntOf(Row("MainTemplateID"))
         If Template.TemplateID = 0 Then Template.TemplateID = 1
     End Sub
@@ -320,6 +323,9 @@ Partial Public Class Publics
         Db.ExecuteUpdate("Update UserData Set LoginTimes=LoginTimes+1 Where UserID=@UserID")
         LoginUserID = ID
         LoginIP = IP
+        ' ASP.NET on Windows shows a cookie added to Response.Cookies in Request.Cookies as well, and the login
+        ' page reads Request.Cookies("BBS")("UlastLoginDate") right after adding Cookies; Mono does not.
+        Request.Cookies.Set(Cookies)
         Return OneRow(1, ID, StrOf(Rows(0)("UserName")))
     End Function
 
@@ -330,6 +336,7 @@ Partial Public Class Publics
         Old.Expires = Now.AddYears(-1)
         Response.Cookies.Set(Old)
         Cookies = New HttpCookie(CookiesName)
+        If LoginUserID > 0 Then Request.Cookies.Set(Cookies)
         SetGuest()
     End Sub
 
@@ -538,6 +545,8 @@ Partial Public Class Publics
         Template.PageName = "Main"
         Dim Temp As String = Template.ReadTemplate("页面底部")
         Temp = Replace(Temp, "{版权信息}", Copyright)
+        Temp = Replace(Temp, "{最高在线}", CStr(MaxOnline))
+        Temp = Replace(Temp, "{最高在线时间}", MaxOnlineTime)
         Temp = Replace(Temp, "{论坛名称}", BBSName)
         Return Temp
     End Function

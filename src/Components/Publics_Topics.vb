@@ -78,7 +78,10 @@ Partial Public Class Publics
         Return Rows
     End Function
 
-    ''' <summary>主题中的一个贴子：0 标题，1 内容，2 作者。</summary>
+    ''' <summary>
+    ''' 编辑用的贴子：0 标题，1 内容（都已作 HTML 编码：Post 页把它们原样放进输入框的 value 与 textarea，
+    ''' 浏览器显示、提交的是原来的文字），2 作者。
+    ''' </summary>
     Public Function GetPostData(ByVal BoardID As Integer, ByVal TopicID As Integer, ByVal ReplyID As Integer) As DataRow()
         Dim db As New Data.SqlDatabase
         db("@BoardID", SqlDbType.Int) = BoardID
@@ -86,15 +89,20 @@ Partial Public Class Publics
         db("@ReplyID", SqlDbType.Int) = ReplyID
         Dim Rows As DataRow() = db.GetDataRow("Select Title, Content, UserName From BBSReply Where ID=@ReplyID And TopicID=@TopicID And BoardID=@BoardID")
         db.Dispose()
+        If Rows.Length > 0 Then
+            Rows(0)(0) = System.Web.HttpUtility.HtmlEncode(Convert.ToString(Rows(0)(0)))
+            Rows(0)(1) = System.Web.HttpUtility.HtmlEncode(Convert.ToString(Rows(0)(1)))
+        End If
         Return Rows
     End Function
 
-    ''' <summary>引用回复用的贴子：0 内容，1 作者，2 发贴时间。</summary>
+    ''' <summary>引用回复用的贴子：0 内容（已作 HTML 编码，Post 页把它放进 textarea），1 作者，2 发贴时间。</summary>
     Public Function GetPostData(ByVal ReplyID As Integer) As DataRow()
         Dim db As New Data.SqlDatabase
         db("@ReplyID", SqlDbType.Int) = ReplyID
         Dim Rows As DataRow() = db.GetDataRow("Select Content, UserName, PostTime From BBSReply Where ID=@ReplyID")
         db.Dispose()
+        If Rows.Length > 0 Then Rows(0)(0) = System.Web.HttpUtility.HtmlEncode(Convert.ToString(Rows(0)(0)))
         Return Rows
     End Function
 

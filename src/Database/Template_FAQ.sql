@@ -4,7 +4,7 @@ UPDATE [Template] SET [FAQ] = N'[论坛帮助]
 </table>
 <table width="98%" align="center" cellspacing="1" cellpadding="4" border="1">
 <tr><th align="left">论坛帮助</th></tr>
-<tr><td><b>怎样注册？</b><br>点击页面上方的“<a href="Register.aspx">注册</a>”，填写用户名、密码、密码问题与答案、Email 等资料即可。用户名只能使用英文字母、数字与下划线。</td></tr>
+<tr><td><b>怎样注册？</b><br>点击页面上方的“<a href="Register.aspx">注册</a>”，填写用户名、密码、密码问题与答案、Email 等资料即可。用户名不超过 12 个字节（一个汉字算 2 个），可以使用中文、英文字母、数字与下划线，不能有空格和 - . / 等符号。</td></tr>
 <tr><td><b>怎样登录与退出？</b><br>点击“<a href="Login.aspx">登录</a>”，输入用户名与密码。退出时点击“退出”。</td></tr>
 <tr><td><b>忘记了密码怎么办？</b><br>使用“<a href="GetPass.aspx">忘记密码</a>”：输入用户名，回答注册时设置的密码问题，答对后即可设置新密码。</td></tr>
 <tr><td><b>怎样修改个人资料？</b><br>登录后进入“<a href="Config.aspx">控制面板</a>”，点击“<a href="UserModify.aspx">编辑用户资料</a>”。修改资料需要输入原密码。</td></tr>

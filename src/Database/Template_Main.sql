@@ -40,7 +40,7 @@ UPDATE [Template] SET [Main] = N'[页面顶部]
 [/控制面版导航]
 [页面底部]
 <table width="98%" align="center" cellspacing="0" cellpadding="4" border="0">
-<tr><td align="center" class="copyright"><hr size="1">{版权信息}<br>Powered by {论坛名称}</td></tr>
+<tr><td align="center" class="copyright"><hr size="1">在线纪录：{最高在线} 人（{最高在线时间}）<br>{版权信息}<br>Powered by {论坛名称}</td></tr>
 </table>
 </body>
 </html>

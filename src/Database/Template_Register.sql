@@ -5,7 +5,7 @@ UPDATE [Template] SET [Register] = N'[用户注册]
 <form name="RegForm" method="post" action="Register.aspx?Action=Save">
 <table width="80%" align="center" cellspacing="1" cellpadding="4" border="1">
 <tr><th colspan="2" align="left">新用户注册（带 * 的必须填写）</th></tr>
-<tr><td width="25%">用户名 *</td><td><input type="text" name="UserName" size="20" maxlength="12"> 不超过 12 个字符，只能用英文字母、数字与下划线</td></tr>
+<tr><td width="25%">用户名 *</td><td><input type="text" name="UserName" size="20" maxlength="12"> 不超过 12 个字节（一个汉字算 2 个），可用中文、英文字母、数字与下划线</td></tr>
 <tr><td>密码 *</td><td><input type="password" name="Password" size="20" maxlength="50"></td></tr>
 <tr><td>确认密码 *</td><td><input type="password" name="ChkPassword" size="20" maxlength="50"></td></tr>
 <tr><td>Email *</td><td><input type="text" name="Email" size="30" maxlength="100"></td></tr>

@@ -123,7 +123,7 @@ Public Class BBSCount
         str = Replace(str, "{论坛数}", dbg)
         str = Replace(str, "{主题总数}", BBS.AllTopicCount)
         str = Replace(str, "{贴子总数}", BBS.AllReplyCount)
-        str = Replace(str, "{平均回复次数}", FormatNumber(CDbl(BBS.AllReplyCount / BBS.AllTopicCount), 2))
+        str = Replace(str, "{平均回复次数}", FormatNumber(CDbl(BBS.AllReplyCount / Math.Max(1, BBS.AllTopicCount)), 2))
         str = Replace(str, "{版块名称}", Server.HtmlEncode(dbg1))
         str = Replace(str, "{版块ID}", H)
         str = Replace(str, "{主题数}", BoardTopics)
@@ -208,7 +208,7 @@ Public Class BBSCount
         Dim temp As String, reader As SqlClient.SqlDataReader, dfgdd As DateTime
         Dim str1 As String = BBS.Template.ReadTemplate("循环发贴情况")
         Dim ReplyCount(9) As Integer
-        Dim m As Integer = 0
+        Dim m As Integer = 1
 
         BBS.Cache.Name = "ListReply"
         BBS.Cache.Reloadtime = 500

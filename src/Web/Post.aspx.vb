@@ -88,7 +88,6 @@ Public Class Post
         If ANum = 2 Then
             If CInt(BBS.BoardSetting(0)) = 1 Then BBS.GoToErr(22)   '此版块已经被锁定不能进行任何操作
             If CInt(BBS.ClassSetting(9)) = 0 Then BBS.GoToErr(23)   '此用户组不允许编辑自己的帖子
-            If CInt(BBS.ClassSetting(18)) = 0 Then BBS.GoToErr(23)   '您不能编辑别人的帖子
         End If
         '所有代码完毕
         BBS.Template.PageName = "Post"

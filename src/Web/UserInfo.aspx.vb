@@ -88,7 +88,7 @@ Public Class UserInfo
         Content = Replace(Content, "{帖子}", Replies)
         Content = Replace(Content, "{精华帖}", Jinghua)
         Content = Replace(Content, "{被删帖数}", Deleted)
-        Content = Replace(Content, "{平均每日发帖}", FormatNumber(Replies / DateDiff("d", RegDate, Now()), 2))
+        Content = Replace(Content, "{平均每日发帖}", FormatNumber(Replies / Math.Max(1, DateDiff("d", RegDate, Now())), 2))
 
         Content = Replace(Content, "{性别}", Sex)
         Content = Replace(Content, "{来自}", Site)
