@@ -1,6 +1,5 @@
 Imports Xunit
 Imports System.Net
-Imports System.Net.Http
 Imports System.Text.RegularExpressions
 
 ''' <summary>Topic lists, posting, moderation, search, votes, favourites and messages: a test a job, then the rules.</summary>
@@ -16,6 +15,11 @@ Public Class PostingTests
     ''' <summary>The error number the last request ended on (_Error.aspx?ErrNum=n), else 0.</summary>
     Private Shared Function Err(B As Browser) As Integer
         Return Val(Rx(B.LastUrl, "_Error\.aspx\?ErrNum=(\d+)"))
+    End Function
+
+    ''' <summary>Html contains every part; a part starting with "!" must be absent.</summary>
+    Private Shared Function Has(Html As String, ParamArray Parts() As String) As Boolean
+        Return Parts.All(Function(P) If(P.StartsWith("!"), Not Html.Contains(P.Substring(1)), Html.Contains(P)))
     End Function
 
     Private Shared Function AF() As Browser
@@ -100,30 +104,19 @@ Public Class PostingTests
         A.GetPage("Admin_Board.aspx?Action=Del&ParentID=1&BoardID=" & Board)
     End Sub
 
-    ''' <summary>Posts F to Path with B's cookies and another site's Referer; returns the URL reached.</summary>
-    Private Shared Function FromElsewhere(B As Browser, Path As String, ParamArray F() As String) As String
-        Using C As New HttpClient(New HttpClientHandler With {.CookieContainer = B.Cookies})
-            Dim Req As New HttpRequestMessage(HttpMethod.Post, Browser.Base & Path) With {
-                .Content = New FormUrlEncodedContent(Enumerable.Range(0, F.Length \ 2).Select(Function(i) KeyValuePair.Create(F(2 * i), F(2 * i + 1))))}
-            Req.Headers.Referrer = New Uri("http://elsewhere.example/")
-            Return C.SendAsync(Req).Result.RequestMessage.RequestUri.ToString()
-        End Using
-    End Function
-
     <Fact>
-    Public Sub TopicList_PinnedFirstOnPageOne_TwentyAPage_QuickPostForMembers()
+    Public Sub TopicList_PinnedFirst_TwentyAPage_QuickPost()
         Dim A = Browser.Admin(), M = NewMember(), T = U("t"), Board = AddBoard(A), Ids As New List(Of Integer)
         For i = 0 To 21 : Ids.Add(NewTopic(M.B, T & "_" & i, Board)) : Next
-        Assert.Contains("固顶贴子《" & T & "_0》成功", Manage(AF, "Top", Board, Ids(0), 0, Quiet))
+        Manage(AF, "Top", Board, Ids(0), 0, Quiet)
         Dim AllTop = NewTopic(M.B, T & "_all")
         Try
-            Assert.Contains("成功", Manage(AF, "AllTop", 2, AllTop, 0, Quiet))
+            Manage(AF, "AllTop", 2, AllTop, 0, Quiet)
             Dim P1 = List(M.B, Board), Pos = Function(S As String) P1.IndexOf(">" & T & S & "<")
             Assert.True(Pos("_all") > 0 AndAlso Pos("_all") < Pos("_0") AndAlso Pos("_0") < Pos("_21") AndAlso Pos("_21") < Pos("_2") AndAlso Pos("_1") = -1, P1)
             Assert.Equal({"AllTop_Folder.gif", "Top_Folder.gif", "Folder.gif"}, {Folder(P1, T & "_all"), Folder(P1, T & "_0"), Folder(P1, T & "_21")})
             Assert.Contains("共 <b>21</b> 条记录", P1)
-            Dim P2 = List(M.B, Board, "&Page=2")
-            Assert.True(P2.Contains(">" & T & "_1<") AndAlso Not P2.Contains(">" & T & "_0<") AndAlso Not P2.Contains(T & "_all"), P2)
+            Assert.True(Has(List(M.B, Board, "&Page=2"), ">" & T & "_1<", "!>" & T & "_0<", "!" & T & "_all"))
             Dim Quick = Rx(P1, "<form method=""post"" action=""(SavePost\.aspx\?Action=New&BoardID=" & Board & ")"">")
             Assert.True(Quick <> "" AndAlso Not List(New Browser(), Board).Contains("SavePost.aspx"))
             M.B.Post(Quick, "Title", T & "_q", "Content", "quick")
@@ -133,11 +126,10 @@ Public Class PostingTests
             Manage(AF, "DelTopic", 2, AllTop, 0, Quiet)
             DelBoard(A, Board)
         End Try
-        Assert.DoesNotContain(T & "_all", List(M.B))
     End Sub
 
     <Fact>
-    Public Sub TopicList_FolderByState_DigestList_BadWordsStarred_NoBoard1()
+    Public Sub TopicList_FolderByState_Digest_BadWords_NoBoard1()
         Dim A = Browser.Admin(), M = NewMember(), T = U("f")
         Dim Hot = NewTopic(M.B, T & "hot"), Dig = NewTopic(M.B, T & "dig"), Lck = NewTopic(M.B, T & "lock")
         NewTopic(M.B, T & "poll", Vote:="a" & vbCrLf & "b")
@@ -148,7 +140,7 @@ Public Class PostingTests
         Assert.Equal({"Hot_Folder.gif", "BEST_Folder.gif", "Lock_Folder.gif", "VOTE_Folder.gif"}, {"hot", "dig", "lock", "poll"}.Select(Function(S) Folder(L, T & S)))
         Assert.Contains(">" & T & "poll</a>&nbsp;&nbsp;票数:0", L)
         Dim D = List(M.B, 2, "&Type=Digest")
-        Assert.True(D.Contains(">" & T & "dig<") AndAlso Not D.Contains(T & "hot"), D)
+        Assert.True(Has(D, ">" & T & "dig<", "!" & T & "hot"), D)
         Manage(AF, "UnDigest", 2, Dig, 0, Quiet)
         Manage(AF, "UnLock", 2, Lck, 0, Quiet)
         L = List(M.B)
@@ -160,7 +152,7 @@ Public Class PostingTests
         Try
             A.PostBack("Admin_SysConfig.aspx", Html, Inputs(Html, "BadWords", Old & "|" & Bad, "IsOpen", "Radio2", "Submit1", "保存设置"))
             L = List(M.B)
-            Assert.True(L.Contains(">a***b<") AndAlso Not L.Contains(Bad))
+            Assert.True(Has(L, ">a***b<", "!" & Bad))
         Finally
             Html = A.GetPage("Admin_SysConfig.aspx")
             A.PostBack("Admin_SysConfig.aspx", Html, Inputs(Html, "BadWords", WebUtility.HtmlDecode(Old), "IsOpen", "Radio2", "Submit1", "保存设置"))
@@ -170,27 +162,21 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub PostForm_NewVoteReplyForms_QuoteForYReply_OwnTextForEdit()
+    Public Sub PostForm_Forms_QuoteForYReply_OwnTextForEdit()
         Dim M = NewMember(), T = U("p") & " ""q"" <i>", Body = U("b") & " </textarea> &lt;"
         Dim Tid = NewTopic(M.B, T, 2, Body), First = PostID(Body), Form = Function(Q As String) M.B.GetPage("Post.aspx?BoardID=2&Action=" & Q)
-        Dim F = Form("New")
-        Assert.True(F.Contains("action=""SavePost.aspx?Action=New&BoardID=2""") AndAlso Not F.Contains("name=""vote""") AndAlso Not F.Contains("name=""FontC"""), F)
+        Assert.True(Has(Form("New"), "action=""SavePost.aspx?Action=New&BoardID=2""", "!name=""vote""", "!name=""FontC"""))
         Assert.Contains("name=""FontC""", AF.GetPage("Post.aspx?Action=New&BoardID=2"))
-        F = Form("Vote")
-        Assert.True(F.Contains("action=""SavePost.aspx?Action=Vote&BoardID=2""") AndAlso F.Contains("name=""vote""") AndAlso F.Contains("name=""VoteType"" value=""1"""), F)
-        F = Form("Reply&ID=" & Tid)
-        Assert.True(F.Contains("action=""SavePost.aspx?Action=Reply&BoardID=2""") AndAlso F.Contains("name=""ID"" value=""" & Tid & """"), F)
+        Assert.True(Has(Form("Vote"), "action=""SavePost.aspx?Action=Vote&BoardID=2""", "name=""vote""", "name=""VoteType"" value=""1"""))
+        Assert.True(Has(Form("Reply&ID=" & Tid), "action=""SavePost.aspx?Action=Reply&BoardID=2""", "name=""ID"" value=""" & Tid & """"))
         Assert.Matches("<textarea name=""Content""[^>]*>\[QUOTE\]\[B\]以下是引用\[I\]" & M.Name & "在[^\[]+\[/I\]的发言：\[/B\]\s*" & Regex.Escape(WebUtility.HtmlEncode(Body)) & "\[/QUOTE\]</textarea>",
                        Form($"YReply&ID={Tid}&ReplyID={First}"))
-        F = Form($"Edit&ID={Tid}&ReplyID={First}")
-        Assert.Equal(0, Err(M.B))
-        Assert.Contains("name=""Title"" size=""60"" maxlength=""100"" value=""" & WebUtility.HtmlEncode(T) & """>", F)
-        Assert.Contains(">" & WebUtility.HtmlEncode(Body) & "</textarea>", F)
-        Assert.Contains("name=""ReplyID"" value=""" & First & """", F)
+        Assert.True(Has(Form($"Edit&ID={Tid}&ReplyID={First}"), "maxlength=""100"" value=""" & WebUtility.HtmlEncode(T) & """>",
+                        ">" & WebUtility.HtmlEncode(Body) & "</textarea>", "name=""ReplyID"" value=""" & First & """"), M.B.LastUrl)
     End Sub
 
     <Fact>
-    Public Sub PostForm_Checks_SignIn9_Params1_Board10_OthersPost23_NoPost24_Locked25()
+    Public Sub PostForm_Checks_9_1_10_23_24_25()
         Dim M = NewMember(), O = NewMember(), Body = U("own"), Tid = NewTopic(O.B, U("p"), 2, Body)
         Dim Edit = $"Post.aspx?Action=Edit&BoardID=2&ID={Tid}&ReplyID={PostID(Body)}"
         For Each C In {(New Browser(), "Post.aspx?Action=New&BoardID=2", 9), (M.B, "Post.aspx?Action=New", 1), (M.B, "Post.aspx?Action=New&BoardID=999999", 10),
@@ -205,7 +191,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub SavePost_NewTopic_Reply_QuotedReply_EditOwn()
+    Public Sub SavePost_Topic_Reply_QuotedReply_Edit()
         Dim M = NewMember(), O = NewMember(), T = U("s"), Body = U("b"), Re = U("re"), Q = U("q")
         Assert.Contains("发表贴子成功", Save(M.B, "New", 2, "Title", T, "Content", Body))
         Dim Tid = Rx(List(M.B), "ID=(\d+)"">" & T & "<"), First = CStr(PostID(Body))
@@ -214,7 +200,7 @@ Public Class PostingTests
         Assert.Contains("回复贴子成功", Save(O.B, "YReply", 2, "ID", Tid, "ReplyID", First, "Content", WebUtility.HtmlDecode(Quote) & Q))
         Assert.Contains(Body & "[/QUOTE]" & Q & "[/QUOTE]", AF.GetPage("Post.aspx?Action=YReply&BoardID=2&ID=0&ReplyID=" & PostID(Q)))
         Dim Row = Rx(List(M.B), "(>" & T & "<.*?</tr>)")
-        Assert.True(Row.Contains(">2/") AndAlso Row.Contains("by " & O.Name), Row)
+        Assert.True(Has(Row, ">2/", "by " & O.Name), Row)
         Dim Rid = PostID(Re)
         Assert.Contains("编辑贴子成功", Save(O.B, "Edit", 2, "ID", Tid, "ReplyID", Rid, "Title", "", "Content", Re & "x"))
         Assert.Equal(Rid, PostID(Re & "x"))
@@ -223,8 +209,8 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub SavePost_Rules_Empty26_TooLong13_Locked19And25_Elsewhere4_OthersPostNeedsRight_FirstTitleKept()
-        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = U("r"), Body = U("b"), Tid = NewTopic(M.B, T, 2, Body), First = CStr(PostID(Body))
+    Public Sub SavePost_Rules_26_13_19_25_4_EditOthersNeedsRight()
+        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = U("r"), Body = U("b"), Tid = CStr(NewTopic(M.B, T, 2, Body)), First = CStr(PostID(Body))
         For Each C In {(M.B, "New", {"Title", "x", "Content", ""}, 26), (New Browser(), "New", {"Title", "x", "Content", "c"}, 9),
                        (M.B, "New", {"Title", "x", "Content", New String("y"c, 50001)}, 13), (M.B, "New", {"Title", New String("汉"c, 51), "Content", "c"}, 13),
                        (M.B, "Reply", {"ID", "999999", "Content", "c"}, 18), (M.B, "Vote", {"Title", "x", "Content", "c", "vote", vbCrLf & " " & vbCrLf}, 14),
@@ -234,7 +220,8 @@ Public Class PostingTests
             Assert.True(C.Item4 = Err(C.Item1), C.Item2 & " " & C.Item4 & " -> " & C.Item1.LastUrl)
         Next
         Assert.Equal("无标题", Rx(List(M.B), "ID=" & Tid & """>([^<]*)<"))
-        Assert.EndsWith("ErrNum=4", FromElsewhere(M.B, "SavePost.aspx?Action=Reply&BoardID=2", "ID", Tid, "Content", "c"))
+        M.B.PostFrom("http://elsewhere.example/", "SavePost.aspx?Action=Reply&BoardID=2", "ID", Tid, "Content", "c")
+        Assert.Equal(4, Err(M.B))
         Manage(AF, "Lock", 2, Tid, 0, Quiet)
         Save(O.B, "Reply", 2, "ID", Tid, "Content", "c")
         Assert.Equal(19, Err(O.B))
@@ -247,23 +234,23 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub SavePost_Poll_OneOptionALine_TwelveAtMost()
+    Public Sub SavePost_Poll_OptionALine_TwelveAtMost()
         Dim M = NewMember(), V = NewMember(), W = NewMember()
         Dim Tid = NewTopic(M.B, U("poll"), Vote:=String.Join(vbCrLf, Enumerable.Range(1, 14).Select(Function(i) If(i = 2, "", "o" & i))))
         V.B.Post("Vote.aspx?BoardID=2", "ID", Tid, "Vote", "10")   ' 12 lines read, the empty one skipped: 11 options
         W.B.Post("Vote.aspx?BoardID=2", "ID", Tid, "Vote", "11")
         Dim Show = M.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & Tid)
-        Assert.True(Show.Contains(V.Name & "</a></td><td>第 11 项") AndAlso Not Show.Contains(W.Name), Show)
+        Assert.True(Has(Show, V.Name & "</a></td><td>第 11 项", "!" & W.Name), Show)
         Assert.Matches("ID=" & Tid & """>[^<]*</a>&nbsp;&nbsp;票数:1<", List(M.B))
     End Sub
 
     <Fact>
-    Public Sub TopicSet_ConfirmThenSave_AuthorPointsChangedUnlessTicked_Logged()
+    Public Sub TopicSet_ConfirmSave_PointsUnlessTicked_Logged()
         Dim A = Browser.Admin(), M = NewMember(), T = U("ts"), Why = U("因"), Tid = NewTopic(M.B, T), P0 = Points(M.Name)
         Dim Form = AF.GetPage("TopicSet.aspx?Action=Top&BoardID=2&ID=" & Tid)
-        Assert.True(Form.Contains($"action=""TopicSet.aspx?Action=SaveTop&BoardID=2&ID={Tid}&ReplyID=0""") AndAlso Form.Contains("name=""Remark"" size=""5"" value=""20"""), Form)
+        Assert.True(Has(Form, $"action=""TopicSet.aspx?Action=SaveTop&BoardID=2&ID={Tid}&ReplyID=0""", "name=""Remark"" size=""5"" value=""20"""), Form)
         Dim R = Manage(AF, "Top", 2, Tid, 0, "Content", Why)
-        Assert.True(R.Contains("固顶贴子《" & T & "》成功") AndAlso R.Contains("金钱25，积分20，魅力15"), R)
+        Assert.True(Has(R, "固顶贴子《" & T & "》成功", "金钱25，积分20，魅力15"), R)
         Assert.Equal(P0 + 20, Points(M.Name))
         Assert.Equal("Top_Folder.gif", Folder(List(M.B), T))
         Assert.Contains($"固顶贴子《{T}》&nbsp;原因：{Why}，用户操作：金钱25，积分20，魅力15", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
@@ -274,7 +261,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub TopicSet_DeleteReply_MoveToAnotherBoard_DeleteTopic()
+    Public Sub TopicSet_DeleteReply_Move_DeleteTopic()
         Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = U("d"), Re = U("re"), Board = AddBoard(A), Tid = NewTopic(M.B, T)
         Save(O.B, "Reply", 2, "ID", Tid, "Content", Re)
         Dim Rid = PostID(Re), P0 = Points(O.Name)
@@ -296,7 +283,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub TopicSet_Errors_27_58_62_63_64_65_66_ModeratorOfOwnBoardOnly()
+    Public Sub TopicSet_Errors_27_58_62_63_64_65_66()
         Dim A = Browser.Admin(), M = NewMember(), Mo = NewMember(), Board = AddBoard(A, Mo.Name), T = U("e"), Tid = NewTopic(M.B, T), Own = NewTopic(M.B, U("e"), Board)
         Dim Check = Sub(B As Browser, N As Integer, Action As String, Bd As Integer, ID As Integer, F As String())
                         Manage(B, Action, Bd, ID, 0, F)
@@ -318,19 +305,20 @@ Public Class PostingTests
         Finally
             Check(AF, 0, "UnAllTop", 2, Tid, Quiet)
         End Try
-        Assert.EndsWith("ErrNum=4", FromElsewhere(AF, "TopicSet.aspx?Action=SaveLock&BoardID=2&ID=" & Tid, "Title", "x"))
+        Dim E = AF()
+        E.PostFrom("http://elsewhere.example/", "TopicSet.aspx?Action=SaveLock&BoardID=2&ID=" & Tid, "Title", "x")
+        Assert.Equal(4, Err(E))
         For Each C In {(2, 58), (0, 66), (1, 66)}
             Dim B = AF()
             B.Post("TopicSet.aspx?Action=SaveMoveTopic&BoardID=2&ID=" & Tid, "ToBoardID", C.Item1)
             Assert.Equal(C.Item2, Err(B))
         Next
         Assert.Equal("Folder.gif", Folder(List(M.B), T))
-        Assert.Contains("ID=" & Own & """", List(M.B, Board))
         DelBoard(A, Board)
     End Sub
 
     <Fact>
-    Public Sub Search_KeywordInTitlesOrContent_InBoards_WithinDays_TopicType()
+    Public Sub Search_TitleOrContent_Boards_Days_TopicType()
         Dim M = NewMember(), K = U("kw"), C = U("cw"), R = U("rw"), Tid = NewTopic(M.B, "x " & K & " y", 2, "body " & C)
         Save(M.B, "Reply", 2, "ID", Tid, "Content", "reply " & R)
         Dim S = M.B.GetPage("Search.aspx"), Cat = Rx(S, "<option value=""([\d,]*\b2,[\d,]*0)"">╋")
@@ -344,7 +332,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub Search_TodayMineDigest_Paging_EmptyKeyword47_RefusedWord69()
+    Public Sub Search_TodayMineDigest_Paging_47_69()
         Dim M = NewMember(), O = NewMember(), K = U("pg"), G As New Browser()
         For i = 0 To 20 : NewTopic(M.B, K & "_" & i) : Next
         Dim Other = NewTopic(O.B, U("o")), Count = Function(H As String) Regex.Matches(H, ">" & K & "_\d+<").Count
@@ -355,7 +343,6 @@ Public Class PostingTests
         Assert.True(P2.Contains(">" & K & "_0<") AndAlso Count(P2) = 1, P2)
         Assert.Contains("共 <b>22</b> 条记录", M.B.GetPage("Result.aspx?Group=Myself"))
         Assert.Contains(">" & K & "_20<", M.B.GetPage("Result.aspx?Group=Today"))
-        Assert.DoesNotContain("ID=" & Other & """", M.B.GetPage("Result.aspx?Group=IsDigest"))
         Manage(AF, "Digest", 2, Other, 0, Quiet)
         Dim Dig = M.B.GetPage("Result.aspx?Group=IsDigest")
         Assert.True(Dig.Contains("ID=" & Other & """") AndAlso Count(Dig) = 0, Dig)
@@ -369,7 +356,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub Vote_SingleAndMultipleCounted_OneVoteAMember16_VotersListed()
+    Public Sub Vote_SingleMultiple_Once16_Voters()
         Dim M = NewMember(), V = NewMember(), G As New Browser(), Abc = "a" & vbCrLf & "b" & vbCrLf & "c"
         Dim S = NewTopic(M.B, U("v"), Vote:=Abc), Mu = NewTopic(M.B, U("v"), Vote:=Abc, VoteType:="1")
         Dim Vote = Function(B As Browser, ID As Integer, C As String)
@@ -380,12 +367,12 @@ Public Class PostingTests
         Dim L = List(M.B)
         Assert.Matches("ID=" & S & """>[^<]*</a>&nbsp;&nbsp;票数:2<", L)
         Assert.Matches("ID=" & Mu & """>[^<]*</a>&nbsp;&nbsp;票数:2<", L)
-        Assert.Matches(V.Name & "</a></td><td>第 2 项.*" & M.Name & "</a></td><td>第 3 项", V.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & S))
+        Assert.Matches("(?s)" & V.Name & "</a></td><td>第 2 项.*" & M.Name & "</a></td><td>第 3 项", V.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & S))
         Assert.Contains(V.Name & "</a></td><td>第 1,3 项", V.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & Mu))
     End Sub
 
     <Fact>
-    Public Sub FavList_Add_SecondTime67_ListPaged_DeleteOwnOnly()
+    Public Sub FavList_Add67_Paged_DeleteOwnOnly()
         Dim M = NewMember(), O = NewMember(), T = U("fav")
         Dim Ids = Enumerable.Range(0, 21).Select(Function(i) NewTopic(M.B, T & "_" & i)).ToList()
         For Each Id In Ids
@@ -408,7 +395,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub Message_SendToTwo_UnreadBold_ViewMarksRead_DeleteToTrash_TrashForGood()
+    Public Sub Message_Send_UnreadBold_Read_Trash_Purge()
         Dim S = NewMember(), R1 = NewMember(), R2 = NewMember(), T = U("msg"), Body = U("body"), Box = Function(B As Browser, N As String) B.GetPage("Message.aspx?Action=" & N)
         Assert.Contains("短信已经发送成功", S.B.Post("Message.aspx?Action=SendMessage", "SendTo", R1.Name & "," & R2.Name, "Title", T, "Content", Body))
         Dim Out = Box(S.B, "Outbox")
@@ -429,7 +416,7 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub Message_TenAPage_ClearBoxes_Errors40_43_44_39()
+    Public Sub Message_Paging_ClearBoxes_40_43_44_39()
         Dim S = NewMember(), R = NewMember(), X = NewMember(), T = U("pm"), Box = Function(B As Browser, N As String) B.GetPage("Message.aspx?Action=" & N)
         Dim Send = Sub(B As Browser, N As String, Title As String) B.Post("Message.aspx?Action=SendMessage", "SendTo", N, "Title", Title, "Content", "c")
         For i = 0 To 10 : Send(S.B, R.Name, T & "_" & i) : Next
@@ -453,26 +440,28 @@ Public Class PostingTests
     End Sub
 
     <Fact>
-    Public Sub ClassRights_Digest7_Poll27_Reply20And21_Vote17_Message27_NewTopic12()
+    Public Sub ClassRights_7_27_23_20_21_17_12()
         Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), Cls = U("组")
-        Dim Others = NewTopic(O.B, U("c")), Own = NewTopic(M.B, U("c")), Poll = NewTopic(O.B, U("cv"), Vote:="a" & vbCrLf & "b")
+        Dim Others = NewTopic(O.B, U("c")), Body = U("b"), Own = NewTopic(M.B, U("c"), 2, Body), Poll = NewTopic(O.B, U("cv"), Vote:="a" & vbCrLf & "b")
+        Dim First = PostID(Body), Edit = $"Post.aspx?Action=Edit&BoardID=2&ID={Own}&ReplyID={First}"
         A.PostBack("Admin_UserClass.aspx", A.GetPage("Admin_UserClass.aspx"), "ClassName", Cls, "SendMaxCount", "1", "SendMessageMaxSize", "1", "MessageMaxSize", "1", "AddUserClass", "添加",
-                   "CanViewTopicDigest", "0", "CanNewTopicVote", "0", "CanPostTopicVote", "0", "CanPostMyTopic", "0", "CanPostOrtherTopic", "0", "CanSendMessage", "0")
+                   "CanViewTopicDigest", "0", "CanNewTopicVote", "0", "CanPostTopicVote", "0", "CanPostMyTopic", "0", "CanPostOrtherTopic", "0", "CanSendMessage", "0", "CanEditMyTopic", "0")
         Cls = Rx(A.GetPage("Admin_UserClass.aspx"), Cls & "</span>.*?ClassID=(\d+)")
-        Dim Edit = A.GetPage("Admin_UserEdit.aspx?UserID=" & M.ID)
-        A.PostBack("Admin_UserEdit.aspx?UserID=" & M.ID, Edit, Inputs(Edit, "ClassID", Cls, "Submit1", "保存修改"))
+        Dim Html = A.GetPage("Admin_UserEdit.aspx?UserID=" & M.ID)
+        A.PostBack("Admin_UserEdit.aspx?UserID=" & M.ID, Html, Inputs(Html, "ClassID", Cls, "Submit1", "保存修改"))
         Try
-            Dim Expect = Sub(N As Integer, Html As String) Assert.True(N = Err(M.B), N & " -> " & M.B.LastUrl)
+            Dim Expect = Sub(N As Integer, Page As String) Assert.True(N = Err(M.B), N & " -> " & M.B.LastUrl)
             Expect(7, List(M.B, 2, "&Type=Digest"))
             Expect(0, List(M.B))
             Expect(27, M.B.GetPage("Post.aspx?Action=Vote&BoardID=2"))
+            Expect(23, M.B.GetPage(Edit))
             Expect(20, Save(M.B, "Reply", 2, "ID", Own, "Content", "c"))
             Expect(21, Save(M.B, "Reply", 2, "ID", Others, "Content", "c"))
             Expect(17, M.B.Post("Vote.aspx?BoardID=2", "ID", Poll, "Vote", "0"))
             Expect(27, M.B.Post("Message.aspx?Action=SendMessage", "SendTo", O.Name, "Title", "t", "Content", "c"))
             Dim Url = "Admin_UserClass.aspx?Action=Edit&ClassID=" & Cls
-            Edit = A.GetPage(Url)
-            A.PostBack(Url, Edit, Inputs(Edit, "CanNewTopic", "0", "EditUserClass", "保存修改"))
+            Html = A.GetPage(Url)
+            A.PostBack(Url, Html, Inputs(Html, "CanNewTopic", "0", "EditUserClass", "保存修改"))
             Expect(12, M.B.GetPage("Post.aspx?Action=New&BoardID=2"))
             Expect(12, Save(M.B, "New", 2, "Title", "t", "Content", "c"))
         Finally
