@@ -740,6 +740,15 @@ Partial Public Class Publics
         Return New DataRow() {Table.Rows(0)}
     End Function
 
+    ''' <summary>从前 PageIndex * PageSize 行中取出第 PageIndex 页的行。</summary>
+    Private Shared Function PageRows(ByVal Rows As DataRow(), ByVal PageIndex As Integer, ByVal PageSize As Integer) As DataRow()
+        Dim StartNum As Integer = (PageIndex - 1) * PageSize
+        If StartNum >= Rows.Length Then Return New DataRow() {}
+        Dim Result(Math.Min(PageSize, Rows.Length - StartNum) - 1) As DataRow
+        Array.Copy(Rows, StartNum, Result, 0, Result.Length)
+        Return Result
+    End Function
+
     ''' <summary>数据库的值转成 Integer：Nothing、DBNull、非数字为 0。</summary>
     Private Shared Function IntOf(ByVal Value As Object) As Integer
         If Value Is Nothing OrElse IsDBNull(Value) Then Return 0

@@ -226,7 +226,7 @@ Partial Public Class Publics
         End If
         Dim Rows As DataRow() = db.GetDataRow(SQL)
         db.Dispose()
-        Return FrontPageRows(Rows, PageIndex, PageSize)
+        Return PageRows(Rows, PageIndex, PageSize)
     End Function
 
     ''' <summary>在线人数创新高时记下人数与时间。</summary>
@@ -283,18 +283,9 @@ Partial Public Class Publics
         End Select
         Dim Rows As DataRow() = db.GetDataRow(SQL)
         db.Dispose()
-        Return FrontPageRows(Rows, PageIndex, PageSize)
+        Return PageRows(Rows, PageIndex, PageSize)
     End Function
 #End Region
-
-    ''' <summary>从前 PageIndex * PageSize 行中取出第 PageIndex 页的行。</summary>
-    Private Shared Function FrontPageRows(ByVal Rows As DataRow(), ByVal PageIndex As Integer, ByVal PageSize As Integer) As DataRow()
-        Dim StartNum As Integer = (PageIndex - 1) * PageSize
-        If StartNum >= Rows.Length Then Return New DataRow() {}
-        Dim Result(Math.Min(PageSize, Rows.Length - StartNum) - 1) As DataRow
-        Array.Copy(Rows, StartNum, Result, 0, Result.Length)
-        Return Result
-    End Function
 
 End Class
 End Namespace

@@ -28,7 +28,7 @@ Partial Public Class Publics
         db("@UserName", SqlDbType.NVarChar) = UserName
         Dim Num As Object = db.ExecuteScalar("Select Count(*) From BBSVoteUser Where TopicID=@TopicID And UserName=@UserName")
         db.Dispose()
-        If MemberInt(Num) > 0 Then
+        If IntOf(Num) > 0 Then
             Return MemberRow(New String() {"Flag", "VoteNums", "VoteType"}, New Object() {16, "", 0})
         End If
         Return Rows
@@ -77,7 +77,7 @@ Partial Public Class Publics
         End If
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@UserName", SqlDbType.NVarChar) = UserName
-        If MemberInt(db.ExecuteScalar("Select Count(*) From FavList Where UserName=@UserName And TopicID=@TopicID")) > 0 Then
+        If IntOf(db.ExecuteScalar("Select Count(*) From FavList Where UserName=@UserName And TopicID=@TopicID")) > 0 Then
             db.Dispose()
             Return 1
         End If
@@ -96,7 +96,7 @@ Partial Public Class Publics
         db("@UserName", SqlDbType.NVarChar) = UserName
         Dim Num As Object = db.ExecuteScalar("Select Count(*) From FavList Where UserName=@UserName")
         db.Dispose()
-        Return MemberInt(Num)
+        Return IntOf(Num)
     End Function
 
     ''' <summary>
@@ -109,7 +109,7 @@ Partial Public Class Publics
         db("@UserName", SqlDbType.NVarChar) = UserName
         Dim Rows As DataRow() = db.GetDataRow("Select Top " & (PageIndex * PageSize) & " FavID, Title, BoardID, TopicID, AddTime From FavList Where UserName=@UserName Order By FavID Desc")
         db.Dispose()
-        Rows = MemberPageRows(Rows, PageIndex, PageSize)
+        Rows = PageRows(Rows, PageIndex, PageSize)
         Dim Row As DataRow
         For Each Row In Rows
             Row(1) = Model.Text.HTMLEnCode(Row(1))
@@ -135,7 +135,7 @@ Partial Public Class Publics
         db("@UserName", SqlDbType.NVarChar) = UserName
         Dim Num As Object = db.ExecuteScalar("Select Count(*) From UserMessage Where " & MessageBoxWhere(BoxType))
         db.Dispose()
-        Return MemberInt(Num)
+        Return IntOf(Num)
     End Function
 
     ''' <summary>
@@ -160,7 +160,7 @@ Partial Public Class Publics
         db("@UserName", SqlDbType.NVarChar) = UserName
         Dim Rows As DataRow() = db.GetDataRow(SQL)
         db.Dispose()
-        Return MemberPageRows(Rows, PageIndex, PageSize)
+        Return PageRows(Rows, PageIndex, PageSize)
     End Function
 
     ''' <summary>
@@ -178,7 +178,7 @@ Partial Public Class Publics
             Return MemberRow(New String() {"NotFound", "Title", "Content", "SendFrom", "SendTime", "SendTo"}, _
                              New Object() {1, "", "", "", "", ""})
         End If
-        If String.Compare(CStr(Rows(0)("SendTo")), UserName, True) = 0 And MemberInt(Rows(0)("ReadYN")) = 0 Then
+        If String.Compare(CStr(Rows(0)("SendTo")), UserName, True) = 0 And IntOf(Rows(0)("ReadYN")) = 0 Then
             db("@ID", SqlDbType.Int) = ID
             db.ExecuteUpdate("Update UserMessage Set ReadYN=1 Where ID=@ID")
             MessageCountUpdate(db, UserName)
@@ -284,12 +284,6 @@ Partial Public Class Publics
         Return Result
     End Function
 
-    ' 值转为整数；Nothing、DBNull 为 0。
-    Private Shared Function MemberInt(ByVal Value As Object) As Integer
-        If Value Is Nothing OrElse IsDBNull(Value) Then Return 0
-        Return CInt(Value)
-    End Function
-
     ' 只有一行的结果。
     Private Shared Function MemberRow(ByVal Names() As String, ByVal Values() As Object) As DataRow()
         Dim Table As New DataTable
@@ -299,15 +293,6 @@ Partial Public Class Publics
         Next
         Table.Rows.Add(Values)
         Return New DataRow() {Table.Rows(0)}
-    End Function
-
-    ' 从前 PageIndex * PageSize 行中取出第 PageIndex 页的行。
-    Private Shared Function MemberPageRows(ByVal Rows As DataRow(), ByVal PageIndex As Integer, ByVal PageSize As Integer) As DataRow()
-        Dim StartNum As Integer = (PageIndex - 1) * PageSize
-        If StartNum >= Rows.Length Then Return New DataRow() {}
-        Dim Result(Math.Min(PageSize, Rows.Length - StartNum) - 1) As DataRow
-        Array.Copy(Rows, StartNum, Result, 0, Result.Length)
-        Return Result
     End Function
 
 End Class

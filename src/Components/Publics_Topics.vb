@@ -18,7 +18,7 @@ Partial Public Class Publics
     Public Function OnlineCountData(ByVal BoardID As Integer) As Integer
         Dim db As New Data.SqlDatabase
         db("@BoardID", SqlDbType.Int) = BoardID
-        Dim Num As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From SysOnlineUser Where BoardID=@BoardID"))
+        Dim Num As Integer = IntOf(db.ExecuteScalar("Select Count(*) From SysOnlineUser Where BoardID=@BoardID"))
         db.Dispose()
         Return Num
     End Function
@@ -29,9 +29,9 @@ Partial Public Class Publics
         db("@BoardID", SqlDbType.Int) = BoardID
         Dim Num As Integer
         If Digest = 1 Then
-            Num = TopicInt(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID And IsDigest=1"))
+            Num = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID And IsDigest=1"))
         Else
-            Num = TopicInt(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID And IsTop=0"))
+            Num = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID And IsTop=0"))
         End If
         db.Dispose()
         Return Num
@@ -54,7 +54,7 @@ Partial Public Class Publics
         db("@BoardID", SqlDbType.Int) = BoardID
         Dim Rows As DataRow() = db.GetDataRow(SQL)
         db.Dispose()
-        Return TopicPageRows(Rows, PageIndex, PageSize)
+        Return PageRows(Rows, PageIndex, PageSize)
     End Function
 
     ''' <summary>置顶主题：先是各版的总固顶主题，再是本版的固顶主题。</summary>
@@ -147,7 +147,7 @@ Partial Public Class Publics
         TopicBoardCount(db, BoardID)
         TopicSysCount(db)
         db("@TopicID", SqlDbType.Int) = TopicID
-        Dim IsTop As Integer = TopicInt(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
+        Dim IsTop As Integer = IntOf(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
         db.Dispose()
         DropTopicCache(BoardID, IsTop = 2)
         Return TopicID
@@ -216,7 +216,7 @@ Partial Public Class Publics
             TopicBoardCount(db, BoardID)
             Cache.DelCache("SmallBoard_" & TopicParentID(db, BoardID))
             db("@TopicID", SqlDbType.Int) = TopicID
-            Dim IsTop As Integer = TopicInt(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
+            Dim IsTop As Integer = IntOf(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
             DropTopicCache(BoardID, IsTop = 2)
         End If
         db.Dispose()
@@ -251,10 +251,10 @@ Partial Public Class Publics
         db("@Length", SqlDbType.Int) = Length
         Dim NewID As Object = db.ExecuteScalar("Insert Into BBSTopic (BoardID, Title, UserName, PostTime, Hits, ReplyNum, UserID, IP, State, IsVote, VoteNum, LastReplyUser, LastReplyTime, TitleStyle, Icon, IsDigest, IsLock, IsTop, Length) " & _
             "Values (@BoardID, @Title, @UserName, @PostTime, 0, 0, @UserID, @IP, 0, @IsVote, 0, @UserName, @PostTime, @TitleStyle, @Icon, 0, 0, 0, @Length); Select SCOPE_IDENTITY()")
-        Dim TopicID As Integer = TopicInt(NewID)
+        Dim TopicID As Integer = IntOf(NewID)
         If TopicID = 0 Then
             db("@UserName", SqlDbType.NVarChar) = UserName
-            TopicID = TopicInt(db.ExecuteScalar("Select Max(ID) From BBSTopic Where UserName=@UserName"))
+            TopicID = IntOf(db.ExecuteScalar("Select Max(ID) From BBSTopic Where UserName=@UserName"))
         End If
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@BoardID", SqlDbType.Int) = BoardID
@@ -434,7 +434,7 @@ Partial Public Class Publics
         db("@UserName", SqlDbType.NVarChar) = CStr(Reply(0)(0))
         db.ExecuteUpdate("Update UserData Set PostNum=PostNum-1 Where UserName=@UserName And PostNum>0")
         db("@TopicID", SqlDbType.Int) = TopicID
-        Dim ReplyNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSReply Where TopicID=@TopicID And IsTopic=0"))
+        Dim ReplyNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where TopicID=@TopicID And IsTopic=0"))
         db("@TopicID", SqlDbType.Int) = TopicID
         Dim Last As DataRow() = db.GetDataRow("Select Top 1 UserName, PostTime From BBSReply Where TopicID=@TopicID Order By PostTime Desc, ID Desc")
         db("@TopicID", SqlDbType.Int) = TopicID
@@ -527,7 +527,7 @@ Partial Public Class Publics
         ByVal IsBoard As Integer, ByVal TopicOnly As Integer, ByVal Days As Integer, ByVal TitleOnly As Integer) As Integer
         Dim db As New Data.SqlDatabase
         Dim Where As String = TopicSearchWhere(db, UserName, KeyWord, BoardList, SearchValue, IsBoard, TopicOnly, Days, TitleOnly)
-        Dim Num As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSTopic Where " & Where))
+        Dim Num As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic Where " & Where))
         db.Dispose()
         Return Num
     End Function
@@ -541,7 +541,7 @@ Partial Public Class Publics
         Dim Where As String = TopicSearchWhere(db, UserName, KeyWord, BoardList, SearchValue, IsBoard, TopicOnly, Days, TitleOnly)
         Dim Rows As DataRow() = db.GetDataRow("Select Top " & (PageIndex * PageSize) & " " & TopicColumns & " From BBSTopic Where " & Where & " Order By LastReplyTime Desc, ID Desc")
         db.Dispose()
-        Return TopicPageRows(Rows, PageIndex, PageSize)
+        Return PageRows(Rows, PageIndex, PageSize)
     End Function
 
     ''' <summary>搜索条件（值都作为参数加到 db 上）。</summary>
@@ -612,20 +612,6 @@ Partial Public Class Publics
         Return Str.Replace("''", "'")
     End Function
 
-    Private Shared Function TopicInt(ByVal Value As Object) As Integer
-        If Value Is Nothing OrElse IsDBNull(Value) Then Return 0
-        Return CInt(Value)
-    End Function
-
-    ''' <summary>从前 PageIndex * PageSize 行中取出第 PageIndex 页的行。</summary>
-    Private Shared Function TopicPageRows(ByVal Rows As DataRow(), ByVal PageIndex As Integer, ByVal PageSize As Integer) As DataRow()
-        Dim StartNum As Integer = (PageIndex - 1) * PageSize
-        If StartNum >= Rows.Length Then Return New DataRow() {}
-        Dim Result(Math.Min(PageSize, Rows.Length - StartNum) - 1) As DataRow
-        Array.Copy(Rows, StartNum, Result, 0, Result.Length)
-        Return Result
-    End Function
-
     Private Shared Function TopicSetRows(ByVal Table As DataTable) As DataRow()
         Dim Rows(Table.Rows.Count - 1) As DataRow
         Table.Rows.CopyTo(Rows, 0)
@@ -634,7 +620,7 @@ Partial Public Class Publics
 
     Private Function TopicParentID(ByVal db As Data.SqlDatabase, ByVal BoardID As Integer) As Integer
         db("@BoardID", SqlDbType.Int) = BoardID
-        Return TopicInt(db.ExecuteScalar("Select ParentID From Board Where BoardID=@BoardID"))
+        Return IntOf(db.ExecuteScalar("Select ParentID From Board Where BoardID=@BoardID"))
     End Function
 
     ''' <summary>主题的一个标记（IsTop、IsLock、IsDigest）；找不到主题时转到错误 5。</summary>
@@ -691,7 +677,7 @@ Partial Public Class Publics
         If User.Length = 0 Then Exit Sub
         db("@ClassID", SqlDbType.Int) = CInt(User(0)(0))
         db("@PostNum", SqlDbType.Int) = CInt(User(0)(2))
-        Dim GradeID As Integer = TopicInt(db.ExecuteScalar("Select Top 1 GradeID From UserGrade Where ClassID=@ClassID And MinPosts<=@PostNum Order By MinPosts Desc, GradeID Desc"))
+        Dim GradeID As Integer = IntOf(db.ExecuteScalar("Select Top 1 GradeID From UserGrade Where ClassID=@ClassID And MinPosts<=@PostNum Order By MinPosts Desc, GradeID Desc"))
         If GradeID > 0 And GradeID <> CInt(User(0)(1)) Then
             db("@UserID", SqlDbType.Int) = UserID
             db("@GradeID", SqlDbType.Int) = GradeID
@@ -702,12 +688,12 @@ Partial Public Class Publics
     ''' <summary>重新数版块的主题数、贴子数、今日贴数，记下最后一贴 "标题|||作者|||时间|||主题ID"。</summary>
     Private Sub TopicBoardCount(ByVal db As Data.SqlDatabase, ByVal BoardID As Integer)
         db("@BoardID", SqlDbType.Int) = BoardID
-        Dim TopicNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID"))
+        Dim TopicNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID"))
         db("@BoardID", SqlDbType.Int) = BoardID
-        Dim PostNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSReply Where BoardID=@BoardID"))
+        Dim PostNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where BoardID=@BoardID"))
         db("@BoardID", SqlDbType.Int) = BoardID
         db("@Today", SqlDbType.DateTime) = DateTime.Today
-        Dim TodayNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSReply Where BoardID=@BoardID And PostTime>=@Today"))
+        Dim TodayNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where BoardID=@BoardID And PostTime>=@Today"))
         db("@BoardID", SqlDbType.Int) = BoardID
         Dim Last As DataRow() = db.GetDataRow("Select Top 1 TopicID, UserName, PostTime From BBSReply Where BoardID=@BoardID Order By PostTime Desc, ID Desc")
         Dim LastPost As String = ""
@@ -728,10 +714,10 @@ Partial Public Class Publics
 
     ''' <summary>重新数论坛的主题数、回复数、今日贴数，并清掉 SysConfig 缓存。</summary>
     Private Sub TopicSysCount(ByVal db As Data.SqlDatabase)
-        Dim TopicNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSTopic"))
-        Dim ReplyNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSReply Where IsTopic=0"))
+        Dim TopicNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic"))
+        Dim ReplyNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where IsTopic=0"))
         db("@Today", SqlDbType.DateTime) = DateTime.Today
-        Dim TodayNum As Integer = TopicInt(db.ExecuteScalar("Select Count(*) From BBSReply Where PostTime>=@Today"))
+        Dim TodayNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where PostTime>=@Today"))
         db("@TopicNum", SqlDbType.Int) = TopicNum
         db("@ReplyNum", SqlDbType.Int) = ReplyNum
         db("@TodayNum", SqlDbType.Int) = TodayNum

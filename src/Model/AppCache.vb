@@ -19,9 +19,7 @@ Public Class AppCache
 #Region "缓存内容"
     Public Property Value() As Object
         Get
-            Dim Item As CacheItem = CacheItem.GetItem(Name)
-            If Item Is Nothing Then Return Nothing
-            Return Item.Value
+            Return CacheItem.ValueOf(Name)
         End Get
         Set(ByVal NewValue As Object)
             CacheItem.SetItem(Name, NewValue, Reloadtime)
@@ -32,9 +30,7 @@ Public Class AppCache
 #Region "是否为空"
     Public ReadOnly Property ObjIsEmpty() As Boolean
         Get
-            Dim Item As CacheItem = CacheItem.GetItem(Name)
-            If Item Is Nothing Then Return True
-            Return Item.IsExpired()
+            Return CacheItem.IsEmptyItem(Name)
         End Get
     End Property
 #End Region

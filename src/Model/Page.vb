@@ -50,12 +50,7 @@ Public Class Page
         If RecordCount < 1 Then
             ' 不知道总数：只给前后翻页。
             Str.Append("第 <b>" & Current & "</b> 页&nbsp;&nbsp;")
-            If Current > 1 Then
-                Str.Append("[" & PageLink(1, "首页", Query) & "]&nbsp;")
-                Str.Append("[" & PageLink(Current - 1, "上一页", Query) & "]&nbsp;")
-            Else
-                Str.Append("[首页]&nbsp;[上一页]&nbsp;")
-            End If
+            Str.Append(FirstPrev(Current, Query))
             Str.Append("[" & PageLink(Current + 1, "下一页", Query) & "]")
             Return Str.ToString()
         End If
@@ -67,12 +62,7 @@ Public Class Page
         Str.Append("每页 <b>" & Size & "</b> 条&nbsp;")
         Str.Append("第 <b>" & Current & "</b>/<b>" & Count & "</b> 页&nbsp;&nbsp;")
 
-        If Current > 1 Then
-            Str.Append("[" & PageLink(1, "首页", Query) & "]&nbsp;")
-            Str.Append("[" & PageLink(Current - 1, "上一页", Query) & "]&nbsp;")
-        Else
-            Str.Append("[首页]&nbsp;[上一页]&nbsp;")
-        End If
+        Str.Append(FirstPrev(Current, Query))
 
         ' 当前页前后各显示几个页码，一共最多 10 个。
         StartNum = Current - 4
@@ -111,6 +101,12 @@ Public Class Page
                 "<input type=""button"" value=""GO"" onclick=""" & HttpUtility.HtmlAttributeEncode(Script) & """>")
         End If
         Return Str.ToString()
+    End Function
+
+    ' 首页、上一页（在第一页时不是链接）。
+    Private Function FirstPrev(ByVal Current As Integer, ByVal Query As String) As String
+        If Current > 1 Then Return "[" & PageLink(1, "首页", Query) & "]&nbsp;[" & PageLink(Current - 1, "上一页", Query) & "]&nbsp;"
+        Return "[首页]&nbsp;[上一页]&nbsp;"
     End Function
 
     ' 一个页码链接。

@@ -28,6 +28,20 @@ Friend Class CacheItem
         Return TryCast(State(Name), CacheItem)
     End Function
 
+    ''' <summary>名为 Name 的缓存值（过期的也照样取出），没有时为 Nothing。</summary>
+    Friend Shared Function ValueOf(ByVal Name As String) As Object
+        Dim Item As CacheItem = GetItem(Name)
+        If Item Is Nothing Then Return Nothing
+        Return Item.Value
+    End Function
+
+    ''' <summary>没有名为 Name 的缓存，或它已过期。</summary>
+    Friend Shared Function IsEmptyItem(ByVal Name As String) As Boolean
+        Dim Item As CacheItem = GetItem(Name)
+        If Item Is Nothing Then Return True
+        Return Item.IsExpired()
+    End Function
+
     Friend Shared Sub SetItem(ByVal Name As String, ByVal Value As Object, ByVal Seconds As Double)
         Dim State As HttpApplicationState = App
         If State Is Nothing Or Name Is Nothing Then Exit Sub
@@ -96,9 +110,7 @@ Public Class VBCache
 #Region "缓存内容"
     Public Property Value() As Object
         Get
-            Dim Item As CacheItem = CacheItem.GetItem(CacheName)
-            If Item Is Nothing Then Return Nothing
-            Return Item.Value
+            Return CacheItem.ValueOf(CacheName)
         End Get
         Set(ByVal NewValue As Object)
             Dim Seconds As Double = Reloadtime
@@ -111,9 +123,7 @@ Public Class VBCache
 #Region "是否为空"
     Public ReadOnly Property IsEmpty() As Boolean
         Get
-            Dim Item As CacheItem = CacheItem.GetItem(CacheName)
-            If Item Is Nothing Then Return True
-            Return Item.IsExpired()
+            Return CacheItem.IsEmptyItem(CacheName)
         End Get
     End Property
 #End Region
