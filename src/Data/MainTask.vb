@@ -14,92 +14,50 @@ Namespace Data
     Public Class MainTask
         Implements IDisposable
 
-        Private _conn As SqlConnection
+        Private Db As New SqlDatabase
 
 #Region "Private database helpers"
 
-        ''' <summary>The one connection of this object, opened on first use, closed by Dispose.</summary>
-        Private Function Conn() As SqlConnection
-            If _conn Is Nothing Then
-                Dim cs As String = System.Configuration.ConfigurationManager.AppSettings("ConnectionString")
-                _conn = New SqlConnection(cs)
-            End If
-            If _conn.State <> ConnectionState.Open Then
-                If _conn.State <> ConnectionState.Closed Then _conn.Close()
-                _conn.Open()
-            End If
-            Return _conn
-        End Function
-
-        ''' <summary>Builds a command; args are name/value pairs: "@Name", value, "@Other", value ...</summary>
-        Private Function MakeCommand(ByVal sql As String, ByVal args() As Object) As SqlCommand
-            Dim cmd As New SqlCommand(sql, Conn())
-            If Not args Is Nothing Then
-                Dim i As Integer
-                For i = 0 To args.Length - 2 Step 2
-                    Dim v As Object = args(i + 1)
-                    Dim p As SqlParameter
-                    If v Is Nothing OrElse IsDBNull(v) Then
-                        p = New SqlParameter(CStr(args(i)), SqlDbType.NVarChar)
-                        p.Value = ""
-                    ElseIf TypeOf v Is String Then
-                        p = New SqlParameter(CStr(args(i)), SqlDbType.NVarChar)
-                        p.Value = v
-                    ElseIf TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then
-                        p = New SqlParameter(CStr(args(i)), SqlDbType.Int)
-                        p.Value = CInt(v)
-                    ElseIf TypeOf v Is Long Then
-                        p = New SqlParameter(CStr(args(i)), SqlDbType.BigInt)
-                        p.Value = v
-                    ElseIf TypeOf v Is Date Then
-                        p = New SqlParameter(CStr(args(i)), SqlDbType.DateTime)
-                        p.Value = v
-                    ElseIf TypeOf v Is Boolean Then
-                        p = New SqlParameter(CStr(args(i)), SqlDbType.Int)
-                        p.Value = IIf(CBool(v), 1, 0)
-                    Else
-                        p = New SqlParameter(CStr(args(i)), v)
-                    End If
-                    cmd.Parameters.Add(p)
-                Next
-            End If
-            Return cmd
-        End Function
+        ''' <summary>Adds the parameters; args are name/value pairs: "@Name", value, "@Other", value ...</summary>
+        Private Sub AddParams(ByVal args() As Object)
+            If args Is Nothing Then Exit Sub
+            Dim i As Integer
+            For i = 0 To args.Length - 2 Step 2
+                Dim v As Object = args(i + 1)
+                If v Is Nothing OrElse IsDBNull(v) Then
+                    Db(CStr(args(i)), SqlDbType.NVarChar) = ""
+                ElseIf TypeOf v Is Boolean Then
+                    Db(CStr(args(i)), SqlDbType.Int) = IIf(CBool(v), 1, 0)
+                ElseIf TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then
+                    Db(CStr(args(i)), SqlDbType.Int) = CInt(v)
+                ElseIf TypeOf v Is Long Then
+                    Db(CStr(args(i)), SqlDbType.BigInt) = v
+                ElseIf TypeOf v Is Date Then
+                    Db(CStr(args(i)), SqlDbType.DateTime) = v
+                Else
+                    Db(CStr(args(i)), SqlDbType.NVarChar) = CStr(v)
+                End If
+            Next
+        End Sub
 
         ''' <summary>Runs a statement and returns the rows affected.</summary>
         Protected Function DbExecute(ByVal sql As String, ByVal ParamArray args() As Object) As Integer
-            Dim cmd As SqlCommand = MakeCommand(sql, args)
-            Try
-                Return cmd.ExecuteNonQuery()
-            Finally
-                cmd.Dispose()
-            End Try
+            AddParams(args)
+            Return Db.ExecuteUpdate(sql)
         End Function
 
         ''' <summary>First column of the first row, or Nothing.</summary>
         Protected Function DbScalar(ByVal sql As String, ByVal ParamArray args() As Object) As Object
-            Dim cmd As SqlCommand = MakeCommand(sql, args)
-            Try
-                Dim o As Object = cmd.ExecuteScalar()
-                If IsDBNull(o) Then Return Nothing
-                Return o
-            Finally
-                cmd.Dispose()
-            End Try
+            AddParams(args)
+            Dim o As Object = Db.ExecuteScalar(sql)
+            If IsDBNull(o) Then Return Nothing
+            Return o
         End Function
 
         ''' <summary>Runs a query into a DataTable.</summary>
         Protected Function DbTable(ByVal sql As String, ByVal ParamArray args() As Object) As DataTable
-            Dim cmd As SqlCommand = MakeCommand(sql, args)
-            Dim dt As New DataTable
-            Try
-                Dim da As New SqlDataAdapter(cmd)
-                da.Fill(dt)
-                da.Dispose()
-            Finally
-                cmd.Dispose()
-            End Try
-            Return dt
+            AddParams(args)
+            Return Db.ExecuteTable(sql)
         End Function
 
         ''' <summary>Runs a query into an array of rows (in query order).</summary>
@@ -126,14 +84,7 @@ Namespace Data
 #End Region
 
         Public Overridable Sub Dispose() Implements IDisposable.Dispose
-            If Not _conn Is Nothing Then
-                Try
-                    _conn.Close()
-                    _conn.Dispose()
-                Catch
-                End Try
-                _conn = Nothing
-            End If
+            Db.Dispose()
         End Sub
 
 #Region "System config and log"
