@@ -60,6 +60,7 @@ Public Class AdminTests
         For Each P In Links
             Dim Html = B.GetPage(P)
             Assert.True(B.LastStatus = HttpStatusCode.OK AndAlso Not Html.Contains("错误信息") AndAlso Html.Contains("</html>"), P)
+            Assert.Equal("text/html; charset=utf-8", B.LastContentType)
             Assert.Contains(Denied, Anon.GetPage(P))
         Next
         Assert.Contains(Denied, B.GetPage("Admin_Database.aspx"))   ' no Action: number 0, in no Authority

@@ -15,6 +15,7 @@ Public Class Browser
     Private ReadOnly Client As HttpClient
     Public LastUrl As String
     Public LastStatus As HttpStatusCode
+    Public LastContentType As String
 
     Public Sub New()
         Client = New HttpClient(New HttpClientHandler With {.CookieContainer = Cookies, .AllowAutoRedirect = True})
@@ -26,6 +27,7 @@ Public Class Browser
         Dim Response = Client.SendAsync(Request).Result
         LastUrl = Response.RequestMessage.RequestUri.ToString()
         LastStatus = Response.StatusCode
+        LastContentType = Response.Content.Headers.ContentType?.ToString()
         Return Response.Content.ReadAsStringAsync().Result
     End Function
 
