@@ -126,6 +126,14 @@ Public Class AdminTests
     End Sub
 
     <Fact>
+    Public Sub BoardAdd_EmptyNameRefusedWithTheValidatorsMessage()
+        Dim B = Browser.Admin(), Boards = B.GetPage("Admin_Board.aspx")
+        Dim Html = Submit(B, "Admin_BoardAdd.aspx", "ParentID", "0", "BoardName", "", "Introduce", "i", "Button1", "添加论坛")
+        Assert.Matches("<span id=""Requiredfieldvalidator1""(?![^>]*display:none)[^>]*>请输入论坛名称</span>", Html)
+        Assert.Equal(Boards, B.GetPage("Admin_Board.aspx"))
+    End Sub
+
+    <Fact>
     Public Sub BoardClassSetting_SetsTheClassABoardTakes()
         Dim B = Browser.Admin(), Id = AddBoard(B, 1, U("版块"))
         Dim Row = Function() Regex.Match(B.GetPage("Admin_BoardClassSetting.aspx"), "name='BoardID' value='" & Id & "'>.*?</select>", S).Value

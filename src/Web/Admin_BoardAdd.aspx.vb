@@ -55,6 +55,7 @@ Public Class Admin_BoardAdd
 
     '添加论坛
     Private Sub Button1_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.ServerClick
+        If Not IsValid Then Exit Sub
         Dim PID As Integer = CType(ParentID.SelectedValue, Long)
         Dim ManagerStr As String = Manager.Value, i As Integer
         '判断版主是否为空

@@ -56,6 +56,7 @@ Namespace Web
         End Sub
 
         Private Sub Submit1_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Submit1.ServerClick
+            If Not IsValid Then Exit Sub
             Dim BBSSql As New Data.SqlDatabase
             Dim IsOpen As Integer
             If Radio2.Checked = True Then

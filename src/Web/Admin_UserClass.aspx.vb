@@ -224,6 +224,7 @@ Public Class Admin_UserClass
         End If
     End Sub
     Private Sub AddUserClass_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles AddUserClass.ServerClick
+        If Not IsValid Then Exit Sub
         ' The order of fields here is the layout of the stored ClassSetting string. It must match
         ' the indexes read in MakeEdit and the string built in EditUserClass_ServerClick. For
         ' example, CanUpfile is position 6 and the three text boxes are positions 11 to 13. The
@@ -266,6 +267,7 @@ Public Class Admin_UserClass
         BBS.BBS_Success()
     End Sub
     Private Sub EditUserClass_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles EditUserClass.ServerClick
+        If Not IsValid Then Exit Sub
         Dim ClassID As String = Me.ClassID.Value
         Dim ClassSetting As String = Me.CanViewUserInfo.SelectedValue & "," & _
         Me.CanViewNewTopic.SelectedValue & "," & _

@@ -115,6 +115,7 @@ Public Class Admin_UserEdit
     End Sub
 
     Private Sub Submit1_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Submit1.ServerClick
+        If Not IsValid Then Exit Sub
         Dim IsChangePassword As Integer = 0
         Dim IsChangeAnswer As Integer = 0
 

@@ -72,6 +72,7 @@ Public Class Admin_UserGrade
 
     Protected WithEvents GradePic As HtmlInputText
     Private Sub Submit1_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Submit1.ServerClick
+        If Not IsValid Then Exit Sub
         Dim GradeID As Integer
         Dim Message As String
         Dim Error_Flag As Boolean = False
