@@ -303,7 +303,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub UserInfo_ShowsAMembersFigures_Unknown36_Guest9()
-        Dim Name As String = Nothing, City = U("城"), B = Test()
+        Dim Name As String = Nothing, City = U("O'城"), B = Test()
         NewMember(Name, "From", City, "Email", "i@x.cn", "OICQ", "12345", "Homepage", "x.cn/x", "Sex", "女", "Year", "1990")
         Dim Html = B.GetPage("UserInfo.aspx?UserName=" & Name)
         Dim Want = {"用户名", Name, "性别", "女", "生日", "1990-2-3", "来自", City, "QQ", "12345", "等级", "新手上路", "积分", "0", "帖子", "0（平均每日发帖 0.00）", "登陆次数", "1"}
@@ -403,7 +403,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub UserModify_FormFromTheRecord_SavesWithOldPassword_NewPasswordResignsCookie()
-        Dim Name As String = Nothing, City = U("城"), City2 = U("城")
+        Dim Name As String = Nothing, City = U("城"), City2 = U("O'城")
         Dim M = NewMember(Name, "From", City, "Email", "u@x.cn", "Question", "q7", "OICQ", "777", "Year", "1985")
         Dim Html = M.GetPage("UserModify.aspx"), F = "&" & String.Join("&", Inputs(Html)) & "&"
         Assert.All({"&From&" & City & "&", "&Email&u@x.cn&", "&Question&q7&", "&OICQ&777&", "&Year&1985&Month&2&Day&3&"}, Sub(Pair) Assert.Contains(Pair, F))

@@ -118,19 +118,19 @@ Partial Public Class Publics
         Dim SQL As String = "Update UserData Set HeadFile=@HeadFile, HeadWidth=@HeadWidth, HeadHeight=@HeadHeight, Email=@Email, " & _
             "Question=@Question, Sex=@Sex, City=@City, HomePage=@HomePage, OICQ=@OICQ, ICQ=@ICQ, MSN=@MSN, Sign=@Sign, Birthday=@Birthday"
         db("@UserName", SqlDbType.NVarChar) = UserName
-        db("@HeadFile", SqlDbType.NVarChar) = HeadFile
+        db("@HeadFile", SqlDbType.NVarChar) = TopicUnQuote(HeadFile)
         db("@HeadWidth", SqlDbType.Int) = HeadWidth
         db("@HeadHeight", SqlDbType.Int) = HeadHeight
-        db("@Email", SqlDbType.NVarChar) = Email
-        db("@Question", SqlDbType.NVarChar) = Question
-        db("@Sex", SqlDbType.NVarChar) = Sex
-        db("@City", SqlDbType.NVarChar) = City
-        db("@HomePage", SqlDbType.NVarChar) = HomePage
-        db("@OICQ", SqlDbType.NVarChar) = OICQ
-        db("@ICQ", SqlDbType.NVarChar) = ICQ
-        db("@MSN", SqlDbType.NVarChar) = MSN
-        db("@Sign", SqlDbType.NText) = Sign
-        db("@Birthday", SqlDbType.NVarChar) = Birthday
+        db("@Email", SqlDbType.NVarChar) = TopicUnQuote(Email)
+        db("@Question", SqlDbType.NVarChar) = TopicUnQuote(Question)
+        db("@Sex", SqlDbType.NVarChar) = TopicUnQuote(Sex)
+        db("@City", SqlDbType.NVarChar) = TopicUnQuote(City)
+        db("@HomePage", SqlDbType.NVarChar) = TopicUnQuote(HomePage)
+        db("@OICQ", SqlDbType.NVarChar) = TopicUnQuote(OICQ)
+        db("@ICQ", SqlDbType.NVarChar) = TopicUnQuote(ICQ)
+        db("@MSN", SqlDbType.NVarChar) = TopicUnQuote(MSN)
+        db("@Sign", SqlDbType.NText) = TopicUnQuote(Sign)
+        db("@Birthday", SqlDbType.NVarChar) = TopicUnQuote(Birthday)
         If AnswerModify = 1 Then
             SQL &= ", Answer=@Answer"
             db("@Answer", SqlDbType.NVarChar) = Answer
