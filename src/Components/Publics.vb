@@ -403,8 +403,6 @@ Partial Public Class Publics
         Db("@UserName", SqlDbType.NVarChar) = UserName
         Dim NewID As Integer = IntOf(Db.ExecuteScalar("Select Top 1 UserID From UserData Where UserName=@UserName Order By UserID Desc"))
 
-        Db("@UserName", SqlDbType.NVarChar) = UserName
-        Db.ExecuteUpdate("Update SysConfig Set UserNum=UserNum+1, NewUser=@UserName")
         Return OneRow(1, NewID)
     End Function
 #End Region

@@ -192,17 +192,7 @@ Partial Public Class Publics
 #Region "在线用户"
     ''' <summary>在线人数；BoardID 大于 0 时只数这个版块的。</summary>
     Public Function OnlineDataCount(ByVal BoardID As Integer) As Integer
-        Dim db As New Data.SqlDatabase
-        Dim Num As Object
-        If BoardID > 0 Then
-            db("@BoardID", SqlDbType.Int) = BoardID
-            Num = db.ExecuteScalar("Select Count(*) From SysOnlineUser Where BoardID=@BoardID")
-        Else
-            Num = db.ExecuteScalar("Select Count(*) From SysOnlineUser")
-        End If
-        db.Dispose()
-        If Num Is Nothing OrElse IsDBNull(Num) Then Return 0
-        Return CInt(Num)
+        Return CountOnline(BoardID)
     End Function
 
     ''' <summary>

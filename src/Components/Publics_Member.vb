@@ -22,14 +22,14 @@ Partial Public Class Publics
         Rows = db.GetDataRow("Select Top 1 0, VoteNums, VoteType From BBSVote Where TopicID=@TopicID Order By ID")
         If Rows.Length = 0 Then
             db.Dispose()
-            Return MemberRow(New String() {"Flag", "VoteNums", "VoteType"}, New Object() {1, "", 0})
+            Return OneRow(1, "", 0)
         End If
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@UserName", SqlDbType.NVarChar) = UserName
         Dim Num As Object = db.ExecuteScalar("Select Count(*) From BBSVoteUser Where TopicID=@TopicID And UserName=@UserName")
         db.Dispose()
         If IntOf(Num) > 0 Then
-            Return MemberRow(New String() {"Flag", "VoteNums", "VoteType"}, New Object() {16, "", 0})
+            Return OneRow(16, "", 0)
         End If
         Return Rows
     End Function
@@ -175,8 +175,7 @@ Partial Public Class Publics
             "Where ID=@ID And ((SendTo=@UserName And isDeleted<2) Or (SendFrom=@UserName And MISDELETED<2))")
         If Rows.Length = 0 Or UserName = "" Then
             db.Dispose()
-            Return MemberRow(New String() {"NotFound", "Title", "Content", "SendFrom", "SendTime", "SendTo"}, _
-                             New Object() {1, "", "", "", "", ""})
+            Return OneRow(1, "", "", "", "", "")
         End If
         If String.Compare(CStr(Rows(0)("SendTo")), UserName, True) = 0 And IntOf(Rows(0)("ReadYN")) = 0 Then
             db("@ID", SqlDbType.Int) = ID
@@ -282,17 +281,6 @@ Partial Public Class Publics
             End If
         Next
         Return Result
-    End Function
-
-    ' 只有一行的结果。
-    Private Shared Function MemberRow(ByVal Names() As String, ByVal Values() As Object) As DataRow()
-        Dim Table As New DataTable
-        Dim i As Integer
-        For i = 0 To Names.Length - 1
-            Table.Columns.Add(Names(i), Values(i).GetType())
-        Next
-        Table.Rows.Add(Values)
-        Return New DataRow() {Table.Rows(0)}
     End Function
 
 End Class

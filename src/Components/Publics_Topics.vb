@@ -16,11 +16,7 @@ Partial Public Class Publics
 #Region "贴子列表"
     ''' <summary>版块的在线人数。</summary>
     Public Function OnlineCountData(ByVal BoardID As Integer) As Integer
-        Dim db As New Data.SqlDatabase
-        db("@BoardID", SqlDbType.Int) = BoardID
-        Dim Num As Integer = IntOf(db.ExecuteScalar("Select Count(*) From SysOnlineUser Where BoardID=@BoardID"))
-        db.Dispose()
-        Return Num
+        Return CountOnline(BoardID)
     End Function
 
     ''' <summary>版块的主题数。Digest 为 1 时数精华主题，否则数不固顶的主题（固顶的由 TopicTop 另列）。</summary>
@@ -144,8 +140,6 @@ Partial Public Class Publics
         db("@UserID", SqlDbType.Int) = UserID
         db.ExecuteUpdate("Update UserData Set PostNum=PostNum+1, Moneys=Moneys+1, Points=Points+1 Where UserID=@UserID")
         TopicUserGrade(db, UserID)
-        TopicBoardCount(db, BoardID)
-        TopicSysCount(db)
         db("@TopicID", SqlDbType.Int) = TopicID
         Dim IsTop As Integer = IntOf(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
         db.Dispose()
@@ -213,7 +207,6 @@ Partial Public Class Publics
             db("@TopicID", SqlDbType.Int) = TopicID
             db("@Title", SqlDbType.NVarChar) = Title
             db.ExecuteUpdate("Update BBSReply Set Title=@Title Where TopicID=@TopicID And IsTopic=0")
-            TopicBoardCount(db, BoardID)
             Cache.DelCache("SmallBoard_" & TopicParentID(db, BoardID))
             db("@TopicID", SqlDbType.Int) = TopicID
             Dim IsTop As Integer = IntOf(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
@@ -280,8 +273,6 @@ Partial Public Class Publics
         db("@UserID", SqlDbType.Int) = UserID
         db.ExecuteUpdate("Update UserData Set TopicNum=TopicNum+1, PostNum=PostNum+1, Moneys=Moneys+3, Points=Points+2, Charm=Charm+1 Where UserID=@UserID")
         TopicUserGrade(db, UserID)
-        TopicBoardCount(db, BoardID)
-        TopicSysCount(db)
         db.Dispose()
         DropTopicCache(BoardID, False)
         Return TopicID
@@ -405,8 +396,6 @@ Partial Public Class Publics
             Exit Sub
         End If
         TopicDelete(db, TopicID, CStr(Topic(0)(0)), CInt(Topic(0)(1)))
-        TopicBoardCount(db, BoardID)
-        TopicSysCount(db)
         db.Dispose()
         DropTopicCache(BoardID, True)
     End Sub
@@ -446,8 +435,6 @@ Partial Public Class Publics
         Else
             db.ExecuteUpdate("Update BBSTopic Set ReplyNum=@ReplyNum Where ID=@TopicID")
         End If
-        TopicBoardCount(db, BoardID)
-        TopicSysCount(db)
         db.Dispose()
         DropTopicCache(BoardID, True)
     End Sub
@@ -505,8 +492,6 @@ Partial Public Class Publics
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@ToBoardID", SqlDbType.Int) = ToBoardID
         db.ExecuteUpdate("Update FavList Set BoardID=@ToBoardID Where TopicID=@TopicID")
-        TopicBoardCount(db, BoardID)
-        TopicBoardCount(db, ToBoardID)
         Dim FromParentID As Integer = TopicParentID(db, BoardID)
         db.Dispose()
         Cache.DelCache("SmallBoard_" & FromParentID)
@@ -683,47 +668,6 @@ Partial Public Class Publics
             db("@GradeID", SqlDbType.Int) = GradeID
             db.ExecuteUpdate("Update UserData Set GradeID=@GradeID Where UserID=@UserID")
         End If
-    End Sub
-
-    ''' <summary>重新数版块的主题数、贴子数、今日贴数，记下最后一贴 "标题|||作者|||时间|||主题ID"。</summary>
-    Private Sub TopicBoardCount(ByVal db As Data.SqlDatabase, ByVal BoardID As Integer)
-        db("@BoardID", SqlDbType.Int) = BoardID
-        Dim TopicNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic Where BoardID=@BoardID"))
-        db("@BoardID", SqlDbType.Int) = BoardID
-        Dim PostNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where BoardID=@BoardID"))
-        db("@BoardID", SqlDbType.Int) = BoardID
-        db("@Today", SqlDbType.DateTime) = DateTime.Today
-        Dim TodayNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where BoardID=@BoardID And PostTime>=@Today"))
-        db("@BoardID", SqlDbType.Int) = BoardID
-        Dim Last As DataRow() = db.GetDataRow("Select Top 1 TopicID, UserName, PostTime From BBSReply Where BoardID=@BoardID Order By PostTime Desc, ID Desc")
-        Dim LastPost As String = ""
-        If Last.Length > 0 Then
-            db("@TopicID", SqlDbType.Int) = CInt(Last(0)(0))
-            Dim Title As Object = db.ExecuteScalar("Select Title From BBSTopic Where ID=@TopicID")
-            If Title Is Nothing OrElse IsDBNull(Title) Then Title = ""
-            LastPost = CStr(Title).Replace("|||", "|") & "|||" & CStr(Last(0)(1)) & "|||" & _
-                CDate(Last(0)(2)).ToString("yyyy-MM-dd HH:mm:ss") & "|||" & CStr(Last(0)(0))
-        End If
-        db("@BoardID", SqlDbType.Int) = BoardID
-        db("@TopicNum", SqlDbType.Int) = TopicNum
-        db("@PostNum", SqlDbType.Int) = PostNum
-        db("@TodayNum", SqlDbType.Int) = TodayNum
-        db("@LastPost", SqlDbType.NVarChar) = LastPost
-        db.ExecuteUpdate("Update Board Set TopicNum=@TopicNum, PostNum=@PostNum, TodayNum=@TodayNum, LastPost=@LastPost Where BoardID=@BoardID")
-    End Sub
-
-    ''' <summary>重新数论坛的主题数、回复数、今日贴数，并清掉 SysConfig 缓存。</summary>
-    Private Sub TopicSysCount(ByVal db As Data.SqlDatabase)
-        Dim TopicNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSTopic"))
-        Dim ReplyNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where IsTopic=0"))
-        db("@Today", SqlDbType.DateTime) = DateTime.Today
-        Dim TodayNum As Integer = IntOf(db.ExecuteScalar("Select Count(*) From BBSReply Where PostTime>=@Today"))
-        db("@TopicNum", SqlDbType.Int) = TopicNum
-        db("@ReplyNum", SqlDbType.Int) = ReplyNum
-        db("@TodayNum", SqlDbType.Int) = TodayNum
-        db("@TodayDate", SqlDbType.DateTime) = DateTime.Now
-        db.ExecuteUpdate("Update SysConfig Set TopicNum=@TopicNum, ReplyNum=@ReplyNum, TodayNum=@TodayNum, TodayDate=@TodayDate")
-        Cache.DelCache("SysConfig")
     End Sub
 
     ''' <summary>

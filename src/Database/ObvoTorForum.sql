@@ -40,9 +40,7 @@ CREATE TABLE [Admin] (
   [ID] int IDENTITY(1,1) PRIMARY KEY,
   [AdminName] nvarchar(50) NOT NULL DEFAULT '',
   [Password] nvarchar(32) NOT NULL DEFAULT '',
-  [Authority] nvarchar(255) NOT NULL DEFAULT '',
-  [LastLoginTime] datetime DEFAULT getdate(),
-  [LastLoginIP] nvarchar(50) NOT NULL DEFAULT ''
+  [Authority] nvarchar(255) NOT NULL DEFAULT ''
 )
 GO
 
@@ -55,12 +53,6 @@ CREATE TABLE [SysConfig] (
   [IsOpen] int NOT NULL DEFAULT 1,
   [BadWords] ntext NOT NULL DEFAULT '',
   [MainTemplateID] int NOT NULL DEFAULT 1,
-  [TopicNum] int NOT NULL DEFAULT 0,
-  [ReplyNum] int NOT NULL DEFAULT 0,
-  [TodayNum] int NOT NULL DEFAULT 0,
-  [TodayDate] datetime DEFAULT getdate(),
-  [UserNum] int NOT NULL DEFAULT 0,
-  [NewUser] nvarchar(50) NOT NULL DEFAULT '',
   [MaxOnline] int NOT NULL DEFAULT 0,
   [MaxOnlineTime] datetime DEFAULT getdate()
 )
@@ -358,7 +350,7 @@ GO
 INSERT INTO [UserGrade] ([GradeName], [GradeNum], [GradePic], [MinPosts], [ClassID]) VALUES (N'版主', 8, N'level8.gif', 0, 3)
 GO
 
-INSERT INTO [SysConfig] ([BBSName], [BBSLogo], [Copyright], [BBSUrl], [IsOpen], [BadWords], [MainTemplateID], [TopicNum], [ReplyNum], [TodayNum], [UserNum], [NewUser], [MaxOnline]) VALUES (N'ObvoTor论坛', N'Images/logo.gif', N'Copyright &copy; 2004-2008 ObvoTor论坛', N'', 1, N'', 1, 0, 0, 0, 2, N'test', 0)
+INSERT INTO [SysConfig] ([BBSName], [BBSLogo], [Copyright], [BBSUrl], [IsOpen], [BadWords], [MainTemplateID], [MaxOnline]) VALUES (N'ObvoTor论坛', N'Images/logo.gif', N'Copyright &copy; 2004-2008 ObvoTor论坛', N'', 1, N'', 1, 0)
 GO
 
 INSERT INTO [SiteInfo] ([InfoName], [InfoValue], [Remark]) VALUES (N'site_regclose', N'1', N'1 = 开放注册, 0 = 关闭注册')
@@ -381,7 +373,7 @@ GO
 INSERT INTO [UserData] ([UserName], [Password], [Question], [Answer], [ClassID], [GradeID], [Sex], [Email], [Remark], [UserStatus], [user_type]) VALUES (N'test', N'e2e31a427d2e8c4851b53f7eeb9fff95', N'', N'', 4, 1, N'男', N'test@localhost', N'', 0, 0)
 GO
 
-INSERT INTO [Admin] ([AdminName], [Password], [Authority], [LastLoginIP]) VALUES (N'admin', N'7fef6171469e80d32c0559f88b377245', N'1,2,3,5,7,8,9,10,12,14,15,16,17', N'')
+INSERT INTO [Admin] ([AdminName], [Password], [Authority]) VALUES (N'admin', N'7fef6171469e80d32c0559f88b377245', N'1,2,3,5,7,8,9,10,12,14,15,16,17')
 GO
 
 INSERT INTO [Link] ([ID], [LinkName], [LinkURL], [Logo], [Introduce]) VALUES (1, N'ObvoTor论坛', N'Index.aspx', N'Images/logo.gif', N'本站')

@@ -1,6 +1,3 @@
-Imports System.Configuration
-Imports System.Data.SqlClient
-
 Namespace Web
     ''' <summary>
     ''' Admin sign-in: checks the name and password against table Admin and puts IsAdmin,
@@ -44,17 +41,11 @@ Namespace Web
             Dim PassMD5 As String = md5.HEXMD5(Password.Value)
 
             '按用户名和密码查找管理员
-            Dim Table As New DataTable
-            Dim Conn As New SqlConnection(ConfigurationSettings.AppSettings("ConnectionString"))
-            Try
-                Dim Cmd As New SqlCommand("Select ID,AdminName,Authority From [Admin] Where AdminName=@AdminName And Password=@Password", Conn)
-                Cmd.Parameters.Add("@AdminName", SqlDbType.NVarChar, 50).Value = Name
-                Cmd.Parameters.Add("@Password", SqlDbType.NVarChar, 32).Value = PassMD5
-                Dim Adapter As New SqlDataAdapter(Cmd)
-                Adapter.Fill(Table)
-            Finally
-                Conn.Close()
-            End Try
+            Dim BBSSql As New Data.SqlDatabase
+            BBSSql("@AdminName", SqlDbType.NVarChar) = Name
+            BBSSql("@Password", SqlDbType.NVarChar) = PassMD5
+            Dim Table As DataTable = BBSSql.ExecuteTable("Select AdminName,Authority From [Admin] Where AdminName=@AdminName And Password=@Password")
+            BBSSql.Dispose()
 
             If Table.Rows.Count = 0 Then
                 ErrMsg.Text = "用户名或密码错误，请重新输入。"
@@ -65,15 +56,6 @@ Namespace Web
             Session("IsAdmin") = True
             Session("AdminName") = CStr(Row("AdminName"))
             Session("Authority") = IIf(IsDBNull(Row("Authority")), "", Row("Authority"))
-
-            '记录本次登录时间和IP
-            Dim BBSSql As New Data.SqlDatabase
-            BBSSql.ParametersSQL = "Update [Admin] Set LastLoginTime=@LastLoginTime,LastLoginIP=@LastLoginIP Where ID=@ID"
-            BBSSql("@LastLoginTime", SqlDbType.DateTime) = Now
-            BBSSql("@LastLoginIP", SqlDbType.NVarChar) = Request.ServerVariables("REMOTE_ADDR")
-            BBSSql("@ID", SqlDbType.Int) = Row("ID")
-            BBSSql.ParametersUpdate()
-            BBSSql.Dispose()
 
             Response.Redirect("Admin_Index.aspx")
         End Sub
