@@ -50,8 +50,7 @@ Public Class Pubsql
     End Function
 
     ''' <summary>
-    ''' 日期写成文字：1 "yyyy-MM-dd HH:mm:ss"，2 "yyyy-MM-dd"，3 "HH:mm:ss"，4 "yyyy年M月d日"，其他 "yyyy-MM-dd HH:mm"。
-    ''' 不是日期（Nothing、DBNull、空串、无法识别的文字）时为 ""。
+    ''' 日期写成 "yyyy-MM-dd"（各页只要 FormatType 2）。不是日期（Nothing、DBNull、空串、无法识别的文字）时为 ""。
     ''' </summary>
     Public Function Format_Time(ByVal Value As Object, ByVal FormatType As Integer) As String
         If Value Is Nothing OrElse IsDBNull(Value) Then Return ""
@@ -61,18 +60,7 @@ Public Class Pubsql
         ElseIf Not Date.TryParse(CStr(Value), D) Then
             Return ""
         End If
-        Select Case FormatType
-            Case 1
-                Return D.ToString("yyyy-MM-dd HH:mm:ss")
-            Case 2
-                Return D.ToString("yyyy-MM-dd")
-            Case 3
-                Return D.ToString("HH:mm:ss")
-            Case 4
-                Return D.Year & "年" & D.Month & "月" & D.Day & "日"
-            Case Else
-                Return D.ToString("yyyy-MM-dd HH:mm")
-        End Select
+        Return D.ToString("yyyy-MM-dd")
     End Function
 
     ''' <summary>

@@ -20,22 +20,17 @@ Namespace Data
 
         ''' <summary>Adds the parameters; args are name/value pairs: "@Name", value, "@Other", value ...</summary>
         Private Sub AddParams(ByVal args() As Object)
-            If args Is Nothing Then Exit Sub
             Dim i As Integer
             For i = 0 To args.Length - 2 Step 2
                 Dim v As Object = args(i + 1)
-                If v Is Nothing OrElse IsDBNull(v) Then
+                If v Is Nothing Then
                     Db(CStr(args(i)), SqlDbType.NVarChar) = ""
-                ElseIf TypeOf v Is Boolean Then
-                    Db(CStr(args(i)), SqlDbType.Int) = IIf(CBool(v), 1, 0)
-                ElseIf TypeOf v Is Integer OrElse TypeOf v Is Short OrElse TypeOf v Is Byte Then
-                    Db(CStr(args(i)), SqlDbType.Int) = CInt(v)
-                ElseIf TypeOf v Is Long Then
-                    Db(CStr(args(i)), SqlDbType.BigInt) = v
+                ElseIf TypeOf v Is Integer Then
+                    Db(CStr(args(i)), SqlDbType.Int) = v
                 ElseIf TypeOf v Is Date Then
                     Db(CStr(args(i)), SqlDbType.DateTime) = v
                 Else
-                    Db(CStr(args(i)), SqlDbType.NVarChar) = CStr(v)
+                    Db(CStr(args(i)), SqlDbType.NVarChar) = v
                 End If
             Next
         End Sub
@@ -307,21 +302,20 @@ Namespace Data
         ''' <summary>
         ''' Saves the admin's edit of a member. The password / answer (already MD5) change only when
         ''' their flag is 1; a new UserName is taken only when no other member has it (it is then
-        ''' carried to the member's topics, posts, messages, favourites and votes). Returns 0 on
-        ''' success, 1 when the member does not exist, 2 when the new name is taken (the rest is saved).
+        ''' carried to the member's topics, posts, messages, favourites and votes). Nothing is saved
+        ''' when the member does not exist.
         ''' </summary>
-        Public Function Admin_UserEdit_Update(ByVal UserID As String, ByVal UserName As String, ByVal NewPassword As String, ByVal NewAnswer As String, _
+        Public Sub Admin_UserEdit_Update(ByVal UserID As String, ByVal UserName As String, ByVal NewPassword As String, ByVal NewAnswer As String, _
                 ByVal ClassID As String, ByVal Question As String, ByVal Sex As String, ByVal Email As String, ByVal HomePage As String, _
                 ByVal OICQ As String, ByVal ICQ As String, ByVal MSN As String, ByVal HeadFile As String, ByVal HeadWidth As String, _
                 ByVal HeadHeight As String, ByVal City As String, ByVal Sign As String, ByVal Birthday As String, ByVal RegistTime As String, _
                 ByVal LastLoginTime As String, ByVal Remark As String, ByVal Charm As String, ByVal Moneys As String, ByVal TopicNum As String, _
                 ByVal PostNum As String, ByVal DigestNum As String, ByVal DeletedNum As String, ByVal UserStatus As String, _
-                ByVal IsChangeAnswer As Integer, ByVal IsChangePassword As Integer) As Integer
-            If Not Model.Text.IsNumeric(UserID) OrElse Len(UserID) > 9 Then Return 1
+                ByVal IsChangeAnswer As Integer, ByVal IsChangePassword As Integer)
+            If Not Model.Text.IsNumeric(UserID) OrElse Len(UserID) > 9 Then Exit Sub
             Dim id As Integer = CInt(UserID)
             Dim oldName As String = S(DbScalar("Select UserName From UserData Where UserID=@UserID", "@UserID", id))
-            If oldName = "" Then Return 1
-            Dim result As Integer = 0
+            If oldName = "" Then Exit Sub
 
             Dim sets As New List(Of String)
             Dim args As New List(Of Object)
@@ -360,13 +354,10 @@ Namespace Data
 
             Dim newName As String = Trim(S(UserName))
             Dim rename As Boolean = False
-            If newName <> "" AndAlso newName <> oldName Then
-                If N(DbScalar("Select Count(*) From UserData Where UserName=@UserName And UserID<>@UserID", "@UserName", newName, "@UserID", id)) = 0 Then
-                    addSet("UserName", newName)
-                    rename = True
-                Else
-                    result = 2
-                End If
+            If newName <> "" AndAlso newName <> oldName AndAlso _
+                    N(DbScalar("Select Count(*) From UserData Where UserName=@UserName And UserID<>@UserID", "@UserName", newName, "@UserID", id)) = 0 Then
+                addSet("UserName", newName)
+                rename = True
             End If
 
             DbExecute("Update UserData Set " & String.Join(",", sets.ToArray()) & " Where UserID=@UserID", args.ToArray())
@@ -381,8 +372,7 @@ Namespace Data
                 DbExecute("Update BBSVoteUser Set UserName=@New Where UserName=@Old", "@New", newName, "@Old", oldName)
                 DbExecute("Delete From SysOnlineUser Where UserName=@Old", "@Old", oldName)
             End If
-            Return result
-        End Function
+        End Sub
 
 #End Region
 

@@ -100,14 +100,9 @@ Public Class SqlDatabase
 #Region "参数"
     ''' <summary>
     ''' 设值即给 ParametersSQL 加一个参数（同名的参数被换掉）；值为 Nothing 时传 NULL。
-    ''' 数字、日期、布尔类型的参数可以给字符串，会先转换成相应的类型。
+    ''' Int 类型的参数可以给字符串，会先转换成整数。
     ''' </summary>
-    Default Public Property Item(ByVal Name As String, ByVal DbType As SqlDbType) As Object
-        Get
-            Dim Param As SqlParameter = FindParam(Name)
-            If Param Is Nothing Then Return Nothing
-            Return Param.Value
-        End Get
+    Default Public WriteOnly Property Item(ByVal Name As String, ByVal DbType As SqlDbType) As Object
         Set(ByVal Value As Object)
             Dim Param As SqlParameter = FindParam(Name)
             If Not Param Is Nothing Then Params.Remove(Param)
@@ -126,33 +121,9 @@ Public Class SqlDatabase
     End Function
 
     Private Shared Function ConvertValue(ByVal Value As Object, ByVal DbType As SqlDbType) As Object
-        If Value Is Nothing OrElse TypeOf Value Is DBNull Then Return DBNull.Value
-        If Not TypeOf Value Is String Then Return Value
-        Dim S As String = CStr(Value)
-        Select Case DbType
-            Case SqlDbType.Int
-                Return CInt(S)
-            Case SqlDbType.BigInt
-                Return CLng(S)
-            Case SqlDbType.SmallInt
-                Return CShort(S)
-            Case SqlDbType.TinyInt
-                Return CByte(S)
-            Case SqlDbType.Bit
-                If S = "1" Then Return True
-                If S = "0" Then Return False
-                Return CBool(S)
-            Case SqlDbType.Decimal, SqlDbType.Money, SqlDbType.SmallMoney
-                Return CDec(S)
-            Case SqlDbType.Float
-                Return CDbl(S)
-            Case SqlDbType.Real
-                Return CSng(S)
-            Case SqlDbType.DateTime, SqlDbType.SmallDateTime
-                Return CDate(S)
-            Case Else
-                Return S
-        End Select
+        If Value Is Nothing Then Return DBNull.Value
+        If DbType = SqlDbType.Int AndAlso TypeOf Value Is String Then Return CInt(Value)
+        Return Value
     End Function
 #End Region
 

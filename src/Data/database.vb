@@ -10,20 +10,10 @@ Namespace Components
 Public Class database
 
 #Region "生成输入参数"
-    ''' <summary>输入参数；Size 为 0 时不限定长度，Value 为 Nothing 时传 NULL。</summary>
+    ''' <summary>长度为 Size 的输入参数。</summary>
     Public Function MakeInParam(ByVal ParamName As String, ByVal DbType As SqlDbType, ByVal Size As Integer, ByVal Value As Object) As SqlParameter
-        Dim Param As SqlParameter
-        If Size > 0 Then
-            Param = New SqlParameter(ParamName, DbType, Size)
-        Else
-            Param = New SqlParameter(ParamName, DbType)
-        End If
-        Param.Direction = ParameterDirection.Input
-        If Value Is Nothing Then
-            Param.Value = DBNull.Value
-        Else
-            Param.Value = Value
-        End If
+        Dim Param As New SqlParameter(ParamName, DbType, Size)
+        Param.Value = Value
         Return Param
     End Function
 #End Region
@@ -38,17 +28,8 @@ Public Class database
             Cmd.CommandType = CommandType.StoredProcedure
             ' 存储过程可能要运行很久（如压缩数据库），不限时。
             Cmd.CommandTimeout = 0
-            If Not Prams Is Nothing Then
-                Dim Param As SqlParameter
-                For Each Param In Prams
-                    If Not Param Is Nothing Then Cmd.Parameters.Add(Param)
-                Next
-            End If
-            Try
-                Return Cmd.ExecuteNonQuery()
-            Finally
-                Cmd.Parameters.Clear()
-            End Try
+            Cmd.Parameters.AddRange(Prams)
+            Return Cmd.ExecuteNonQuery()
         Finally
             Conn.Close()
         End Try

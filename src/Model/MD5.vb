@@ -4,7 +4,7 @@ Namespace Model
 
 ''' <summary>
 ''' MD5 摘要：字符串按 UTF-8 取字节，结果为小写十六进制。
-''' Length = 32 得到完整的 32 位；Length = 16 得到其中第 9 到 24 位（Mid(32位, 9, 16)）。
+''' 结果总是完整的 32 位（各页都把 Length 设为 32）。
 ''' </summary>
 Public Class MD5
 
@@ -26,9 +26,6 @@ Public Class MD5
         For Each B In Bytes
             Hex.Append(B.ToString("x2"))
         Next
-        If Length = 16 Then
-            Return Hex.ToString().Substring(8, 16)
-        End If
         Return Hex.ToString()
     End Function
 

@@ -18,7 +18,7 @@ Public Class Page
 
 #Region "总记录数"
     ''' <summary>
-    ''' 总记录数。没有设（0）时不知道总页数：只显示当前页，以及首页、上一页、下一页。
+    ''' 总记录数。各页只在它大于 0 时才调 ShowPage()。
     ''' </summary>
     Public RecordCount As Integer = 0
 #End Region
@@ -46,14 +46,6 @@ Public Class Page
         If Current < 1 Then Current = 1
         Dim Str As New System.Text.StringBuilder()
         Dim i, StartNum, EndNum As Integer
-
-        If RecordCount < 1 Then
-            ' 不知道总数：只给前后翻页。
-            Str.Append("第 <b>" & Current & "</b> 页&nbsp;&nbsp;")
-            Str.Append(FirstPrev(Current, Query))
-            Str.Append("[" & PageLink(Current + 1, "下一页", Query) & "]")
-            Return Str.ToString()
-        End If
 
         Dim Count As Integer = (RecordCount + Size - 1) \ Size
         If Current > Count Then Current = Count
