@@ -120,7 +120,7 @@ Partial Public Class Publics
     ''' <summary>删除收藏（收藏ID用逗号隔开），只删当前会员自己的。</summary>
     Public Sub FavListDel(ByVal IDList As String)
         Dim IDs As String = MemberIDList(IDList)
-        If IDs = "" Or MemberName = "" Then Exit Sub
+        If IDs = "" Then Exit Sub
         Dim db As New Data.SqlDatabase
         db("@UserName", SqlDbType.NVarChar) = MemberName
         db.ExecuteUpdate("Delete From FavList Where UserName=@UserName And FavID In (" & IDs & ")")
@@ -226,11 +226,8 @@ Partial Public Class Publics
     ''' 发送一条短信给 SendTo：0 成功，1 没有这个用户。MessageSize 为内容的字节数。
     ''' </summary>
     Public Function MessageUpdate(ByVal UserName As String, ByVal SendTo As String, ByVal Title As String, ByVal Content As String, ByVal MessageSize As Integer, ByVal UserIP As String) As Integer
-        If SendTo Is Nothing Then Return 1
-        SendTo = SendTo.Trim()
-        If SendTo = "" Then Return 1
         Dim db As New Data.SqlDatabase
-        db("@SendTo", SqlDbType.NVarChar) = SendTo
+        db("@SendTo", SqlDbType.NVarChar) = SendTo.Trim()
         Dim User As DataRow() = db.GetDataRow("Select Top 1 UserName From UserData Where UserName=@SendTo")
         If User.Length = 0 Then
             db.Dispose()

@@ -252,10 +252,6 @@ Partial Public Class Publics
         Dim NewID As Object = db.ExecuteScalar("Insert Into BBSTopic (BoardID, Title, UserName, PostTime, Hits, ReplyNum, UserID, IP, State, IsVote, VoteNum, LastReplyUser, LastReplyTime, TitleStyle, Icon, IsDigest, IsLock, IsTop, Length) " & _
             "Values (@BoardID, @Title, @UserName, @PostTime, 0, 0, @UserID, @IP, 0, @IsVote, 0, @UserName, @PostTime, @TitleStyle, @Icon, 0, 0, 0, @Length); Select SCOPE_IDENTITY()")
         Dim TopicID As Integer = IntOf(NewID)
-        If TopicID = 0 Then
-            db("@UserName", SqlDbType.NVarChar) = UserName
-            TopicID = IntOf(db.ExecuteScalar("Select Max(ID) From BBSTopic Where UserName=@UserName"))
-        End If
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@BoardID", SqlDbType.Int) = BoardID
         db("@Title", SqlDbType.NVarChar) = Title

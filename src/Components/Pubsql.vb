@@ -19,22 +19,13 @@ Public Class Pubsql
     End Function
 
     ''' <summary>
-    ''' 用户 UserID 的一个字段（如 "user_type"、"LastLoginTime"、"LastLoginIP"）；没有这个用户、字段名不对
-    ''' 或值为 NULL 时为 DBNull。
+    ''' 用户 UserID 的一个字段（如 "user_type"、"LastLoginTime"、"LastLoginIP"）；没有这个用户或值为 NULL 时为 DBNull。
     ''' </summary>
     Public Function GetUserInfo(ByVal ColumnName As String, ByVal UserID As Object) As Object
-        If ColumnName Is Nothing OrElse Not System.Text.RegularExpressions.Regex.IsMatch(ColumnName, "^[A-Za-z_][A-Za-z0-9_]*$") Then Return DBNull.Value
-        If Not Model.Text.IsNumeric(CStr(UserID)) OrElse CStr(UserID).Length > 9 Then Return DBNull.Value
         Dim db As New Data.SqlDatabase
-        Dim Value As Object
-        Try
-            db("@UserID", SqlDbType.Int) = CInt(UserID)
-            Value = db.ExecuteScalar("Select Top 1 [" & ColumnName & "] From UserData Where UserID=@UserID")
-        Catch ex As SqlClient.SqlException
-            Value = Nothing
-        Finally
-            db.Dispose()
-        End Try
+        db("@UserID", SqlDbType.Int) = CInt(UserID)
+        Dim Value As Object = db.ExecuteScalar("Select Top 1 [" & ColumnName & "] From UserData Where UserID=@UserID")
+        db.Dispose()
         If Value Is Nothing Then Return DBNull.Value
         Return Value
     End Function
@@ -50,10 +41,9 @@ Public Class Pubsql
     End Function
 
     ''' <summary>
-    ''' 日期写成 "yyyy-MM-dd"（各页只要 FormatType 2）。不是日期（Nothing、DBNull、空串、无法识别的文字）时为 ""。
+    ''' 日期写成 "yyyy-MM-dd"（各页只要 FormatType 2）。不是日期（Nothing、空串、无法识别的文字）时为 ""。
     ''' </summary>
     Public Function Format_Time(ByVal Value As Object, ByVal FormatType As Integer) As String
-        If Value Is Nothing OrElse IsDBNull(Value) Then Return ""
         Dim D As Date
         If TypeOf Value Is Date Then
             D = CDate(Value)
@@ -68,7 +58,6 @@ Public Class Pubsql
     ''' 然后更新该用户的未读短信数（UserData.MessageCount）。没有这个用户时不发。
     ''' </summary>
     Public Sub SendSiteMessage(ByVal UserID As Object, ByVal MessageType As Integer, ByVal Title As String, ByVal Content As String)
-        If Not Model.Text.IsNumeric(CStr(UserID)) OrElse CStr(UserID).Length > 9 Then Exit Sub
         Dim db As New Data.SqlDatabase
         Try
             db("@UserID", SqlDbType.Int) = CInt(UserID)
@@ -76,8 +65,6 @@ Public Class Pubsql
             If Name Is Nothing OrElse IsDBNull(Name) Then Exit Sub
             Dim SendFrom As String = "系统管理员"
             If MessageType = 1 Then SendFrom = "系统公告"
-            If Title Is Nothing Then Title = ""
-            If Content Is Nothing Then Content = ""
             db("@SendFrom", SqlDbType.NVarChar) = SendFrom
             db("@SendTo", SqlDbType.NVarChar) = CStr(Name)
             db("@Title", SqlDbType.NVarChar) = Title

@@ -102,7 +102,6 @@ Namespace Data
 
         ''' <summary>One page of log entries, newest first: 0 ID, 1 LogContent, 2 AddTime, 3 BoardID, 4 UserName, 5 LogType, 6 LogIP.</summary>
         Public Function Admin_SystemLog(ByVal LogType As Integer, ByVal PageIndex As Integer, ByVal PageSize As Integer) As DataRow()
-            If PageSize < 1 Then PageSize = 20
             If PageIndex < 1 Then PageIndex = 1
             Dim topN As Integer = PageIndex * PageSize
             Dim dt As DataTable = DbTable("Select Top " & CStr(topN) & " ID,LogContent,AddTime,BoardID,UserName,LogType,LogIP From SystemLog Where LogType=@LogType Order By ID Desc", "@LogType", LogType)
@@ -118,12 +117,12 @@ Namespace Data
 
         ''' <summary>Deletes the checked entries ("3,7,9"); entries of the last two days stay.</summary>
         Public Sub Admin_SystemLog_Del(ByVal IDs As String)
-            Dim parts() As String = Split(Replace(S(IDs), " ", ""), ",")
+            Dim parts() As String = Split(IDs, ",")
             Dim names As New List(Of String)
             Dim args As New List(Of Object)
             Dim i As Integer
             For i = 0 To parts.Length - 1
-                If Model.Text.IsNumeric(parts(i)) AndAlso Len(parts(i)) < 10 Then
+                If Len(parts(i)) < 10 Then
                     names.Add("@ID" & CStr(names.Count))
                     args.Add("@ID" & CStr(args.Count \ 2))
                     args.Add(CInt(parts(i)))
@@ -166,9 +165,7 @@ Namespace Data
 
         ''' <summary>Returns 0 when no member of that name exists, else the member's UserID.</summary>
         Public Function Admin_Board_Add(ByVal ManagerName As String) As Integer
-            Dim name As String = Trim(S(ManagerName))
-            If name = "" Then Return 0
-            Return N(DbScalar("Select Top 1 UserID From UserData Where UserName=@UserName", "@UserName", name))
+            Return N(DbScalar("Select Top 1 UserID From UserData Where UserName=@UserName", "@UserName", Trim(S(ManagerName))))
         End Function
 
         ''' <summary>Adds a board (ParentID 0 = category). Members named as managers become 版主 (class 3) unless their class is higher.</summary>
@@ -242,9 +239,8 @@ Namespace Data
                 "@Name", S(ClassName), "@Setting", S(ClassSetting), "@ClassID", ClassID)
         End Sub
 
-        ''' <summary>Deletes a (non-system) class and its grades; members on those grades go back to grade 1.</summary>
+        ''' <summary>Deletes a class and its non-system grades; members on those grades go back to grade 1.</summary>
         Public Sub Admin_UserClass_Del(ByVal ClassID As Integer)
-            If ClassID < 6 Then Exit Sub
             DbExecute("Update UserData Set GradeID=1 Where GradeID In (Select GradeID From UserGrade Where ClassID=@ClassID And GradeID>3)", "@ClassID", ClassID)
             DbExecute("Delete From UserGrade Where ClassID=@ClassID And GradeID>3", "@ClassID", ClassID)
             DbExecute("Update UserData Set ClassID=4 Where ClassID=@ClassID", "@ClassID", ClassID)
@@ -273,9 +269,8 @@ Namespace Data
             Return 0
         End Function
 
-        ''' <summary>Deletes a (non-system) grade; its members go back to grade 1.</summary>
+        ''' <summary>Deletes a grade; its members go back to grade 1.</summary>
         Public Sub Admin_UserGrade_Del(ByVal GradeID As Integer)
-            If GradeID < 4 Then Exit Sub
             DbExecute("Update UserData Set GradeID=1 Where GradeID=@GradeID", "@GradeID", GradeID)
             DbExecute("Delete From UserGrade Where GradeID=@GradeID", "@GradeID", GradeID)
         End Sub
