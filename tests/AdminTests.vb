@@ -11,6 +11,17 @@ Public Class AdminTests
         Return P & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
+    ''' <summary>Runs T-SQL into the forum's database through the SQL Server stand-in's script mode (to back-date rows).</summary>
+    Private Shared Sub RunSql(Sql As String)
+        Dim F = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(F, Sql)
+        Using P = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("dotnet", "../stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data data --script ObvoTorForum " & F) With {.WorkingDirectory = RunDir})
+            P.WaitForExit()
+            Assert.Equal(0, P.ExitCode)
+        End Using
+        IO.File.Delete(F)
+    End Sub
+
     ''' <summary>Name/value pairs of Html's text and hidden inputs (not __*), F (name, value, ...) replacing or added.</summary>
     Private Shared Function Inputs(Html As String, ParamArray F() As String) As List(Of String)
         Dim P As New List(Of String)
@@ -73,8 +84,8 @@ Public Class AdminTests
         Assert.All(L.Keys.Except({"OS", "Lj_Dir", "CkObj"}), Sub(k) Assert.False(String.IsNullOrWhiteSpace(L(k)), k))
         Assert.True(L.Count = 42 AndAlso L("Cpu_Count") >= 1 AndAlso L("Cpu_Pagesize") >= 4096 AndAlso L("Memory_Count") > 0 AndAlso L("Port") = "8080")
         Assert.Contains("不支持组件&nbsp;&nbsp;No.Such&lt;Obj&gt;", B.PostBack("Admin_ServerInfo.aspx", Html, "ObjID", "No.Such<Obj>", "Submit1", "检测"))
-        ' Win32_Processor through System.Management: Mono throws, and the page alerts the message
-        Assert.Matches("<script>alert\('[^']+'\)</script>|<th>处理器ID</th>", B.PostBack("Admin_ServerInfo.aspx", Html, "Button1", "查看CPU信息"))
+        ' Win32_Processor through System.Management: Mono does not implement it, and the page alerts the message
+        Assert.Contains("<script>alert('The method or operation is not implemented.')</script>", B.PostBack("Admin_ServerInfo.aspx", Html, "Button1", "查看CPU信息"))
     End Sub
 
     <Fact>
@@ -102,11 +113,14 @@ Public Class AdminTests
         Assert.True(P1.Contains("原编号为" & (Tag + 20) & "<") AndAlso Not P1.Contains("原编号为" & Tag & "<") AndAlso P1.Contains("Page=2&amp;LogType=2"))
         Assert.Contains("原编号为" & Tag & "<", B.GetPage(Url & "2&Page=2"))
         Assert.DoesNotContain("原编号为" & Tag, B.GetPage(Url & 1))
-        Dim Id = Regex.Match(P1, "原编号为" & (Tag + 20) & "<.*?value='(\d+)'", S).Groups(1).Value
+        Dim Id = Function(N As Integer) Regex.Match(P1, "原编号为" & (Tag + N) & "<.*?value='(\d+)'", S).Groups(1).Value
+        Dim Old = Id(20), Old2 = Id(19), Kept = Id(18), Listed = Function(I As String) B.GetPage(Url & 2).Contains("value='" & I & "'")
+        RunSql("UPDATE [SystemLog] SET [AddTime] = DATEADD(dd, -3, GETDATE()) WHERE [ID] IN (" & Old & ", " & Old2 & ")")
         Assert.Contains("请指定相关事件", B.PostBack(Url & 2, P1, "Submit", "删除"))
-        Assert.Contains("成功删除日志", B.PostBack(Url & 2, P1, "checkbox", Id, "Submit", "删除"))
+        Assert.Contains("成功删除日志", B.PostBack(Url & 2, P1, "checkbox", Old, "checkbox", Kept, "Submit", "删除"))
+        Assert.True(Not Listed(Old) AndAlso Listed(Old2) AndAlso Listed(Kept))   ' Kept, of the last two days, stays
         Assert.Contains("成功删除日志", B.PostBack(Url & 2, P1, "Submit", "清空事件"))
-        Assert.Contains("value='" & Id & "'", B.GetPage(Url & 2))   ' of the last two days: kept
+        Assert.True(Not Listed(Old2) AndAlso Listed(Kept))
     End Sub
 
     <Fact>
@@ -251,17 +265,18 @@ Public Class AdminTests
 
     <Fact>
     Public Sub SendMessage_DeleteBySenderReceiverAgeAndKeyword()
-        Dim B = Browser.Admin(), Id As String = Nothing, T1 = U("甲"), T2 = U("乙"), T3 = U("丙"), Body = U("内容")
+        Dim B = Browser.Admin(), Id As String = Nothing, T0 = U("丁"), T1 = U("甲"), T2 = U("乙"), T3 = U("丙"), Body = U("内容")
         Dim Name = NewMember(Id), M = Browser.Member(Name, "pw1234")
         Dim Post = Function(F As String()) Submit(B, "Admin_SendMessage.aspx", F)
         Dim Send = Sub(T As String, C As String) Post({"SType", "4", "MessageTitle", T, "Message", C, "Submit4", "发送"})
         Dim Inbox = Function() M.GetPage("Message.aspx?Action=Inbox")
-        Send(T1, "c") : Send(T2, Body) : Send(T3, "c")
-        Post({"DelDate", "7", "IsRead", "on", "Submit2", "删除"})   ' older than a week, read or not: none of these
+        Send(T0, "c") : Send(T1, "c") : Send(T2, Body) : Send(T3, "c")
+        RunSql("UPDATE [UserMessage] SET [SendTime] = DATEADD(dd, -8, GETDATE()) WHERE [Title] = N'" & T0 & "'")
+        Assert.Matches("操作删除[1-9]\d*条", Post({"DelDate", "7", "IsRead", "on", "Submit2", "删除"}))   ' older than a week, read or not: T0 only
         Assert.Matches("操作删除[1-9]\d*条", Post({"KeyWord", Body, "SelType", "2", "Submit3", "删除"}))
         Assert.Matches("操作删除[1-9]\d*条", Post({"KeyWord", T3, "SelType", "1", "Submit3", "删除"}))
         Dim Html = Inbox()
-        Assert.True(Html.Contains(T1) AndAlso Not Html.Contains(T2) AndAlso Not Html.Contains(T3))
+        Assert.True(Html.Contains(T1) AndAlso Not Html.Contains(T0) AndAlso Not Html.Contains(T2) AndAlso Not Html.Contains(T3))
         Assert.Matches("成功删除" & Name & "所有的短信共[1-9]\d*条", Post({"UserName", Name, "SendType", "1", "Submit1", "删除"}))
         Assert.DoesNotContain(T1, Inbox())
         Send(T1, "c")
