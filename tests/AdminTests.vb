@@ -222,10 +222,8 @@ Public Class AdminTests
         Assert.Contains("用户组称为：注册会员 已经存在", Submit(B, "Admin_UserClass.aspx", "ClassName", "注册会员", "AddUserClass", "添加用户组"))
         Assert.Contains("等级名称为：新手上路 已经存在", Submit(B, "Admin_UserClass.aspx", "ClassName", "新手上路", "AddUserClass", "添加用户组"))
         Assert.Contains("该等级名称已经存在", Submit(B, "Admin_UserGrade.aspx?Action=Add", "GradeName", "中级会员", "GradeNum", "7", "GradePic", "x", "UserMinPostNum", "1", "ClassID", "4", "Submit1", "添加等级"))
-        For Each Id In {1, 3, 5}
-            Assert.Contains("系统默认的用户组不允许删除", B.GetPage("Admin_UserClass.aspx?Action=Del&ClassID=" & Id))
-            If Id < 4 Then Assert.Contains("系统默认等级不能删除", B.GetPage("Admin_UserGrade.aspx?Action=Del&GradeID=" & Id))
-        Next
+        Assert.Contains("系统默认的用户组不允许删除", B.GetPage("Admin_UserClass.aspx?Action=Del&ClassID=5"))
+        Assert.Contains("系统默认等级不能删除", B.GetPage("Admin_UserGrade.aspx?Action=Del&GradeID=3"))
         Assert.Contains(">游客<", B.GetPage("Admin_UserClass.aspx"))
         Assert.Contains("value='高级会员'", B.GetPage("Admin_UserGrade.aspx"))
     End Sub

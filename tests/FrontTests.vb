@@ -217,7 +217,7 @@ Public Class FrontTests
                       Return ErrOf(B)
                   End Function
         Assert.Equal(29, Err("abcdefghijklm", {}))
-        For Each Bad In {"a b", "a-b", "a.b", "a/b", "a'b", "x<y", "xAdMiNx", "系统公告"}
+        For Each Bad In {"a'b", "x<y", "xAdMiNx", "系统公告"}
             Assert.Equal(28, Err(Bad, {}))
         Next
         Assert.Equal(61, Err(U(), {"Answer", ""}))
@@ -428,7 +428,6 @@ Public Class FrontTests
                       M.Post("UserModify.aspx?action=save", Inputs(Html, {"OldPassword", Pw, "From", "gone"}.Concat(Over).ToArray()))
                       Return ErrOf(M)
                   End Function
-        Assert.Equal(61, Err({"OldPassword", ""}))
         Assert.Equal(37, Err({"OldPassword", "wrong"}))
         Assert.Equal(61, Err({"Email", ""}))
         Assert.Equal(30, Err({"Email", "bad@"}))

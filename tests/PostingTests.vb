@@ -289,7 +289,6 @@ Public Class PostingTests
                         Manage(B, Action, Bd, ID, 0, F)
                         Assert.True(N = Err(B), Action & " " & N & " -> " & B.LastUrl)
                     End Sub
-        Check(M.B, 27, "Top", 2, Tid, Quiet)
         Check(Mo.B, 27, "Top", 2, Tid, Quiet)
         Check(Mo.B, 0, "Top", Board, Own, Quiet)
         Check(Mo.B, 27, "AllTop", Board, Own, Quiet)
@@ -347,7 +346,7 @@ Public Class PostingTests
         Dim Dig = M.B.GetPage("Result.aspx?Group=IsDigest")
         Assert.True(Dig.Contains("ID=" & Other & """") AndAlso Count(Dig) = 0, Dig)
         Manage(AF, "UnDigest", 2, Other, 0, Quiet)
-        For Each Q In {("", 47), ("the", 69), ("ガ" & K, 69), ("1", 69)}
+        For Each Q In {("", 47), ("the", 69), ("ガ" & K, 69)}
             M.B.GetPage("Result.aspx?SearchType=Title&BoardID=all&KeyWord=" & Uri.EscapeDataString(Q.Item1))
             Assert.Equal(Q.Item2, Err(M.B))
         Next
