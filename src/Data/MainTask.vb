@@ -172,8 +172,8 @@ Namespace Data
         Public Sub Admin_Board_Add(ByVal ParentID As Integer, ByVal BoardName As String, ByVal Introduce As String, ByVal BoardImg As String, ByVal Manager As String)
             Dim orderID As Integer = N(DbScalar("Select Max(OrderID) From Board Where ParentID=@ParentID", "@ParentID", ParentID)) + 1
             Dim managers As String = Replace(Trim(S(Manager)), " ", "")
-            DbExecute("Insert Into Board(BoardName,ParentID,BoardType,ClassID,Introduce,BoardImg,Manager,BoardUser,TopicNum,PostNum,TodayNum,LastPost,BoardSetting,OrderID) " & _
-                      "Values(@BoardName,@ParentID,0,5,@Introduce,@BoardImg,@Manager,'',0,0,0,'','0,0,100,50000',@OrderID)", _
+            DbExecute("Insert Into Board(BoardName,ParentID,BoardType,ClassID,Introduce,BoardImg,Manager,BoardUser,BoardSetting,OrderID) " & _
+                      "Values(@BoardName,@ParentID,0,5,@Introduce,@BoardImg,@Manager,'','0,0,100,50000',@OrderID)", _
                 "@BoardName", S(BoardName), "@ParentID", ParentID, "@Introduce", S(Introduce), "@BoardImg", S(BoardImg), "@Manager", managers, "@OrderID", orderID)
             If managers <> "" Then
                 Dim m() As String = Split(managers, ",")

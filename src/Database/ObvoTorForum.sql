@@ -20,7 +20,7 @@
 --     system classes (never deleted).  UserGrade 1-3 are system grades.
 --   * Board: ParentID 0 = category; BoardType 1 = authenticated board (members listed by
 --     Admin_AddBoardUser), 0 = normal; ClassID = user class chosen on Admin_BoardClassSetting;
---     LastPost = "title|||user|||time|||topicID" or ''; BoardSetting comma list:
+--     BoardSetting comma list:
 --       0 locked (0/1), 1 reserved (0), 2 max title length (bytes), 3 max content length (bytes).
 --   * BBSTopic columns 0..15 are in the order of the topic rows the pages read:
 --       0 ID, 1 BoardID, 2 Title, 3 UserName, 4 PostTime, 5 Hits, 6 ReplyNum, 7 UserID, 8 IP,
@@ -163,10 +163,6 @@ CREATE TABLE [Board] (
   [BoardImg] nvarchar(255) NOT NULL DEFAULT '',
   [Manager] nvarchar(255) NOT NULL DEFAULT '',
   [BoardUser] ntext NOT NULL DEFAULT '',
-  [TopicNum] int NOT NULL DEFAULT 0,
-  [PostNum] int NOT NULL DEFAULT 0,
-  [TodayNum] int NOT NULL DEFAULT 0,
-  [LastPost] nvarchar(500) NOT NULL DEFAULT '',
   [BoardSetting] nvarchar(255) NOT NULL DEFAULT '0,0,100,50000',
   [OrderID] int NOT NULL DEFAULT 0
 )
