@@ -88,8 +88,6 @@ Partial Public Class Session
 
     Sub RunStmt(st As Stmt, ps As List(Of KeyValuePair(Of String, Object)), tok As Byte, more As Integer)
         Select Case st.Kind
-            Case "nocount" : NoCount = st.Flag
-            Case "use" : UseDb(st.Arg1)
             Case "backup" : Backup(st.Arg1, st.Arg2)
             Case "restore" : Restore(st.Arg1, st.Arg2)
             Case "sql"
@@ -115,7 +113,7 @@ Partial Public Class Session
                 Next
                 If sets.Count > 0 Then Return
                 Dim cmdCode = Array.IndexOf({"", "INSERT", "DELETE", "UPDATE"}, st.Head)
-                If cmdCode > 0 AndAlso Not NoCount Then
+                If cmdCode > 0 Then
                     Done(tok, more Or &H10, &HC2 + cmdCode, Math.Max(affected, 0)) : Return
                 End If
         End Select
@@ -217,7 +215,7 @@ Partial Public Class Session
                 WriteValue(kinds(c), row(c))
             Next
         Next
-        Done(tok, more Or If(NoCount, 0, &H10), &HC1, rs.Rows.Count)
+        Done(tok, more Or &H10, &HC1, rs.Rows.Count)
     End Sub
 
     Sub WriteValue(k As Integer, v As Object)

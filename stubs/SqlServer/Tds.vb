@@ -10,9 +10,7 @@ Partial Public Class Session
     Shared nextSpid As Integer = 51
     Public Spid As Integer
     Public Db As String = "master"
-    Public LoginDb As String = "master"
     Public PacketSize As Integer = 4096
-    Public NoCount As Boolean
     Public Errors As New List(Of String)
     ReadOnly client As TcpClient
     ReadOnly net As NetworkStream
@@ -37,7 +35,6 @@ Partial Public Class Session
                 Dim type As Byte, status As Byte
                 Dim msg = ReadMessage(type, status)
                 If msg Is Nothing Then Exit Do
-                If (status And &H18) <> 0 Then NoCount = False : Db = LoginDb ' reset connection
                 Errors.Clear()
                 Select Case type
                     Case &H12 : PreLogin()
@@ -149,12 +146,6 @@ Partial Public Class Session
                       w.Write(type) : BVar(newV) : BVar(oldV)
                   End Sub)
     End Sub
-    Public Sub UseDb(name As String)
-        CheckDbName(name)
-        If Not name.Equals(Db, StringComparison.OrdinalIgnoreCase) Then CloseDb()
-        Dim old = Db : Db = name
-        EnvChange(1, name, old)
-    End Sub
 
     ' ---- PRELOGIN / LOGIN7 ----
     Sub PreLogin()
@@ -181,7 +172,7 @@ Partial Public Class Session
         Catch ex As Exception
             SendError(ex.Message, 4060) : Done(&HFD, 2, 0, 0) : Return
         End Try
-        Db = dbName : LoginDb = dbName
+        Db = dbName
         EnvChange(1, dbName, "master")
         Tok(&HE3, Sub()
                       w.Write(CByte(7)) : w.Write(CByte(5)) : w.Write(New Byte() {9, 4, &HD0, 0, &H34}) : w.Write(CByte(0))
@@ -246,8 +237,6 @@ Partial Public Class Session
                     For Each s In All.Values
                         If s IsNot Me AndAlso s.Db.Equals(dbn, StringComparison.OrdinalIgnoreCase) Then s.Kill()
                     Next
-                Case "sp_reset_connection"
-                    NoCount = False
                 Case Else
                     Throw New Exception("Could not find stored procedure '" & name & "'.")
             End Select
