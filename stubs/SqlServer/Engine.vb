@@ -29,7 +29,6 @@ Partial Public Class Session
         Dim c As New SqliteConnection("Data Source=" & DbPath(name) & ";Pooling=False;Default Timeout=30")
         c.Open()
         c.CreateFunction(Of Object, Object)("tsqldate", AddressOf TsqlDate, True)
-        c.CreateFunction("newid", Function() Guid.NewGuid().ToString().ToUpperInvariant(), False)
         Using cmd = c.CreateCommand()
             cmd.CommandText = "PRAGMA busy_timeout=10000; PRAGMA journal_mode=WAL;"
             cmd.ExecuteNonQuery()
@@ -138,12 +137,14 @@ Partial Public Class Session
         Return rs
     End Function
 
-    ' Column kinds: 1 INTN4, 2 INTN8, 3 FLTN8, 4 NVARCHAR(4000), 5 NVARCHAR(MAX), 6 DATETIMN, 7 BITN, 8 VARBINARY(8000), 9 VARBINARY(MAX), 10 INTN1, 11 INTN2
+    ' Column kinds: 1 INTN4, 2 INTN8, 3 FLTN8, 4 NVARCHAR(4000), 5 NVARCHAR(MAX), 6 DATETIMN.
+    ' The schema's columns are int, nvarchar, ntext and datetime; SQLite may still hold a value of another
+    ' kind in an int column (a big integer or a real number given as text), which goes out as INTN8 or FLTN8.
     Sub WriteSet(rs As ResultSet, tok As Byte, more As Integer)
         Dim n = rs.Names.Length, kinds(n - 1) As Integer
         For ci = 0 To n - 1
             Dim c = ci
-            Dim hasInt = False, big = False, hasReal = False, hasText = False, hasBlob = False, allDate = True, maxLen = 0, any = False
+            Dim big = False, hasReal = False, hasText = False, allDate = True, maxLen = 0, any = False
             Dim d = rs.Decls(c)
             Dim dateDecl = d.Contains("date")
             For Each row In rs.Rows
@@ -151,12 +152,10 @@ Partial Public Class Session
                 If TypeOf v Is DBNull Then Continue For
                 any = True
                 If TypeOf v Is Long Then
-                    hasInt = True : allDate = False
+                    allDate = False
                     If CLng(v) > Integer.MaxValue OrElse CLng(v) < Integer.MinValue Then big = True
                 ElseIf TypeOf v Is Double Then
                     hasReal = True : allDate = False
-                ElseIf TypeOf v Is Byte() Then
-                    hasBlob = True : allDate = False : maxLen = Math.Max(maxLen, CType(v, Byte()).Length)
                 Else
                     Dim s = CStr(v), dt As DateTime
                     hasText = True : maxLen = Math.Max(maxLen, s.Length)
@@ -165,21 +164,15 @@ Partial Public Class Session
             Next
             Dim k As Integer
             If Not any Then
-                k = If(d.Contains("date"), 6, If(d = "bit", 7, If(d.Contains("int"), If(d = "bigint", 2, If(d = "tinyint", 10, If(d = "smallint", 11, 1))),
-                    If(d.Contains("real") OrElse d.Contains("floa") OrElse d.Contains("doub") OrElse d.Contains("money") OrElse d.Contains("dec") OrElse d.Contains("num"), 3, 4))))
+                k = If(dateDecl, 6, If(d.Contains("int"), 1, 4))
             ElseIf dateDecl AndAlso allDate Then
                 k = 6
-            ElseIf hasText OrElse (hasBlob AndAlso (hasInt OrElse hasReal)) Then
-                k = If(maxLen > 4000 OrElse (hasBlob AndAlso maxLen > 2000), 5, 4)
-            ElseIf hasBlob Then
-                k = If(maxLen > 8000, 9, 8)
+            ElseIf hasText Then
+                k = If(maxLen > 4000, 5, 4)
             ElseIf hasReal Then
                 k = 3
-            ElseIf d = "bit" AndAlso rs.Rows.All(Function(r) TypeOf r(c) Is DBNull OrElse CLng(r(c)) = 0 OrElse CLng(r(c)) = 1) Then
-                k = 7
             Else
-                Dim fits = Function(lo As Long, hi As Long) rs.Rows.All(Function(r) TypeOf r(c) Is DBNull OrElse (CLng(r(c)) >= lo AndAlso CLng(r(c)) <= hi))
-                k = If(big OrElse d = "bigint", 2, If(d = "tinyint" AndAlso fits(0, 255), 10, If(d = "smallint" AndAlso fits(-32768, 32767), 11, 1)))
+                k = If(big, 2, 1)
             End If
             ' a date column with unparseable text: give back the text of the parsed ones as stored
             If k <> 6 Then
@@ -200,11 +193,6 @@ Partial Public Class Session
                 Case 4 : w.Write(CByte(&HE7)) : w.Write(CUShort(8000)) : w.Write(Collation)
                 Case 5 : w.Write(CByte(&HE7)) : w.Write(CUShort(&HFFFF)) : w.Write(Collation)
                 Case 6 : w.Write(New Byte() {&H6F, 8})
-                Case 7 : w.Write(New Byte() {&H68, 1})
-                Case 8 : w.Write(CByte(&HA5)) : w.Write(CUShort(8000))
-                Case 9 : w.Write(CByte(&HA5)) : w.Write(CUShort(&HFFFF))
-                Case 10 : w.Write(New Byte() {&H26, 1})
-                Case 11 : w.Write(New Byte() {&H26, 2})
             End Select
             BVar(If(rs.Names(c), ""))
         Next
@@ -221,15 +209,12 @@ Partial Public Class Session
     Sub WriteValue(k As Integer, v As Object)
         Dim isNull = TypeOf v Is DBNull
         Select Case k
-            Case 1, 2, 3, 6, 7, 10, 11
+            Case 1, 2, 3, 6
                 If isNull Then w.Write(CByte(0)) : Return
                 Select Case k
                     Case 1 : w.Write(CByte(4)) : w.Write(CInt(v))
-                    Case 10 : w.Write(CByte(1)) : w.Write(CByte(v))
-                    Case 11 : w.Write(CByte(2)) : w.Write(CShort(v))
                     Case 2 : w.Write(CByte(8)) : w.Write(CLng(v))
                     Case 3 : w.Write(CByte(8)) : w.Write(Convert.ToDouble(v, CultureInfo.InvariantCulture))
-                    Case 7 : w.Write(CByte(1)) : w.Write(CByte(If(CLng(v) <> 0, 1, 0)))
                     Case 6
                         Dim d = CDate(v)
                         Dim days = CInt((d.Date - New DateTime(1900, 1, 1)).TotalDays)
@@ -237,25 +222,22 @@ Partial Public Class Session
                         If ticks >= 300L * 86400 Then days += 1 : ticks = 0
                         w.Write(CByte(8)) : w.Write(days) : w.Write(CUInt(ticks))
                 End Select
-            Case 4, 8
+            Case 4
                 If isNull Then w.Write(CUShort(&HFFFF)) : Return
-                Dim b = ToBytes(k, v)
+                Dim b = ToBytes(v)
                 w.Write(CUShort(b.Length)) : w.Write(b)
-            Case 5, 9
+            Case 5
                 If isNull Then w.Write(UInteger.MaxValue) : w.Write(UInteger.MaxValue) : Return
-                Dim b = ToBytes(k, v)
+                Dim b = ToBytes(v)
                 w.Write(CULng(b.Length))
                 If b.Length > 0 Then w.Write(b.Length) : w.Write(b)
                 w.Write(0)
         End Select
     End Sub
 
-    Shared Function ToBytes(k As Integer, v As Object) As Byte()
-        If k >= 8 Then Return CType(v, Byte())
+    Shared Function ToBytes(v As Object) As Byte()
         Dim s As String
-        If TypeOf v Is Byte() Then
-            s = Text.Encoding.UTF8.GetString(CType(v, Byte()))
-        ElseIf TypeOf v Is Double Then
+        If TypeOf v Is Double Then
             s = CDbl(v).ToString("R", CultureInfo.InvariantCulture)
         Else
             s = Convert.ToString(v, CultureInfo.InvariantCulture)

@@ -198,7 +198,7 @@ Partial Public Class Session
         While r.BaseStream.Position < m.Length
             Dim nl = r.ReadUInt16(), name As String
             If nl = &HFFFF Then
-                Dim id = r.ReadUInt16()
+                Dim id = r.ReadUInt16() ' SqlClient sends sp_executesql by its number, 10
                 name = If(id = 10, "sp_executesql", "procid " & id)
             Else
                 name = Encoding.Unicode.GetString(r.ReadBytes(nl * 2))
@@ -250,53 +250,19 @@ Partial Public Class Session
         w.Write(token) : w.Write(v)
     End Sub
 
-    ' Reads TYPE_INFO and value of an RPC parameter; returns a value for SQLite (Long, Double, String, Byte(), DBNull).
+    ' Reads TYPE_INFO and value of an RPC parameter; returns a value for SQLite (Long, String, DBNull).
+    ' The forum's parameters are Int and BigInt (INTN), DateTime (DATETIMN), NVarChar (NVARCHAR, PLP when long),
+    ' NText (NTEXT) and VarChar (BIGVARCHAR, ZipData's @DataName).
     Shared Function ReadParam(r As BinaryReader) As Object
         Dim t = r.ReadByte()
         Select Case t
-            Case &H1F : Return DBNull.Value
-            Case &H30, &H32 : Return CLng(r.ReadByte())
-            Case &H34 : Return CLng(r.ReadInt16())
-            Case &H38 : Return CLng(r.ReadInt32())
-            Case &H7F : Return r.ReadInt64()
-            Case &H3B : Return CDbl(r.ReadSingle())
-            Case &H3E : Return r.ReadDouble()
-            Case &H3A : Return DecodeFixed(&H6F, r.ReadBytes(4))
-            Case &H3D : Return DecodeFixed(&H6F, r.ReadBytes(8))
-            Case &H3C : Return DecodeFixed(&H6E, r.ReadBytes(8))
-            Case &H7A : Return DecodeFixed(&H6E, r.ReadBytes(4))
-            Case &H24, &H26, &H68, &H6D, &H6E, &H6F
+            Case &H26, &H6F
                 r.ReadByte()
                 Dim l = r.ReadByte()
                 Return If(l = 0, DBNull.Value, DecodeFixed(t, r.ReadBytes(l)))
-            Case &H37, &H3F, &H6A, &H6C
-                r.ReadByte() : r.ReadByte()
-                Dim scale = r.ReadByte(), l = r.ReadByte()
-                If l = 0 Then Return DBNull.Value
-                Dim sign = r.ReadByte(), mag = r.ReadBytes(l - 1)
-                Dim v = New Numerics.BigInteger(mag.Concat(New Byte() {0}).ToArray())
-                Dim d = CDbl(v) / Math.Pow(10, scale)
-                Return If(sign = 0, -d, d)
-            Case &H28, &H29, &H2A, &H2B
-                Dim scale = If(t = &H28, 0, CInt(r.ReadByte()))
-                Dim l = r.ReadByte()
-                If l = 0 Then Return DBNull.Value
-                Dim b = r.ReadBytes(l), pos = 0
-                Dim tod As Long = 0
-                If t <> &H28 Then
-                    Dim tl = If(scale <= 2, 3, If(scale <= 4, 4, 5))
-                    For k = tl - 1 To 0 Step -1 : tod = tod * 256 + b(k) : Next
-                    pos = tl
-                    tod = CLng(tod * Math.Pow(10, 7 - scale))
-                End If
-                If t = &H29 Then Return New TimeSpan(tod).ToString("hh\:mm\:ss")
-                Dim days = b(pos) Or (CInt(b(pos + 1)) << 8) Or (CInt(b(pos + 2)) << 16)
-                Dim dt = New DateTime(1, 1, 1).AddDays(days).AddTicks(tod)
-                If t = &H2B Then dt = dt.AddMinutes(BitConverter.ToInt16(b, pos + 3))
-                Return FormatDate(dt)
-            Case &HA5, &HAD, &HA7, &HAF, &HE7, &HEF
+            Case &HA7, &HE7
                 Dim maxLen = r.ReadUInt16()
-                If t <> &HA5 AndAlso t <> &HAD Then r.ReadBytes(5)
+                r.ReadBytes(5)
                 Dim data As Byte()
                 If maxLen = &HFFFF Then
                     data = ReadPlp(r)
@@ -305,16 +271,10 @@ Partial Public Class Session
                     data = If(l = &HFFFF, Nothing, r.ReadBytes(l))
                 End If
                 Return DecodeBytes(t, data)
-            Case &H22, &H23, &H63
-                r.ReadInt32()
-                If t <> &H22 Then r.ReadBytes(5)
+            Case &H63
+                r.ReadInt32() : r.ReadBytes(5)
                 Dim l = r.ReadInt32()
                 Return DecodeBytes(t, If(l = -1, Nothing, r.ReadBytes(l)))
-            Case &HF1
-                If r.ReadByte() <> 0 Then
-                    r.ReadBytes(r.ReadByte() * 2) : r.ReadBytes(r.ReadByte() * 2) : r.ReadBytes(r.ReadUInt16() * 2)
-                End If
-                Return DecodeBytes(&HE7, ReadPlp(r))
             Case Else
                 Throw New Exception("Unsupported RPC parameter type 0x" & t.ToString("X2"))
         End Select
@@ -334,38 +294,17 @@ Partial Public Class Session
 
     Shared Function DecodeBytes(t As Byte, b As Byte()) As Object
         If b Is Nothing Then Return DBNull.Value
-        Select Case t
-            Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(b)
-            Case &HA7, &HAF, &H23
-                Try
-                    Return New UTF8Encoding(False, True).GetString(b)
-                Catch ex As DecoderFallbackException
-                    Return Encoding.Latin1.GetString(b)
-                End Try
-            Case Else : Return b
-        End Select
+        If t <> &HA7 Then Return Encoding.Unicode.GetString(b)
+        Try
+            Return New UTF8Encoding(False, True).GetString(b)
+        Catch ex As DecoderFallbackException
+            Return Encoding.Latin1.GetString(b)
+        End Try
     End Function
 
     Shared Function DecodeFixed(t As Byte, b As Byte()) As Object
-        Select Case t
-            Case &H26
-                Select Case b.Length
-                    Case 1 : Return CLng(b(0))
-                    Case 2 : Return CLng(BitConverter.ToInt16(b, 0))
-                    Case 4 : Return CLng(BitConverter.ToInt32(b, 0))
-                    Case Else : Return BitConverter.ToInt64(b, 0)
-                End Select
-            Case &H68 : Return CLng(If(b(0) <> 0, 1, 0))
-            Case &H6D : Return If(b.Length = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0))
-            Case &H6E
-                If b.Length = 4 Then Return BitConverter.ToInt32(b, 0) / 10000.0
-                Return ((CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4)) / 10000.0
-            Case &H6F
-                If b.Length = 4 Then Return FormatDate(New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2)))
-                Return FormatDate(New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) / 0.3)))
-            Case &H24 : Return New Guid(b).ToString().ToUpperInvariant()
-        End Select
-        Return b
+        If t = &H6F Then Return FormatDate(New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) / 0.3)))
+        Return If(b.Length = 4, CLng(BitConverter.ToInt32(b, 0)), BitConverter.ToInt64(b, 0))
     End Function
 
     Public Shared Function FormatDate(d As DateTime) As String
