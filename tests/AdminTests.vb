@@ -11,17 +11,6 @@ Public Class AdminTests
         Return P & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
-    ''' <summary>Runs T-SQL into the forum's database through the SQL Server stand-in's script mode (to back-date rows).</summary>
-    Private Shared Sub RunSql(Sql As String)
-        Dim F = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(F, Sql)
-        Using P = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("dotnet", "../stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data data --script ObvoTorForum " & F) With {.WorkingDirectory = RunDir})
-            P.WaitForExit()
-            Assert.Equal(0, P.ExitCode)
-        End Using
-        IO.File.Delete(F)
-    End Sub
-
     ''' <summary>Name/value pairs of Html's text and hidden inputs (not __*), F (name, value, ...) replacing or added.</summary>
     Private Shared Function Inputs(Html As String, ParamArray F() As String) As List(Of String)
         Dim P As New List(Of String)
@@ -116,7 +105,7 @@ Public Class AdminTests
         Assert.DoesNotContain("原编号为" & Tag, B.GetPage(Url & 1))
         Dim Id = Function(N As Integer) Regex.Match(P1, "原编号为" & (Tag + N) & "<.*?value='(\d+)'", S).Groups(1).Value
         Dim Old = Id(20), Old2 = Id(19), Kept = Id(18), Listed = Function(I As String) B.GetPage(Url & 2).Contains("value='" & I & "'")
-        RunSql("UPDATE [SystemLog] SET [AddTime] = '" & Now.AddDays(-3).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE [ID] IN (" & Old & ", " & Old2 & ")")
+        Browser.RunSql("UPDATE [SystemLog] SET [AddTime] = '" & Now.AddDays(-3).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE [ID] IN (" & Old & ", " & Old2 & ")")
         Assert.Contains("请指定相关事件", B.PostBack(Url & 2, P1, "Submit", "删除"))
         Assert.Contains("成功删除日志", B.PostBack(Url & 2, P1, "checkbox", Old, "checkbox", Kept, "Submit", "删除"))
         Assert.True(Not Listed(Old) AndAlso Listed(Old2) AndAlso Listed(Kept))   ' Kept, of the last two days, stays
@@ -278,7 +267,7 @@ Public Class AdminTests
         Dim Send = Sub(T As String, C As String) Post({"SType", "4", "MessageTitle", T, "Message", C, "Submit4", "发送"})
         Dim Inbox = Function() M.GetPage("Message.aspx?Action=Inbox")
         Send(T0, "c") : Send(T1, "c") : Send(T2, Body) : Send(T3, "c")
-        RunSql("UPDATE [UserMessage] SET [SendTime] = '" & Now.AddDays(-8).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE [Title] = N'" & T0 & "'")
+        Browser.RunSql("UPDATE [UserMessage] SET [SendTime] = '" & Now.AddDays(-8).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE [Title] = N'" & T0 & "'")
         Assert.Matches("操作删除[1-9]\d*条", Post({"DelDate", "7", "IsRead", "on", "Submit2", "删除"}))   ' older than a week, read or not: T0 only
         Assert.Matches("操作删除[1-9]\d*条", Post({"KeyWord", Body, "SelType", "2", "Submit3", "删除"}))
         Assert.Matches("操作删除[1-9]\d*条", Post({"KeyWord", T3, "SelType", "1", "Submit3", "删除"}))

@@ -102,4 +102,15 @@ Public Class Browser
         Form.Add(New ByteArrayContent(Data), FileField, FileName)
         Return Send(New HttpRequestMessage(HttpMethod.Post, Base & Path) With {.Content = Form})
     End Function
+
+    ''' <summary>Runs T-SQL into the forum's database through the SQL Server stand-in (site settings have no page; back-dated rows).</summary>
+    Public Shared Sub RunSql(Sql As String, <Runtime.CompilerServices.CallerFilePath> Optional Src As String = "")
+        Dim Root = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Src)), F = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(F, Sql)
+        Using P = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("dotnet", "stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data run/data --script ObvoTorForum " & F) With {.WorkingDirectory = Root})
+            P.WaitForExit()
+            Assert.Equal(0, P.ExitCode)
+        End Using
+        IO.File.Delete(F)
+    End Sub
 End Class

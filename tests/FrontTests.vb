@@ -106,17 +106,6 @@ Public Class FrontTests
         Return Regex.Match(Html, "<td[^>]*>" & Label & "</td><td[^>]*>([^<]*)</td>").Groups(1).Value
     End Function
 
-    ''' <summary>Runs T-SQL into the forum's database through the SQL Server stand-in (site settings have no page).</summary>
-    Private Shared Sub RunSql(Sql As String, <Runtime.CompilerServices.CallerFilePath> Optional Src As String = "")
-        Dim Root = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Src)), F = IO.Path.GetTempFileName()
-        IO.File.WriteAllText(F, Sql)
-        Using P = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("dotnet", "stubs/SqlServer/bin/Release/net10.0/SqlServer.dll --data run/data --script ObvoTorForum " & F) With {.WorkingDirectory = Root})
-            P.WaitForExit()
-            Assert.Equal(0, P.ExitCode)
-        End Using
-        IO.File.Delete(F)
-    End Sub
-
     <Fact>
     Public Sub Home_BoardsWithCountsAndLastPost_Totals_Links_Online_HeaderByVisitor()
         Dim A = Browser.Admin(), Board = U("版"), Name As String = Nothing, Title = U("题")
@@ -237,12 +226,12 @@ Public Class FrontTests
     <Fact>
     Public Sub Register_ClosedInSiteSettings_PageSaysSoAndSavesNothing()
         Dim Name = U(), B As New Browser()
-        RunSql("UPDATE [SiteInfo] SET [InfoValue] = N'0' WHERE [InfoName] = N'site_regclose'")
+        Browser.RunSql("UPDATE [SiteInfo] SET [InfoValue] = N'0' WHERE [InfoName] = N'site_regclose'")
         Try
             Assert.Contains("网站暂停用户注册", B.GetPage("Register.aspx"))
             Assert.Contains("网站暂停用户注册", Reg(B, Name))
         Finally
-            RunSql("UPDATE [SiteInfo] SET [InfoValue] = N'1' WHERE [InfoName] = N'site_regclose'")
+            Browser.RunSql("UPDATE [SiteInfo] SET [InfoValue] = N'1' WHERE [InfoName] = N'site_regclose'")
         End Try
         Assert.Equal(36, ErrGet(Test(), "UserInfo.aspx?UserName=" & Name))
         Assert.Contains("name=""UserName""", B.GetPage("Register.aspx"))
