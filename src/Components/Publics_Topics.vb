@@ -223,7 +223,7 @@ Partial Public Class Publics
         Return ParentID
     End Function
 
-    ''' <summary>新主题（可带投票）：主题、第一贴、投票，再更新会员、版块与论坛的统计。</summary>
+    ''' <summary>新主题（可带投票）：主题、第一贴、投票，再更新会员的统计。</summary>
     Private Function SaveTopic(ByVal BoardID As Integer, ByVal UserID As Integer, ByVal UserName As String, ByVal IP As String, _
         ByVal Title As String, ByVal TitleStyle As String, ByVal Icon As String, ByVal Content As String, ByVal Length As Integer, ByVal ShowSign As Integer, _
         ByVal IsVote As Boolean, ByVal VoteItem As String, ByVal VoteNums As String, ByVal VoteType As Integer) As Integer
@@ -381,7 +381,7 @@ Partial Public Class Publics
         DropTopicCache(BoardID, True)
     End Sub
 
-    ''' <summary>删除主题和它的全部贴子、投票、收藏，更新会员、版块与论坛的统计。</summary>
+    ''' <summary>删除主题和它的全部贴子、投票、收藏，更新会员的统计。</summary>
     Public Sub TopicSet_DelTopic(ByVal BoardID As Integer, ByVal TopicID As Integer, ByVal UserName As String)
         Dim db As New Data.SqlDatabase
         db("@BoardID", SqlDbType.Int) = BoardID
@@ -396,7 +396,7 @@ Partial Public Class Publics
         DropTopicCache(BoardID, True)
     End Sub
 
-    ''' <summary>删除一个回复（第一贴则删除整个主题），更新主题、会员、版块与论坛的统计。</summary>
+    ''' <summary>删除一个回复（第一贴则删除整个主题），更新主题与会员的统计。</summary>
     Public Sub TopicSet_DelArticle(ByVal BoardID As Integer, ByVal TopicID As Integer, ByVal ReplyID As Integer, ByVal UserName As String)
         Dim db As New Data.SqlDatabase
         db("@BoardID", SqlDbType.Int) = BoardID
@@ -459,7 +459,7 @@ Partial Public Class Publics
     End Sub
 
     ''' <summary>
-    ''' 把主题（连同贴子、收藏）转到版块 ToBoardID，更新两个版块的统计，返回目标版块的上级分区ID。
+    ''' 把主题（连同贴子、收藏）转到版块 ToBoardID，返回目标版块的上级分区ID。
     ''' 目标不存在转到错误 10，是分区转到错误 66，找不到主题转到错误 5。
     ''' </summary>
     Public Function TopicSet_MoveTopic(ByVal BoardID As Integer, ByVal TopicID As Integer, ByVal ToBoardID As Integer) As Integer
