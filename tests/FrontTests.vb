@@ -210,7 +210,7 @@ Public Class FrontTests
             Assert.Equal(28, Err(Bad, {}))
         Next
         Assert.Equal(61, Err(U(), {"Answer", ""}))
-        Assert.Equal(30, Err(U(), {"Email", "a@b.info"}))
+        Assert.Equal(30, Err(U(), {"Email", "a@b.c"}))
         Assert.Equal(31, Err(Refused, {"ChkPassword", "other"}))
         Assert.Equal(33, Err(U(), {"UserFace", "http://x.cn/a.gif", "width", "121"}))
         Assert.Equal(34, Err(U(), {"UserFace", "ftp://x.cn/a.gif"}))
@@ -435,11 +435,13 @@ Public Class FrontTests
         Dim B As New Browser(), Html = B.GetPage("UploadFiles.aspx")
         Dim Gif = Convert.FromBase64String("R0lGODlhAQABAIAAAAAAAP///yH5BAEAAAAALAAAAAABAAEAAAIBRAA7")
         Dim Up = Function(Kind As String, File As String) B.PostFile("UploadFiles.aspx", Html, "File1", File, Gif, "DropDownList1", Kind, "bntimgFtp", "上 传")
-        Dim Path = Regex.Match(Up("0", "a.gif"), "\[IMG\](UploadFiles/" & Now.Year & "-" & Now.Month & "/\d+\.gif)\[/IMG\]").Groups(1).Value
+        Dim Path = Regex.Match(Up("0", "a.gif"), "\+ '\[IMG\](UploadFiles/" & Now.Year & "-" & Now.Month & "/\d+\.gif)\[/IMG\]'</script>").Groups(1).Value
         Assert.NotEqual("", Path)
         Assert.Equal(Gif, B.GetBytes(Path))
         Assert.Contains("请选择.jpg/.gif/.jpeg/.bmp扩展名的文件上传", Up("0", "a.txt"))
         Assert.Contains("请选择.zip扩展名的文件上传", Up("5", "a.rar"))
         Assert.Contains("alert('文件已经上传", Up("5", "a.zip"))
+        Assert.Contains("alert('文件已经上传", Up("7", "a.txt"))
+        Assert.Contains("不能上传此类文件", Up("7", "a.aspx"))
     End Sub
 End Class

@@ -253,11 +253,11 @@ Public Class PostingTests
         Assert.True(Has(R, "固顶贴子《" & T & "》成功", "金钱25，积分20，魅力15"), R)
         Assert.Equal(P0 + 20, Points(M.Name))
         Assert.Equal("Top_Folder.gif", Folder(List(M.B), T))
-        Assert.Contains($"固顶贴子《{T}》&nbsp;原因：{Why}，用户操作：金钱25，积分20，魅力15", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
+        Assert.Contains($"固顶贴子《{T}》 原因：{Why}，用户操作：金钱25，积分20，魅力15", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
         Assert.Contains("取消固顶《" & T & "》成功", Manage(AF, "UnTop", 2, Tid, 0, "Content", Why, "Remark", "-7", "checkbox", "1"))
         Assert.Equal(P0 + 20, Points(M.Name))
         Assert.Equal("Folder.gif", Folder(List(M.B), T))
-        Assert.Contains($"取消固顶《{T}》&nbsp;原因：{Why}，用户操作：没有对用户进行分值操作", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
+        Assert.Contains($"取消固顶《{T}》 原因：{Why}，用户操作：没有对用户进行分值操作", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
     End Sub
 
     <Fact>
@@ -313,6 +313,10 @@ Public Class PostingTests
             Assert.Equal(C.Item2, Err(B))
         Next
         Assert.Equal("Folder.gif", Folder(List(M.B), T))
+        Dim Html = A.GetPage("Admin_UserEdit.aspx?UserID=" & Mo.ID), P0 = Points(M.Name)   ' still the board's manager, in a class that may not delete
+        A.PostBack("Admin_UserEdit.aspx?UserID=" & Mo.ID, Html, Inputs(Html, "ClassID", "4", "Submit1", "保存修改"))
+        Check(Mo.B, 27, "DelTopic", Board, Own, {"Title", "x"})
+        Assert.Equal(P0, Points(M.Name))
         DelBoard(A, Board)
     End Sub
 
@@ -362,12 +366,12 @@ Public Class PostingTests
                        B.Post("Vote.aspx?BoardID=2", "ID", ID, "Vote", C)
                        Return Err(B)
                    End Function
-        Assert.Equal({0, 0, 0, 16, 15, 9}, {Vote(V.B, S, "1"), Vote(M.B, S, "2"), Vote(V.B, Mu, "0,2"), Vote(V.B, S, "0"), Vote(V.B, Mu, ""), Vote(G, S, "1")})
+        Assert.Equal({0, 0, 0, 16, 15, 9, 15, 0}, {Vote(V.B, S, "1"), Vote(M.B, S, "2"), Vote(V.B, Mu, "0,2"), Vote(V.B, S, "0"), Vote(V.B, Mu, ""), Vote(G, S, "1"), Vote(M.B, Mu, "1,3"), Vote(M.B, Mu, "1,1")})
         Dim L = List(M.B)
         Assert.Matches("ID=" & S & """>[^<]*</a>&nbsp;&nbsp;票数:2<", L)
-        Assert.Matches("ID=" & Mu & """>[^<]*</a>&nbsp;&nbsp;票数:2<", L)
+        Assert.Matches("ID=" & Mu & """>[^<]*</a>&nbsp;&nbsp;票数:3<", L)
         Assert.Matches("(?s)" & V.Name & "</a></td><td>第 2 项.*" & M.Name & "</a></td><td>第 3 项", V.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & S))
-        Assert.Contains(V.Name & "</a></td><td>第 1,3 项", V.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & Mu))
+        Assert.True(Has(V.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & Mu), V.Name & "</a></td><td>第 1,3 项", M.Name & "</a></td><td>第 2 项<"))
     End Sub
 
     <Fact>

@@ -56,7 +56,7 @@ Public Class UploadFiles
                         OldPath = "UploadFiles/" & newdir & "/" & newFileName & fileExtend
                         If IO.File.Exists(Server.MapPath(OldPath)) = False Then
                             File1.PostedFile.SaveAs(Server.MapPath("UploadFiles/" & newdir & "/" & newFileName & fileExtend))
-                            Response.Write("<script lanuguage='javascript'>parent.Form1.document.Content.Value=parent.Form1.document.Content.Value + [IMG]UploadFiles/" & newdir & "/" & newFileName & fileExtend & "[/IMG]</script>")
+                            Response.Write("<script lanuguage='javascript'>parent.Form1.document.Content.Value=parent.Form1.document.Content.Value + '[IMG]UploadFiles/" & newdir & "/" & newFileName & fileExtend & "[/IMG]'</script>")
                         Else
                             Response.Write("<script lanuguage='javascript'>alert('图片名称重复，请刷新后再上传！');</script>")
                             Exit Sub
@@ -144,6 +144,11 @@ Public Class UploadFiles
                         Exit Sub
                     End If
                 Case 7
+                    ' Files the web server would run as code are refused; an extension is letters and digits only.
+                    If Not System.Text.RegularExpressions.Regex.IsMatch(fileExtend, "^(\.[a-z0-9]+)?$") Or InStr("|.asp|.aspx|.asa|.asax|.ascx|.ashx|.asmx|.axd|.cdx|.cer|.config|.cs|.vb|.master|.php|.rem|.soap|.svc|.shtml|.shtm|.stm|.cshtml|.vbhtml|", "|" & fileExtend & "|") > 0 Then
+                        Response.Write("<script lanuguage='javascript'>alert('不能上传此类文件！');</script>")
+                        Exit Sub
+                    End If
                     OldPath = "UploadFiles/" & newdir & "/" & newFileName & fileExtend
                     If IO.File.Exists(Server.MapPath(OldPath)) = False Then
                         File1.PostedFile.SaveAs(Server.MapPath("UploadFiles/" & newdir & "/" & newFileName & fileExtend))

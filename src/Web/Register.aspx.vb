@@ -124,7 +124,7 @@ Public Class Register
         If UserName = "" Or Password = "" Or Answer = "" Or Question = "" Then
             BBS.GoToErr(61)
         End If
-        If LCase(Microsoft.VisualBasic.Left(HomePage, 7)) <> "http://" And HomePage <> "" Then
+        If LCase(Microsoft.VisualBasic.Left(HomePage, 7)) <> "http://" And LCase(Microsoft.VisualBasic.Left(HomePage, 8)) <> "https://" And HomePage <> "" Then
             HomePage = "http://" & HomePage
         End If
         If IsValidEmail(Email) = False Then
@@ -241,7 +241,7 @@ Public Class Register
             Exit Function
         End If
         i = Len(names(1)) - InStrRev(names(1), ".")
-        If i <> 2 And i <> 3 Then
+        If i < 2 Then
             IsValidEmail = False
             Exit Function
         End If

@@ -170,16 +170,18 @@ Public Class SavePost
 
     ''' 发表新主题
     Private Sub NewTitle()
-        ' The returned ID is replaced below by the highest ID in BBSTopic, and 0 when the table is
-        ' empty.
+        ' The returned ID is the new topic's; only when the save gives none is it taken from the
+        ' highest ID in BBSTopic (0 when the table is empty).
         TID = BBS.SavePostData(BBS.BoardID, BBS.MemberID, BBS.MemberName, BBS.UserIP, Title, FontC, PostIcon, Content, Length, IsShowSign)
 
         Dim dt As New DataTable
-        dt = AlridexModule.SQLData("Select top 1 ID from BBSTopic order by ID desc").Tables(0)
-        If dt.Rows.Count <> 0 Then
-            TID = dt.Rows(0)("ID")
-        Else
-            TID = 0
+        If TID = 0 Then
+            dt = AlridexModule.SQLData("Select top 1 ID from BBSTopic order by ID desc").Tables(0)
+            If dt.Rows.Count <> 0 Then
+                TID = dt.Rows(0)("ID")
+            Else
+                TID = 0
+            End If
         End If
         dt.Dispose()
     End Sub
@@ -222,11 +224,13 @@ Public Class SavePost
         TID = BBS.SavePostData(BBS.BoardID, BBS.MemberID, BBS.MemberName, BBS.UserIP, Title, FontC, PostIcon, Content, Length, IsShowSign, TemVote, VotePoint, CInt(TemString))
 
         Dim dt As New DataTable
-        dt = AlridexModule.SQLData("Select top 1 ID from BBSTopic order by ID desc").Tables(0)
-        If dt.Rows.Count <> 0 Then
-            TID = dt.Rows(0)("ID")
-        Else
-            TID = 0
+        If TID = 0 Then
+            dt = AlridexModule.SQLData("Select top 1 ID from BBSTopic order by ID desc").Tables(0)
+            If dt.Rows.Count <> 0 Then
+                TID = dt.Rows(0)("ID")
+            Else
+                TID = 0
+            End If
         End If
         dt.Dispose()
     End Sub

@@ -131,10 +131,14 @@ Public Class TopicSet
             Case "SaveUnAllTop" : Msg = "解除总固顶" : AllTop(0) : Make(1)
             Case "SaveDigest" : Msg = "设为精华" : Digest(1) : Make(1)
             Case "SaveUnDigest" : Msg = "取消精华" : Digest(0) : Make(1)
-            ' Make runs before the delete so the title and poster are read while the record still
-            ' exists. TurnTrue = 0 skips SetTitleImg for a removed post.
-            Case "SaveDelTopic" : Msg = "删除主题" : Make(1) : DelTopic() : TurnTrue = 0
-            Case "SaveDelArticle" : Msg = "删除贴子" : Make(1) : DelArticle() : TurnTrue = 0
+            ' The delete right is checked first; Make then runs before the delete so the title and
+            ' poster are read while the record still exists. TurnTrue = 0 skips SetTitleImg for a removed post.
+            Case "SaveDelTopic" : Msg = "删除主题"
+                If CInt(BBS.ClassSetting(14)) <> 1 Then BBS.GoToErr(27)
+                Make(1) : DelTopic() : TurnTrue = 0
+            Case "SaveDelArticle" : Msg = "删除贴子"
+                If CInt(BBS.ClassSetting(14)) <> 1 Then BBS.GoToErr(27)
+                Make(1) : DelArticle() : TurnTrue = 0
             ' A move skips Make, so the poster's money, points and charm never change. The log
             ' gets a fixed user message and "无" as the reason.
             Case "SaveMoveTopic" : Msg = "转移贴子" : TurnTrue = 0 : GetTitleAndUserName(1) : MoveTopic() : InContent = Msg & "《" & Title & "》" : UserMsg = "没有对用户进行分值操作" : Me.Content = "无" : InsertLog(InContent) : TurnToBoard = 1
@@ -144,7 +148,7 @@ Public Class TopicSet
         ' whose local of the same name hides the field.
         BBS.Cache.DelCache("SmallBoard_" & ParentID)
         BBS.Template.PageName = "TopicSet" : Content = BBS.Template.ReadTemplate("提示信息")
-        Content = Replace(Content, "{操作信息}", Msg) : Content = Replace(Content, "{贴子标题}", Title)
+        Content = Replace(Content, "{操作信息}", Msg) : Content = Replace(Content, "{贴子标题}", Server.HtmlEncode(Title))
         ' Me.Content is the posted reason field; the local Content here is the result template.
         ' Renaming either would silently swap them.
         Content = Replace(Content, "{原因}", Server.HtmlEncode(Ti & Me.Content)) : Content = Replace(Content, "{用户操作}", UserMsg)
@@ -252,8 +256,8 @@ Public Class TopicSet
         Checkbox = Request.Form("checkbox")
         ' At least one of the reason title or reason text must be given.
         If Ti = "" And Content = "" Then BBS.GoToErr(62)
-        ' The log text holds HTML: an &nbsp; entity and the encoded reason.
-        InContent = Msg & "《" & Title & "》&nbsp;原因：" & Server.HtmlEncode(Ti & Content) & "，用户操作："
+        ' The log text is plain: Admin_SystemLog encodes it when it shows it.
+        InContent = Msg & "《" & Title & "》 原因：" & Ti & Content & "，用户操作："
         ' An empty checkbox means the amounts are applied. Any posted value skips the change and
         ' keeps the default message.
         If Checkbox = "" Then

@@ -128,7 +128,7 @@ Public Class UserModify
 
         BirthdayStr = YearStr & "-" & MonthStr & "-" & DayStr
         Homepage = ObvoTor.Forum.Model.Text.HTMLEnCode(Homepage)
-        If Not (LCase(Microsoft.VisualBasic.Left(Homepage, 7)) = "http://" Or Homepage = "") Then
+        If Not (LCase(Microsoft.VisualBasic.Left(Homepage, 7)) = "http://" Or LCase(Microsoft.VisualBasic.Left(Homepage, 8)) = "https://" Or Homepage = "") Then
             Homepage = "http://" & Homepage
         End If
 
@@ -315,13 +315,13 @@ Public Class UserModify
             Next
             '检查分开的两部分应该含有我们规定的东西
             '到了这里，可以确信已经"@"是包含在整个的email字符串中
-            '剩下的主要任务就是检查"."是在"@"之后，并且由至少两位或三位组成
+            '剩下的主要任务就是检查"."是在"@"之后，并且由至少两位组成
             If InStr(arrEmail(1), ".") <= 0 Then ' 在"@"之后的.的数目
                 IsValidEmail = False
             Else
                 intDot = Len(arrEmail(1)) - InStrRev(arrEmail(1), ".")
-                If intDot <> 2 And intDot <> 3 Then
-                    '.com是有三个字母，.cn只有两个
+                If intDot < 2 Then
+                    '至少两个字母，如 .cn、.com、.info
                     IsValidEmail = False
                 Else
                     If InStr(email, "..") > 0 Then '不能出现连续的.

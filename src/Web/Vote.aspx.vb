@@ -97,6 +97,9 @@ Public Class Vote
             VoteOptionArr = Split(VoteOption, ",")
 
             For Count = 0 To UBound(VoteOptionArr)
+                ' An option outside the poll is refused; one checked twice counts once.
+                If CInt(VoteOptionArr(Count)) < 0 Or CInt(VoteOptionArr(Count)) > UBound(VoteNumArr) Then BBS.GoToErr(15)
+                If InStr("," & VoteUserStr, "," & CStr(CInt(VoteOptionArr(Count)) + 1) & ",") > 0 Then Continue For
                 VoteNumArr(CInt(VoteOptionArr(Count))) = CInt(VoteNumArr(CInt(VoteOptionArr(Count)))) + 1
                 VoteUserStr = VoteUserStr + CStr(CInt(VoteOptionArr(Count)) + 1) + ","
                 UserNum = UserNum + 1
