@@ -73,6 +73,9 @@ Public Class AdminTests
         ' on this host OS (Windows names only) and Lj_Dir (drive letters) stay empty
         Assert.All(L.Keys.Except({"OS", "Lj_Dir", "CkObj"}), Sub(k) Assert.False(String.IsNullOrWhiteSpace(L(k)), k))
         Assert.True(L.Count = 42 AndAlso L("Cpu_Count") >= 1 AndAlso L("Cpu_Pagesize") >= 4096 AndAlso L("Memory_Count") > 0 AndAlso L("Port") = "8080")
+        Dim Cpu = IO.File.ReadAllText("/proc/cpuinfo"), MemMB = CLng(Regex.Match(IO.File.ReadAllText("/proc/meminfo"), "MemTotal:\s*(\d+)").Groups(1).Value) / 1024
+        Assert.Equal({Regex.Matches(Cpu, "^processor\s", RegexOptions.Multiline).Count.ToString(), Regex.Match(Cpu, "cpu family\s*:\s*(\d+)").Groups(1).Value}, {L("Cpu_Count"), L("Cpu_Level")})
+        Assert.InRange(Double.Parse(L("Memory_Count"), Globalization.CultureInfo.InvariantCulture), MemMB - 0.01, MemMB + 0.01)
         Assert.Contains("不支持组件&nbsp;&nbsp;No.Such&lt;Obj&gt;", B.PostBack("Admin_ServerInfo.aspx", Html, "ObjID", "No.Such<Obj>", "Submit1", "检测"))
         ' Win32_Processor through System.Management: Mono does not implement it, and the page alerts the message
         Assert.Contains("<script>alert('The method or operation is not implemented.')</script>", B.PostBack("Admin_ServerInfo.aspx", Html, "Button1", "查看CPU信息"))
@@ -111,6 +114,9 @@ Public Class AdminTests
         Assert.True(Not Listed(Old) AndAlso Listed(Old2) AndAlso Listed(Kept))   ' Kept, of the last two days, stays
         Assert.Contains("成功删除日志", B.PostBack(Url & 2, P1, "Submit", "清空事件"))
         Assert.True(Not Listed(Old2) AndAlso Listed(Kept))
+        Dim Link = U("甲<乙")
+        Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Link, "LinkURL", "http://x/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加")
+        Assert.Contains("站名为：" & WebUtility.HtmlEncode(Link) & "<", B.GetPage(Url & 2))
     End Sub
 
     <Fact>
@@ -151,8 +157,8 @@ Public Class AdminTests
         Dim Form = Function() Regex.Match(B.GetPage("Admin_Link.aspx"), "action='Admin_Link.aspx\?action=SaveEdit'.*?</form>", S).Value
         Assert.Contains("更新成功", Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Name, "LinkURL", "http://x/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加"))
         Dim I = Regex.Match(Form(), "LinkName(\d+)' size='30' value='" & Name).Groups(1).Value
-        Assert.Contains("批量更新成功", B.Post("Admin_Link.aspx?action=SaveEdit", Inputs(Form(), "LinkName" & I, Name & "x", "Introduce" & I, "i2").ToArray()))
-        Dim Row = Regex.Match(Form(), "value='(\d+)'></td><td class='forumrow'><b>名称：</b><input type='text' name='LinkName\d+' size='30' value='" & Name & "x'((?!LinkName).)*value='i2'")
+        Assert.Contains("批量更新成功", B.Post("Admin_Link.aspx?action=SaveEdit", Inputs(Form(), "LinkName" & I, Name & "x", "Introduce" & I, "i'2").ToArray()))
+        Dim Row = Regex.Match(Form(), "value='(\d+)'></td><td class='forumrow'><b>名称：</b><input type='text' name='LinkName\d+' size='30' value='" & Name & "x'((?!LinkName).)*value='i&#39;2'")
         Assert.Contains("删除成功", B.GetPage("Admin_Link.aspx?Action=Del&id=" & Row.Groups(1).Value))
         Assert.DoesNotContain(Name, B.GetPage("Admin_Link.aspx"))
     End Sub
@@ -173,6 +179,9 @@ Public Class AdminTests
         Dim F = Inputs(Regex.Match(List, "SaveEdit'.*?</form>", S).Value, "LinkName0", Name)
         Dim Serial = F(F.IndexOf("id") + 1)
         Assert.Contains("发现相同的序号：" & Serial, B.Post("Admin_Link.aspx?action=SaveEdit", F.Concat({"id", Serial}).ToArray()))
+        Assert.Equal(List, B.GetPage("Admin_Link.aspx"))
+        F(F.IndexOf("id") + 1) = "一"
+        Assert.Contains("序号只能是数字：一", B.Post("Admin_Link.aspx?action=SaveEdit", F.ToArray()))
         Assert.Equal(List, B.GetPage("Admin_Link.aspx"))
         Assert.DoesNotContain(Name, List)
     End Sub
@@ -201,14 +210,15 @@ Public Class AdminTests
 
     <Fact>
     Public Sub UserGrades_ListWithCounts_AddBatchUpdateDelete()
-        Dim B = Browser.Admin(), Name = U("等级"), Url = "Admin_UserGrade.aspx"
-        Dim Row = Function(N As String) Regex.Match(B.GetPage(Url), "value='(\d+)'><input name='GradeName(\d+)' type='text' size='13' value='" & N & "'>.*?</tr>", S)
+        Dim B = Browser.Admin(), Name = U("等级") & "'s", Url = "Admin_UserGrade.aspx"
+        Dim Row = Function(N As String) Regex.Match(B.GetPage(Url), "value='(\d+)'><input name='GradeName(\d+)' type='text' size='13' value='" & WebUtility.HtmlEncode(N) & "'>.*?</tr>", S)
         Assert.Matches("'Forumrow'>[1-9]\d*</td>", Row("新手上路").Value)
         Assert.Contains("添加成功", Submit(B, Url & "?Action=Add", "GradeName", Name, "GradeNum", "7", "GradePic", "l.gif", "UserMinPostNum", "50", "ClassID", "4", "Submit1", "添加等级"))
         Dim R = Row(Name), I = R.Groups(2).Value
         Assert.Matches("value='50'>.*value='4'>.*'Forumrow'>0</td>", R.Value)
         Dim Form = Regex.Match(B.GetPage(Url), "Action=Update'>.*?</form>", S).Value
         Assert.Contains("资料成功", B.Post(Url & "?Action=Update", Inputs(Form, "GradeName" & I, Name & "x", "UserMinPostNum" & I, "60").ToArray()))
+        Name = Name.Replace("'", "")   ' the batch update drops quotes
         Assert.Contains("value='60'", Row(Name & "x").Value)
         Assert.Contains("删除成功", B.GetPage(Url & "?Action=Del&GradeID=" & R.Groups(1).Value))
         Assert.DoesNotContain(Name, B.GetPage(Url))

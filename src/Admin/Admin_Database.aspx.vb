@@ -78,8 +78,9 @@ Namespace Admin
                 BBS.SuccMsg = "数据库压缩成功。"
                 BBS.BBS_Success()
                 BBS.Dispose()
-            Catch ex As Exception
-                BBS.SuccMsg = "数据库压缩失败，可能数据库正在使用，请稍候再试。"
+            Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException   ' Response.End of the message pages
+                BBS.ErrMsg = "数据库压缩失败，可能数据库正在使用，请稍候再试。"
+                BBS.BBS_Error()
                 BBS.Dispose()
             End Try
         End Sub
@@ -98,8 +99,9 @@ Namespace Admin
                     BBS.ErrMsg = "您输入的路径在服务器上可能不存在，备份数据库不成功！"
                     BBS.BBS_Error()
                 End If
-            Catch ex As Exception
-
+            Catch ex As Exception When Not TypeOf ex Is System.Threading.ThreadAbortException   ' Response.End of the message pages
+                BBS.ErrMsg = "备份数据库不成功：" & Server.HtmlEncode(ex.Message)
+                BBS.BBS_Error()
             End Try
         End Sub
     End Class

@@ -82,7 +82,7 @@ Public Class Admin_SendMessage
             db.ExecuteUpdate("Insert Into UserMessage(SendFrom,SendTo,Title,Content,SendTime,MessageSize,ReadYN,isDeleted,IP,MISDELETED) values('系统管理员','" & us & "','" & Text.CheckStr(Title.Value) & "','" & Text.CheckStr(Message.Value) & "','" & CType(BBS.BBSNowTime, String) & "'," & Text.Length(Message.Value) & ",0,0,'255.255.255.255',0)")
             UpdateMessageCount(us)
         Next
-        BBS.InsertLog("信息发送成功。本次共发送给&nbsp;" & totalrec & "&nbsp;个用户")
+        BBS.InsertLog("信息发送成功。本次共发送给 " & totalrec & " 个用户")
         BBS.SuccMsg = "信息发送成功。本次共发送给&nbsp;" & totalrec & "&nbsp;个用户"
         BBS.BBS_Success()
     End Sub

@@ -100,10 +100,10 @@ Namespace Web
                     Dim tmp As String
                     tmp = Replace(LinkListReV, "{变量}", I)
                     tmp = Replace(tmp, "{$ID}", trs(I)(0))
-                    tmp = Replace(tmp, "{$LinkName}", trs(I)(1))
-                    tmp = Replace(tmp, "{$LinkURL}", trs(I)(2))
-                    tmp = Replace(tmp, "{$Logo}", trs(I)(3))
-                    tmp = Replace(tmp, "{$Introduce}", trs(I)(4))
+                    tmp = Replace(tmp, "{$LinkName}", Server.HtmlEncode(trs(I)(1)))
+                    tmp = Replace(tmp, "{$LinkURL}", Server.HtmlEncode(trs(I)(2)))
+                    tmp = Replace(tmp, "{$Logo}", Server.HtmlEncode(trs(I)(3)))
+                    tmp = Replace(tmp, "{$Introduce}", Server.HtmlEncode(trs(I)(4)))
                     LinkListString = LinkListString & tmp
                 Next
                 LinkListString = LinkListString & LinkListReBottom
@@ -126,6 +126,11 @@ Namespace Web
             Dim strW() As String = Split(ID, ",")
             Dim strSW As String
             For I = 0 To strW.Length - 1
+                If Not Forum.Model.Text.IsNumeric(strW(I)) Then
+                    ErrMsg = "序号只能是数字：" & Server.HtmlEncode(strW(I)) & ",请返回仔细检查。"
+                    ErrBoo = True
+                    Exit For
+                End If
                 strSW = "," & strW(I) & ","
                 If InStr(strS, strSW) > 0 Then
                     If InStr(Len(strSW) - 1 + InStr(strS, strSW), strS, strSW) > 0 Then

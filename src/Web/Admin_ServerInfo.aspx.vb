@@ -101,9 +101,9 @@ Public Class Admin_ServerInfo
         OS.Text = SysVS()                                    '操作系统
         IE.Text = IE_Version()                             'IE版本
         IIS.Text = Request.ServerVariables("Server_SoftWare") 'IIS版本
-        ' TickCount is in milliseconds, so dividing by 3,600,000 gives hours of uptime. For
-        ' example, 90,000,000 ms shows as 25.00.
-        TickCount.Text = (System.Environment.TickCount / (60 * 60 * 1000)).ToString("N2")
+        ' The Stopwatch timestamp counts from the system start in 64 bits (TickCount, 32-bit, wraps
+        ' after 24.9 days), so timestamp / frequency / 3,600 gives hours of uptime: 90,000 s shows as 25.00.
+        TickCount.Text = (Stopwatch.GetTimestamp() / Stopwatch.Frequency / (60 * 60)).ToString("N2")
         ' The script timeout is shown in seconds.
         Ser_TimeOut.Text = Server.ScriptTimeout               '脚本超时时间
         Su_PATH.Text = Request.ServerVariables("APPL_PHYSICAL_PATH") '程序所在文件位置
@@ -124,8 +124,8 @@ Public Class Admin_ServerInfo
 
         GlobalMemoryStatus(MemoryInfo) '内存使用情况
         Memory_OnUse.Text = MemoryInfo.dwMemoryLoad.ToString & "%"  '已使用内存的百分比
-        ' The UInt32 fields go through ToString and CLng because VB on this framework has no
-        ' unsigned arithmetic. Dividing by 1,048,576 turns bytes into MB, so 536,870,912 shows as
+        ' The UIntPtr fields go through ToString and CLng because VB has no arithmetic on
+        ' them. Dividing by 1,048,576 turns bytes into MB, so 536,870,912 shows as
         ' 512.00.
         Memory_Count.Text = (CLng(MemoryInfo.dwTotalPhys.ToString) / (1024 * 1024)).ToString("N2")          '总物理内存数（单位：MB）
         Memory_CanUse.Text = (CLng(MemoryInfo.dwAvailPhys.ToString) / (1024 * 1024)).ToString("N2")          '可使用物理内存数
@@ -191,7 +191,7 @@ Public Class Admin_ServerInfo
                     Case 0
                         osInfor = "Microsoft Windows 95"
                     Case 10
-                        If po.Version.Revision.ToString() = "2222A" Then
+                        If po.Version.Build = 2222 Then
                             osInfor = "Microsoft Windows 98 Second Edition"
                         Else
                             osInfor = "Windows 98"
@@ -224,8 +224,10 @@ Public Class Admin_ServerInfo
         Dim myRegistryKey As Microsoft.Win32.RegistryKey
         myRegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey _
          ("SOFTWARE\Microsoft\Internet Explorer\Version Vector")
-        ' The fallback text is used when the "IE" value is absent from the key.
+        ' The fallback text is used when the key or its "IE" value is absent.
+        If myRegistryKey Is Nothing Then Return "未知浏览器"
         Dim ieversion As String = myRegistryKey.GetValue("IE", "未知浏览器").ToString()
+        myRegistryKey.Close()
         Return ieversion
     End Function
     '获取Cpu信息
@@ -327,36 +329,37 @@ Public Class Admin_ServerInfo
     End Sub
 
     ''' <summary>
-    ''' The structure is passed ByRef to GlobalMemoryStatus, so the field order and the 32-bit
-    ''' widths must mirror the native memory status structure. Reordering the fields would shift
-    ''' every value.
+    ''' The structure is passed ByRef to GlobalMemoryStatus, so the field order and widths must
+    ''' mirror the native memory status structure (the sizes are pointer-wide, SIZE_T).
+    ''' Reordering the fields would shift every value.
     ''' </summary>
     Public Structure MEMORY_INFO
         Public dwLength As UInt32            '结构大小
         Public dwMemoryLoad As UInt32        '已使用内存的百分比
-        Public dwTotalPhys As UInt32         '总物理内存数（单位：Byte）
-        Public dwAvailPhys As UInt32         '可使用物理内存数
-        Public dwTotalPageFile As UInt32     '交换文件总大小
-        Public dwAvailPageFile As UInt32     '可使用交换文件总大小
-        Public dwTotalVirtual As UInt32      '总虚拟内存数
-        Public dwAvailVirtual As UInt32      '可使用虚拟内存
+        Public dwTotalPhys As UIntPtr        '总物理内存数（单位：Byte）
+        Public dwAvailPhys As UIntPtr        '可使用物理内存数
+        Public dwTotalPageFile As UIntPtr    '交换文件总大小
+        Public dwAvailPageFile As UIntPtr    '可使用交换文件总大小
+        Public dwTotalVirtual As UIntPtr     '总虚拟内存数
+        Public dwAvailVirtual As UIntPtr     '可使用虚拟内存
     End Structure
 
     ''' <summary>
-    ''' The structure is passed ByRef to GetSystemInfo, so its fields are read by position. The
+    ''' The structure is passed ByRef to GetSystemInfo, so its fields are read by position, with
+    ''' the native widths (pointers and the mask pointer-wide, level and revision 16-bit). The
     ''' order must not be changed.
     ''' </summary>
     Public Structure CPU_INFO
         Public dwOemId As UInt32                  '与硬件密切相关的联合结构的保留域
         Public dwPageSize As UInt32               '页面大小及由操作系统的页面大小
-        Public lpMinAppAddress As UInt32          '指向最低内存地址的指针，一般为0x10000
-        Public lpMaxAppAddress As UInt32        '内存地址上址
-        Public dwActiveProcessorMask As UInt32  '对称多处理器（SMP）系统中被配置处理器的有效掩码
+        Public lpMinAppAddress As IntPtr          '指向最低内存地址的指针，一般为0x10000
+        Public lpMaxAppAddress As IntPtr        '内存地址上址
+        Public dwActiveProcessorMask As UIntPtr  '对称多处理器（SMP）系统中被配置处理器的有效掩码
         Public dwNumberOrfProcessors As UInt32  '处理器数
         Public dwProcessorType As UInt32        '当前处理器类型 386=386 486=486 Pentium=586
         Public dwAllocationGranularity As UInt32    '操作系统分配开始内存地址时使用的粒度
-        Public wProcessorLevel As UInt32           '系统的处理器的级别
-        Public wProcessorRevision As UInt32        '系统的处理器的版本
+        Public wProcessorLevel As UInt16           '系统的处理器的级别
+        Public wProcessorRevision As UInt16        '系统的处理器的版本
     End Structure
 
 End Class

@@ -79,10 +79,10 @@ Namespace Web
                     ' Column positions are 0 ID, 1 content, 2 time, 4 user name and 6 IP. If the
                     ' returned column order changes, the wrong values land in these cells.
                     tmpstr = Replace(MsgStr, "{$ID}", CStr(mstr(i)(0)))
-                    tmpstr = Replace(tmpstr, "{$LogContent}", CStr(mstr(i)(1)))
+                    tmpstr = Replace(tmpstr, "{$LogContent}", Server.HtmlEncode(CStr(mstr(i)(1))))
                     tmpstr = Replace(tmpstr, "{$AddTime}", CStr(mstr(i)(2)))
-                    tmpstr = Replace(tmpstr, "{$LogIP}", CStr(mstr(i)(6)))
-                    tmpstr = Replace(tmpstr, "{$UserName}", CStr(mstr(i)(4)))
+                    tmpstr = Replace(tmpstr, "{$LogIP}", Server.HtmlEncode(CStr(mstr(i)(6))))
+                    tmpstr = Replace(tmpstr, "{$UserName}", Server.HtmlEncode(CStr(mstr(i)(4))))
                     MakeSearch = MakeSearch & tmpstr
 
                 Next

@@ -205,9 +205,9 @@ Public Class Admin_UserGrade
         For i = 0 To Rows.Length - 1
 
             Tmp = Replace(Template_Each, "{$GradeID}", CStr(Rows(i)(0)))
-            Tmp = Replace(Tmp, "{$GradeName}", CStr(Rows(i)(1)))
+            Tmp = Replace(Tmp, "{$GradeName}", Server.HtmlEncode(CStr(Rows(i)(1))))
             Tmp = Replace(Tmp, "{$GradeNum}", CStr(Rows(i)(2)))
-            Tmp = Replace(Tmp, "{$GradePic}", CStr(Rows(i)(3)))
+            Tmp = Replace(Tmp, "{$GradePic}", Server.HtmlEncode(CStr(Rows(i)(3))))
             Tmp = Replace(Tmp, "{$UserMinPostNum}", CStr(Rows(i)(4)))
             Tmp = Replace(Tmp, "{$ClassID}", CStr(Rows(i)(5)))
             Tmp = Replace(Tmp, "{$UserCount}", CStr(BBS.Admin_UserGrade_GetUserCount(CType(Rows(i)(0), Integer))))

@@ -1,26 +1,30 @@
 /* Stand-in for the two Windows kernel32.dll functions that src/Web/Admin_ServerInfo.aspx.vb
  * declares (GetSystemInfo, GlobalMemoryStatus). kernel32.dll exists only on Windows and cannot be
- * had here; this Linux library fills the page's own structures (CPU_INFO: ten UInt32 fields;
- * MEMORY_INFO: eight UInt32 fields, in declaration order, no padding) from sysconf, /proc/cpuinfo,
- * /proc/meminfo and /proc/self/status. The 32-bit fields show what a 32-bit Windows process sees:
- * x86 architecture (OEM id 0, processor type 586), 32-bit address limits, and memory sizes
- * over 4 GB clamped to 0xFFFFFFFF, as GlobalMemoryStatus does. Mono loads it as libkernel32.so. */
+ * had here; this Linux library fills the Windows structures SYSTEM_INFO and MEMORYSTATUS, with
+ * their native layout (pointer-wide addresses, mask and sizes; 16-bit processor level and
+ * revision), from sysconf, /proc/cpuinfo, /proc/meminfo and /proc/self/status. The values are
+ * what a Windows process of the same width sees: x86-64 (OEM id 9, processor type 8664) or x86
+ * (0, 586), and, in a 32-bit process, memory sizes over 4 GB clamped to 0xFFFFFFFF as
+ * GlobalMemoryStatus does. Mono loads it as libkernel32.so. */
 #include <stdint.h>
+#include <stddef.h>
 #include <stdio.h>
 #include <string.h>
 #include <unistd.h>
 #include <sys/resource.h>
 
 typedef struct {
-    uint32_t dwOemId, dwPageSize, lpMinAppAddress, lpMaxAppAddress, dwActiveProcessorMask,
-             dwNumberOfProcessors, dwProcessorType, dwAllocationGranularity,
-             wProcessorLevel, wProcessorRevision;
-} CPU_INFO;
+    uint32_t dwOemId, dwPageSize;
+    void *lpMinimumApplicationAddress, *lpMaximumApplicationAddress;
+    uintptr_t dwActiveProcessorMask;
+    uint32_t dwNumberOfProcessors, dwProcessorType, dwAllocationGranularity;
+    uint16_t wProcessorLevel, wProcessorRevision;
+} SYSTEM_INFO;
 
 typedef struct {
-    uint32_t dwLength, dwMemoryLoad, dwTotalPhys, dwAvailPhys, dwTotalPageFile, dwAvailPageFile,
-             dwTotalVirtual, dwAvailVirtual;
-} MEMORY_INFO;
+    uint32_t dwLength, dwMemoryLoad;
+    size_t dwTotalPhys, dwAvailPhys, dwTotalPageFile, dwAvailPageFile, dwTotalVirtual, dwAvailVirtual;
+} MEMORYSTATUS;
 
 /* Value of the first line in file that starts with key, number after the ':' (-1 if none). */
 static long long field(const char *file, const char *key)
@@ -39,12 +43,12 @@ static long long field(const char *file, const char *key)
     return v;
 }
 
-static uint32_t clamp(long long v)
+static size_t clamp(long long v)
 {
-    return v < 0 ? 0 : v > 0xFFFFFFFFLL ? 0xFFFFFFFFu : (uint32_t)v;
+    return v < 0 ? 0 : (unsigned long long)v > (size_t)-1 ? (size_t)-1 : (size_t)v;
 }
 
-void GetSystemInfo(CPU_INFO *p)
+void GetSystemInfo(SYSTEM_INFO *p)
 {
     long n = sysconf(_SC_NPROCESSORS_ONLN);
     long long family = field("/proc/cpuinfo", "cpu family");
@@ -52,19 +56,20 @@ void GetSystemInfo(CPU_INFO *p)
     long long stepping = field("/proc/cpuinfo", "stepping");
     if (n < 1) n = 1;
     memset(p, 0, sizeof *p);
-    p->dwOemId = 0;                         /* PROCESSOR_ARCHITECTURE_INTEL */
+    int wide = sizeof(void *) == 8, bits = wide ? 64 : 32;
+    p->dwOemId = wide ? 9 : 0;              /* PROCESSOR_ARCHITECTURE_AMD64 / _INTEL */
     p->dwPageSize = (uint32_t)sysconf(_SC_PAGESIZE);
-    p->lpMinAppAddress = 0x00010000u;
-    p->lpMaxAppAddress = 0x7FFEFFFFu;
-    p->dwActiveProcessorMask = n >= 32 ? 0xFFFFFFFFu : (1u << n) - 1;
+    p->lpMinimumApplicationAddress = (void *)0x00010000;
+    p->lpMaximumApplicationAddress = (void *)(wide ? (uintptr_t)0x7FFFFFFEFFFFULL : 0x7FFEFFFFu);
+    p->dwActiveProcessorMask = n >= bits ? (uintptr_t)-1 : ((uintptr_t)1 << n) - 1;
     p->dwNumberOfProcessors = (uint32_t)n;
-    p->dwProcessorType = 586;               /* PROCESSOR_INTEL_PENTIUM */
+    p->dwProcessorType = wide ? 8664 : 586; /* PROCESSOR_AMD_X8664 / PROCESSOR_INTEL_PENTIUM */
     p->dwAllocationGranularity = 65536;
-    p->wProcessorLevel = family > 0 ? (uint32_t)family : 6;
-    p->wProcessorRevision = model >= 0 && stepping >= 0 ? (uint32_t)((model << 8) | stepping) : 0;
+    p->wProcessorLevel = family > 0 ? (uint16_t)family : 6;
+    p->wProcessorRevision = model >= 0 && stepping >= 0 ? (uint16_t)((model << 8) | stepping) : 0;
 }
 
-void GlobalMemoryStatus(MEMORY_INFO *p)
+void GlobalMemoryStatus(MEMORYSTATUS *p)
 {
     long long total = field("/proc/meminfo", "MemTotal") * 1024;
     long long avail = field("/proc/meminfo", "MemAvailable") * 1024;
