@@ -186,7 +186,7 @@ Public Class Index
         End If
         If LinkList.Length > 0 Then
             For I = 0 To LinkList.Length - 1
-                Temp &= "<a href=" & LinkList(I).Item(1) & " target=""_blank""><img height=31 src=" & LinkList(I).Item(2) & " width=88 border=0 Title='网站:" & LinkList(I).Item(0) & vbCrLf & "说明:" & LinkList(I).Item(3) & "'></a>&nbsp;"
+                Temp &= "<a href=""" & Server.HtmlEncode(LinkList(I).Item(1)) & """ target=""_blank""><img height=31 src=""" & Server.HtmlEncode(LinkList(I).Item(2)) & """ width=88 border=0 Title='网站:" & Server.HtmlEncode(LinkList(I).Item(0)) & vbCrLf & "说明:" & Server.HtmlEncode(LinkList(I).Item(3)) & "'></a>&nbsp;"
             Next
         End If
         TemplateStr = Replace(TemplateStr, "{链接内容}", Temp)
