@@ -119,7 +119,7 @@ Partial Public Class Publics
 
     ''' <summary>删除收藏（收藏ID用逗号隔开），只删当前会员自己的。</summary>
     Public Sub FavListDel(ByVal IDList As String)
-        Dim IDs As String = MemberIDList(IDList)
+        Dim IDs As String = NumericIDList(IDList)
         If IDs = "" Then Exit Sub
         Dim db As New Data.SqlDatabase
         db("@UserName", SqlDbType.NVarChar) = MemberName
@@ -194,7 +194,7 @@ Partial Public Class Publics
         If UserName = "" Then Exit Sub
         Dim IDWhere As String = ""
         If DelAll <> 1 Then
-            Dim IDs As String = MemberIDList(IDList)
+            Dim IDs As String = NumericIDList(IDList)
             If IDs = "" Then Exit Sub
             IDWhere = " And ID In (" & IDs & ")"
         End If
@@ -266,7 +266,7 @@ Partial Public Class Publics
 #End Region
 
     ' 逗号隔开的ID中的数字，重新用逗号连起来；没有时为 ""。
-    Private Shared Function MemberIDList(ByVal IDList As String) As String
+    Private Shared Function NumericIDList(ByVal IDList As String) As String
         If IDList Is Nothing Then Return ""
         Dim Result As String = ""
         Dim ID As String
