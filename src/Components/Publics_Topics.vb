@@ -207,7 +207,7 @@ Partial Public Class Publics
             db("@TopicID", SqlDbType.Int) = TopicID
             db("@Title", SqlDbType.NVarChar) = Title
             db.ExecuteUpdate("Update BBSReply Set Title=@Title Where TopicID=@TopicID And IsTopic=0")
-            Cache.DelCache("SmallBoard_" & TopicParentID(db, BoardID))
+            Cache.DelCache("SmallBoard_" & ParentBoardID(db, BoardID))
             db("@TopicID", SqlDbType.Int) = TopicID
             Dim IsTop As Integer = IntOf(db.ExecuteScalar("Select IsTop From BBSTopic Where ID=@TopicID"))
             DropTopicCache(BoardID, IsTop = 2)
@@ -218,7 +218,7 @@ Partial Public Class Publics
     ''' <summary>版块的上级分区ID（没有这个版块时为 0）。</summary>
     Public Function SavePostGetParentBoardID(ByVal BoardID As Integer) As Integer
         Dim db As New Data.SqlDatabase
-        Dim ParentID As Integer = TopicParentID(db, BoardID)
+        Dim ParentID As Integer = ParentBoardID(db, BoardID)
         db.Dispose()
         Return ParentID
     End Function
@@ -306,7 +306,7 @@ Partial Public Class Publics
                 End If
             End If
         End If
-        Dim ParentID As Integer = TopicParentID(db, BoardID)
+        Dim ParentID As Integer = ParentBoardID(db, BoardID)
         db.Dispose()
         Table.Rows.Add(New Object() {IIf(Found, 0, 1), Title, UserName, ParentID})
         Return TopicSetRows(Table)
@@ -488,7 +488,7 @@ Partial Public Class Publics
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@ToBoardID", SqlDbType.Int) = ToBoardID
         db.ExecuteUpdate("Update FavList Set BoardID=@ToBoardID Where TopicID=@TopicID")
-        Dim FromParentID As Integer = TopicParentID(db, BoardID)
+        Dim FromParentID As Integer = ParentBoardID(db, BoardID)
         db.Dispose()
         Cache.DelCache("SmallBoard_" & FromParentID)
         DropTopicCache(BoardID, True)
@@ -599,7 +599,7 @@ Partial Public Class Publics
         Return Rows
     End Function
 
-    Private Function TopicParentID(ByVal db As Data.SqlDatabase, ByVal BoardID As Integer) As Integer
+    Private Function ParentBoardID(ByVal db As Data.SqlDatabase, ByVal BoardID As Integer) As Integer
         db("@BoardID", SqlDbType.Int) = BoardID
         Return IntOf(db.ExecuteScalar("Select ParentID From Board Where BoardID=@BoardID"))
     End Function
