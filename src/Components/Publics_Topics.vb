@@ -242,9 +242,8 @@ Partial Public Class Publics
         db("@TitleStyle", SqlDbType.NVarChar) = TitleStyle
         db("@Icon", SqlDbType.NVarChar) = Icon
         db("@Length", SqlDbType.Int) = Length
-        Dim NewID As Object = db.ExecuteScalar("Insert Into BBSTopic (BoardID, Title, UserName, PostTime, Hits, ReplyNum, UserID, IP, State, IsVote, VoteNum, LastReplyUser, LastReplyTime, TitleStyle, Icon, IsDigest, IsLock, IsTop, Length) " & _
-            "Values (@BoardID, @Title, @UserName, @PostTime, 0, 0, @UserID, @IP, 0, @IsVote, 0, @UserName, @PostTime, @TitleStyle, @Icon, 0, 0, 0, @Length); Select SCOPE_IDENTITY()")
-        Dim TopicID As Integer = IntOf(NewID)
+        Dim TopicID As Integer = IntOf(db.ExecuteScalar("Insert Into BBSTopic (BoardID, Title, UserName, PostTime, Hits, ReplyNum, UserID, IP, State, IsVote, VoteNum, LastReplyUser, LastReplyTime, TitleStyle, Icon, IsDigest, IsLock, IsTop, Length) " & _
+            "Values (@BoardID, @Title, @UserName, @PostTime, 0, 0, @UserID, @IP, 0, @IsVote, 0, @UserName, @PostTime, @TitleStyle, @Icon, 0, 0, 0, @Length); Select SCOPE_IDENTITY()"))
         db("@TopicID", SqlDbType.Int) = TopicID
         db("@BoardID", SqlDbType.Int) = BoardID
         db("@Title", SqlDbType.NVarChar) = Title
