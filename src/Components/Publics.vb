@@ -455,11 +455,11 @@ Partial Public Class Publics
         If IsAdmin Or FoundManage() Then Exit Sub
         If BoardClassID > 0 And BoardClassID <> GuestClassID Then
             Dim Allowed As Boolean
-            If BoardClassID > 5 Then
+            If BoardClassID > GuestClassID Then
                 Allowed = (ClassID = BoardClassID) Or (ClassID >= 1 And ClassID <= 3)
             Else
                 Dim Rank As Integer = ClassID
-                If Rank > 5 Then Rank = 4
+                If Rank > GuestClassID Then Rank = 4
                 Allowed = (Rank <= BoardClassID)
             End If
             If Not Allowed Then GoToErr(49)
