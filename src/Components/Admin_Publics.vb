@@ -30,9 +30,7 @@ Namespace Components
         End Property
 
         Sub Write(ByVal Str As String)
-            Dim Content As System.Web.HttpContext
-            Content = System.Web.HttpContext.Current
-            Content.Response.Write(Str)
+            System.Web.HttpContext.Current.Response.Write(Str)
         End Sub
 
         Sub Head()
