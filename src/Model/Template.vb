@@ -67,18 +67,14 @@ Public Class Template
             ShowMsg("模版不存在")
             StopWrite()
         End If
-        Dim Str
-        Str = GetStr(TempName)
-        Return WriteReplace(Str)
+        Return WriteReplace(GetStr(TempName))
     End Function
     Public Function ReadTemplate() As String
         If Not IsFound(TmName) Then
             ShowMsg("模版不存在")
             StopWrite()
         End If
-        Dim Str
-        Str = GetStr(TmName)
-        Return WriteReplace(Str)
+        Return WriteReplace(GetStr(TmName))
     End Function
 
     Public Function EditTempLate(ByVal TempName, ByVal FileContent)
