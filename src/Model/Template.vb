@@ -92,15 +92,15 @@ Public Class Template
     End Function
 
     Private Function GetStr(ByVal TempName As String) As String
-        Dim LFG, RFG, A, B, Temp
-        LFG = "[" & TempName & "]"
-        RFG = "[/" & TempName & "]"
-        A = InStr(TemplateContent, LFG)
+        Dim OpenTag, CloseTag, A, B, Temp
+        OpenTag = "[" & TempName & "]"
+        CloseTag = "[/" & TempName & "]"
+        A = InStr(TemplateContent, OpenTag)
         ' The search for the closing tag starts after the opening tag. For "[a]xy[/a]": A=1, B=6,
         ' Mid(…, 4, 2) gives "xy".
-        B = InStr(A + Len(LFG), TemplateContent, RFG)
+        B = InStr(A + Len(OpenTag), TemplateContent, CloseTag)
         Try
-            Temp = Mid(TemplateContent, A + Len(LFG), (B - A) - Len(LFG))
+            Temp = Mid(TemplateContent, A + Len(OpenTag), (B - A) - Len(OpenTag))
         Catch
             ShowMsg("在处理[" & TempName & "]模版时出错")
             StopWrite()
