@@ -205,8 +205,8 @@ Public Class BBSCount
     Private Function ListReply() As String
 
         Dim i As Integer
-        Dim temp As String, reader As SqlClient.SqlDataReader, dfgdd As DateTime
-        Dim str1 As String = BBS.Template.ReadTemplate("循环发贴情况")
+        Dim temp As String, reader As SqlClient.SqlDataReader, RowDate As DateTime
+        Dim RowTemplate As String = BBS.Template.ReadTemplate("循环发贴情况")
         Dim ReplyCount(9) As Integer
         Dim m As Integer = 1
 
@@ -239,8 +239,8 @@ Public Class BBSCount
 
         ' Row i is the day i days before today, labelled with month, day and weekday name.
         For i = 0 To 9
-            dfgdd = System.DateTime.Now.AddDays(-i)
-            temp = Replace(str1, "{日期}", Month(dfgdd) & "月" & Day(dfgdd) & "日&nbsp;[" & WeekdayName(Weekday(dfgdd), False, FirstDayOfWeek.Sunday) & "]")
+            RowDate = System.DateTime.Now.AddDays(-i)
+            temp = Replace(RowTemplate, "{日期}", Month(RowDate) & "月" & Day(RowDate) & "日&nbsp;[" & WeekdayName(Weekday(RowDate), False, FirstDayOfWeek.Sunday) & "]")
             ' Bars are scaled so the busiest of the ten days is 430 wide, with the ratio rounded
             ' to two places first: 50 posts against a peak of 200 gives 0.25 * 430 = 107.5.
             temp = Replace(temp, "{图长}", CDbl(FormatNumber(ReplyCount(i) / m, 2)) * 430)
