@@ -52,10 +52,10 @@ Public Class BBSCount
         Dim DR As DataRow()
         Dim Dr1 As DataRow()
         Dim i, j As Integer
-        Dim dbgs As Integer = 0
-        Dim dbg As Integer = 0
-        Dim dbg1 As String = ""
-        Dim H As Integer = 0
+        Dim MostTopics As Integer = 0
+        Dim BoardCount As Integer = 0
+        Dim BusiestBoardName As String = ""
+        Dim BusiestBoardID As Integer = 0
         ' One cache object is retargeted by Name, so every IsEmpty or Value call must follow its
         ' own Name assignment.
         BBS.Cache.Name = "BigBoard"
@@ -71,16 +71,16 @@ Public Class BBSCount
                 End If
                 Dr1 = BBS.Cache.Value
                 For j = 0 To Dr1.Length - 1
-                    ' dbg counts every small board under every big board and is shown as the board
+                    ' BoardCount counts every small board under every big board and is shown as the board
                     ' total.
-                    dbg = dbg + 1
+                    BoardCount = BoardCount + 1
                     ' The busiest board is the one with the most topics in column 7; the strict
                     ' comparison keeps the first board on ties and never picks a board with 0
-                    ' topics, leaving H at 0 and dbg1 empty.
-                    If dbgs < Dr1(j).Item(7) Then
-                        dbgs = Dr1(j).Item(7)
-                        H = Dr1(j).Item(1)
-                        dbg1 = Dr1(j).Item(2)
+                    ' topics, leaving BusiestBoardID at 0 and BusiestBoardName empty.
+                    If MostTopics < Dr1(j).Item(7) Then
+                        MostTopics = Dr1(j).Item(7)
+                        BusiestBoardID = Dr1(j).Item(1)
+                        BusiestBoardName = Dr1(j).Item(2)
                         BoardTopics = Dr1(j).Item(7)
                         BoardReplies = Dr1(j).Item(8)
                     End If
@@ -120,12 +120,12 @@ Public Class BBSCount
         ' 25.00.
         str = Replace(str, "{发帖会员占总数}", FormatNumber(CDbl(TopicCount / BBS.UserCount) * 100, 2))
         str = Replace(str, "{平均每人发帖数}", FormatNumber(CDbl(BBS.AllReplyCount / BBS.UserCount), 2))
-        str = Replace(str, "{论坛数}", dbg)
+        str = Replace(str, "{论坛数}", BoardCount)
         str = Replace(str, "{主题总数}", BBS.AllTopicCount)
         str = Replace(str, "{贴子总数}", BBS.AllReplyCount)
         str = Replace(str, "{平均回复次数}", FormatNumber(CDbl(BBS.AllReplyCount / Math.Max(1, BBS.AllTopicCount)), 2))
-        str = Replace(str, "{版块名称}", Server.HtmlEncode(dbg1))
-        str = Replace(str, "{版块ID}", H)
+        str = Replace(str, "{版块名称}", Server.HtmlEncode(BusiestBoardName))
+        str = Replace(str, "{版块ID}", BusiestBoardID)
         str = Replace(str, "{主题数}", BoardTopics)
         str = Replace(str, "{贴子数}", BoardReplies)
         str = Replace(str, "{HOT版块ID}", Express)
