@@ -46,7 +46,7 @@ Public Class BBSCount
     End Sub
 
     Private Function StyleData()
-        Dim BoardID, TopicCount, HotTopic, Express, ViewCount, ViewBoard, BoardTopics, BoardReplies As Integer
+        Dim ManagerCount, PosterCount, HotTopic, HotBoard, ViewTopicID, ViewBoard, BoardTopics, BoardReplies As Integer
         Dim ReplyTopic, ViewTopic As String
         Dim str As String
         Dim DR As DataRow()
@@ -98,12 +98,12 @@ Public Class BBSCount
             DR = BBS.Cache.Value
         End If
 
-        BoardID = DR(0).Item(0)
-        TopicCount = DR(0).Item(1)
+        ManagerCount = DR(0).Item(0)
+        PosterCount = DR(0).Item(1)
         HotTopic = DR(0).Item(2)
-        Express = DR(0).Item(3)
+        HotBoard = DR(0).Item(3)
         ReplyTopic = DR(0).Item(4)
-        ViewCount = DR(0).Item(5)
+        ViewTopicID = DR(0).Item(5)
         ViewBoard = DR(0).Item(6)
         ViewTopic = DR(0).Item(7)
 
@@ -113,12 +113,12 @@ Public Class BBSCount
         str = Replace(str, "{页面名称}", BBS.Stats)
         str = Replace(str, "{会员总数}", BBS.UserCount)
         str = Replace(str, "{新会员}", BBS.NewUser)
-        str = Replace(str, "{管理成员}", BoardID)
-        str = Replace(str, "{发帖会员}", TopicCount)
-        str = Replace(str, "{未发帖会员}", BBS.UserCount - TopicCount)
+        str = Replace(str, "{管理成员}", ManagerCount)
+        str = Replace(str, "{发帖会员}", PosterCount)
+        str = Replace(str, "{未发帖会员}", BBS.UserCount - PosterCount)
         ' Share of members who have posted, as a percentage: 30 posters out of 120 members gives
         ' 25.00.
-        str = Replace(str, "{发帖会员占总数}", FormatNumber(CDbl(TopicCount / BBS.UserCount) * 100, 2))
+        str = Replace(str, "{发帖会员占总数}", FormatNumber(CDbl(PosterCount / BBS.UserCount) * 100, 2))
         str = Replace(str, "{平均每人发帖数}", FormatNumber(CDbl(BBS.AllReplyCount / BBS.UserCount), 2))
         str = Replace(str, "{论坛数}", BoardCount)
         str = Replace(str, "{主题总数}", BBS.AllTopicCount)
@@ -128,11 +128,11 @@ Public Class BBSCount
         str = Replace(str, "{版块ID}", BusiestBoardID)
         str = Replace(str, "{主题数}", BoardTopics)
         str = Replace(str, "{贴子数}", BoardReplies)
-        str = Replace(str, "{HOT版块ID}", Express)
+        str = Replace(str, "{HOT版块ID}", HotBoard)
         str = Replace(str, "{HOT贴子ID}", HotTopic)
         str = Replace(str, "{回复最多的主题}", Server.HtmlEncode(ReplyTopic))
         str = Replace(str, "{VIEW版块ID}", ViewBoard)
-        str = Replace(str, "{VIEW贴子ID}", ViewCount)
+        str = Replace(str, "{VIEW贴子ID}", ViewTopicID)
         str = Replace(str, "{人气最强的主题}", Server.HtmlEncode(ViewTopic))
         str = Replace(str, "{循环发贴情况}", ListReply())
         str = Replace(str, "{循环管理员}", ListAdmin())
