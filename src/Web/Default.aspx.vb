@@ -118,12 +118,12 @@ Public Class BBSCount
         str = Replace(str, "{未发帖会员}", BBS.UserCount - PosterCount)
         ' Share of members who have posted, as a percentage: 30 posters out of 120 members gives
         ' 25.00.
-        str = Replace(str, "{发帖会员占总数}", FormatNumber(CDbl(PosterCount / BBS.UserCount) * 100, 2))
-        str = Replace(str, "{平均每人发帖数}", FormatNumber(CDbl(BBS.AllReplyCount / BBS.UserCount), 2))
+        str = Replace(str, "{发帖会员占总数}", FormatNumber(PosterCount / BBS.UserCount * 100, 2))
+        str = Replace(str, "{平均每人发帖数}", FormatNumber(BBS.AllReplyCount / BBS.UserCount, 2))
         str = Replace(str, "{论坛数}", BoardCount)
         str = Replace(str, "{主题总数}", BBS.AllTopicCount)
         str = Replace(str, "{贴子总数}", BBS.AllReplyCount)
-        str = Replace(str, "{平均回复次数}", FormatNumber(CDbl(BBS.AllReplyCount / Math.Max(1, BBS.AllTopicCount)), 2))
+        str = Replace(str, "{平均回复次数}", FormatNumber(BBS.AllReplyCount / Math.Max(1, BBS.AllTopicCount), 2))
         str = Replace(str, "{版块名称}", Server.HtmlEncode(BusiestBoardName))
         str = Replace(str, "{版块ID}", BusiestBoardID)
         str = Replace(str, "{主题数}", BoardTopics)
