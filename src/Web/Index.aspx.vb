@@ -136,16 +136,16 @@ Public Class Index
             AllTopicCount = Replace(AllTopicCount, "{上次访问时间}", BBS.MyLastLoginTime)
             AllTopicCount = Replace(AllTopicCount, "{用户名}", BBS.MemberName)
         Else
-            AllTopicCount = Replace(AllTopicCount, "{用户积分}", CInt(0))
+            AllTopicCount = Replace(AllTopicCount, "{用户积分}", 0)
             AllTopicCount = Replace(AllTopicCount, "{用户等级}", "游客")
             AllTopicCount = Replace(AllTopicCount, "{短信息}", "")
             AllTopicCount = Replace(AllTopicCount, "{现在时间}", BBS.BBSNowTime)
             AllTopicCount = Replace(AllTopicCount, "{上次访问时间}", BBS.BBSNowTime)
             AllTopicCount = Replace(AllTopicCount, "{用户名}", "")
         End If
-        AllTopicCount = Replace(AllTopicCount, "{论坛主题}", CInt(BBS.AllTopicCount))
-        AllTopicCount = Replace(AllTopicCount, "{论坛贴子}", CInt(BBS.AllReplyCount))
-        AllTopicCount = Replace(AllTopicCount, "{论坛会员}", CInt(BBS.UserCount))
+        AllTopicCount = Replace(AllTopicCount, "{论坛主题}", BBS.AllTopicCount)
+        AllTopicCount = Replace(AllTopicCount, "{论坛贴子}", BBS.AllReplyCount)
+        AllTopicCount = Replace(AllTopicCount, "{论坛会员}", BBS.UserCount)
         AllTopicCount = Replace(AllTopicCount, "{新进会员}", BBS.NewUser)
         Return AllTopicCount
     End Function
@@ -163,7 +163,7 @@ Public Class Index
     Private Function ShowOnline() As String
         Dim OnlineNum As String
         OnlineNum = BBS.Template.ReadTemplate("在线用户")
-        OnlineNum = Replace(OnlineNum, "{在线总数}", CInt(BBS.OnlineCount))
+        OnlineNum = Replace(OnlineNum, "{在线总数}", BBS.OnlineCount)
         Return OnlineNum
     End Function
     ''' <summary>
