@@ -25,32 +25,32 @@ Public Class Post
     Dim ANum As Int32
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Action = Request.QueryString("Action")
-        Dim BUrl As String
+        Dim ActionName As String
         Select Case Action
             Case "New"
-                BUrl = "发新贴子"
+                ActionName = "发新贴子"
                 ANum = 1
             Case "Edit"
-                BUrl = "编辑贴子"
+                ActionName = "编辑贴子"
                 ANum = 2
             Case "Reply"
-                BUrl = "回复贴子"
+                ActionName = "回复贴子"
                 ANum = 3
             Case "Vote"
-                BUrl = "发新投票"
+                ActionName = "发新投票"
                 ANum = 4
             Case "YReply"
-                BUrl = "回复贴子"
+                ActionName = "回复贴子"
                 ANum = 5
             Case Else
                 ANum = 0
         End Select
-        BBS.Action = BUrl
+        BBS.Action = ActionName
         '判断论坛是否关闭
         BBS.Nav()
         HTML = BBS.Head()
         HTML = HTML & PostTop()
-        HTML = HTML & r()
+        HTML = HTML & PostForm()
         HTML = HTML & PostBottom()
         HTML = HTML & BBS.Footer()
         BBS.Dispose()
@@ -105,7 +105,7 @@ Public Class Post
         Return TStr
     End Function
     '发贴部分
-    Private Function r() As String
+    Private Function PostForm() As String
         BBS.Template.PageName = "Post"
         Dim CTitle As String = ""
         If BBS.IsAdmin = True Or BBS.IsManage = True Then CTitle = BBS.Template.ReadTemplate("彩色标题")
