@@ -49,7 +49,7 @@ Public Class SavePost
         If UseSig = "1" Then IsShowSign = 1
 
         ' Action becomes a code: 1 new, 2 edit, 3 reply, 4 poll, 5 the second reply form; anything
-        ' else is 0 and rejected in t().
+        ' else is 0 and rejected in SaveAndConfirm().
         Select Case Action
             Case "New"
                 TmpStr = "发表贴子" : ANum = 1
@@ -68,10 +68,10 @@ Public Class SavePost
         BBS.Action = TmpStr
         BBS.Nav()
         BBS.BoardSet()
-        ' t() reads board and class settings, so it is built only after Nav and BoardSet.
+        ' SaveAndConfirm() reads board and class settings, so it is built only after Nav and BoardSet.
         HTML = BBS.Head
 
-        HTML += t()
+        HTML += SaveAndConfirm()
 
         HTML += BBS.Footer
         BBS.Dispose()
@@ -79,7 +79,7 @@ Public Class SavePost
 
 
     End Sub
-    Private Function t() As String
+    Private Function SaveAndConfirm() As String
 
 
         If Not BBS.ChkPost Then BBS.GoToErr(4)
@@ -145,8 +145,8 @@ Public Class SavePost
         If XFlag = 1 Then
             ' Dropping this cache entry makes Search reload the parent's sub-board list on its
             ' next request.
-            Dim XBoardID As Integer = BBS.SavePostGetParentBoardID(BBS.BoardID)
-            BBS.Cache.DelCache("SmallBoard_" & XBoardID)
+            Dim ParentBoardID As Integer = BBS.SavePostGetParentBoardID(BBS.BoardID)
+            BBS.Cache.DelCache("SmallBoard_" & ParentBoardID)
         End If
 
         '-----------------------
@@ -165,7 +165,7 @@ Public Class SavePost
         TmpTitle = Replace(TmpTitle, "{页面名称}", BBS.Stats)
         TmpTitle = Replace(TmpTitle, "{提示内容}", Tmp)
 
-        t = TmpTitle
+        SaveAndConfirm = TmpTitle
     End Function
 
     ''' 发表新主题
@@ -193,8 +193,8 @@ Public Class SavePost
         Dim Vote As String = Forum.Model.Text.CheckStr(Trim(Replace(Request.Form("vote"), "|", "")))   '将调查标题的“|”去掉，避免隐藏信息中“|”的出现。
         Dim VoteArray() As String  '调查选项数组
         Dim VotePoint, TemVote As String  '调查选项统计数字符串
-        Dim TemString As String = 0
-        If Request.Form("VoteType") = "1" Then TemString = 1
+        Dim VoteType As String = 0
+        If Request.Form("VoteType") = "1" Then VoteType = 1
 
         If Vote = "" Then BBS.GoToErr(14)
 
@@ -221,7 +221,7 @@ Public Class SavePost
         ' Input made only of blank lines is rejected here.
         If TemVote = "" Then BBS.GoToErr(14)
 
-        TID = BBS.SavePostData(BBS.BoardID, BBS.MemberID, BBS.MemberName, BBS.UserIP, Title, FontC, PostIcon, Content, Length, IsShowSign, TemVote, VotePoint, CInt(TemString))
+        TID = BBS.SavePostData(BBS.BoardID, BBS.MemberID, BBS.MemberName, BBS.UserIP, Title, FontC, PostIcon, Content, Length, IsShowSign, TemVote, VotePoint, CInt(VoteType))
 
         Dim dt As New DataTable
         If TID = 0 Then
