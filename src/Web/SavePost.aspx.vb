@@ -7,7 +7,7 @@ Namespace Web
 Public Class SavePost
     Inherits System.Web.UI.Page
 
-    Private Action, TmpStr, Title, Content, Vote, PostIcon, UseSig, FontAndB As String
+    Private Action, TmpStr, Title, Content, Vote, PostIcon, UseSig As String
     Private ANum, TID, ReplyID, Length, IsShowSign As Integer
     Private BBS As New ObvoTor.Forum.Components.Publics
     Private FontC As String
@@ -127,8 +127,7 @@ Public Class SavePost
         End If
 
         ' Colour and bold travel together in FontC, e.g. "red|1".
-        FontAndB = FontC & "|" & Bold
-        FontC = FontAndB
+        FontC = FontC & "|" & Bold
 
         '-----------------------
         Dim XFlag As Integer = 0
