@@ -29,11 +29,11 @@ Public Class Search
         BBS.Stats = "论坛搜索"
         BBS.Nav()
         HTML = BBS.Head
-        HTML += u()
+        HTML += SearchPage()
         HTML += BBS.Footer
         BBS.Dispose()
     End Sub
-    Private Function u() As String
+    Private Function SearchPage() As String
         If Not BBS.FoundUser Then BBS.GoToErr(9)
 
         Dim Tmp As String
@@ -42,7 +42,7 @@ Public Class Search
         Dim TmpList As String
         Dim I, K As Integer
         Dim TmpPost As String
-        Dim j As String
+        Dim SubBoardOption As String
         Dim TmpString As String
         Dim HiddenID As String
 
@@ -64,9 +64,9 @@ Public Class Search
                 For K = 0 To TmpBoard.Length - 1
                     ' Sub-board rows hold the ID in column 1 and the name in column 2.
                     HiddenID = HiddenID & TmpBoard(K)(1) & ","
-                    j = Replace(Tmp, "{版块名称}", "&nbsp;&nbsp;├" & TmpBoard(K)(2))
-                    j = Replace(j, "{版块ID}", CStr(TmpBoard(K)(1)))
-                    TmpPost += j
+                    SubBoardOption = Replace(Tmp, "{版块名称}", "&nbsp;&nbsp;├" & TmpBoard(K)(2))
+                    SubBoardOption = Replace(SubBoardOption, "{版块ID}", CStr(TmpBoard(K)(1)))
+                    TmpPost += SubBoardOption
                 Next
                 ' The parent option carries all its sub-board IDs, e.g. sub-boards 3 and 7 give
                 ' "3,7,0".
@@ -79,7 +79,7 @@ Public Class Search
         TmpTitle = Replace(TmpTitle, "{循环版块}", TmpList)
         TmpTitle = Replace(TmpTitle, "{论坛名称}", BBS.BBSName)
         TmpTitle = Replace(TmpTitle, "{页面名称}", BBS.Stats)
-        u = TmpTitle
+        SearchPage = TmpTitle
     End Function
 
 End Class
