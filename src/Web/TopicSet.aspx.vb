@@ -6,7 +6,7 @@ Public Class TopicSet
 
     Private BBS As New Forum.Components.Publics '默认实例    
     Private TID As Integer, ReplyID As Integer, Moneys As Integer, Charm As Integer, Remark As Integer
-    Private ToBoardID As Integer, Content As String, Checkbox As String, Action As String, Title As String, Ti As String
+    Private ToBoardID As Integer, Content As String, Checkbox As String, Action As String, Title As String, ReasonTitle As String
     Private UserName As String, Msg As String, InContent As String, UserMsg As String, ParentID As Integer
     Public HTML As String
 
@@ -151,7 +151,7 @@ Public Class TopicSet
         Content = Replace(Content, "{操作信息}", Msg) : Content = Replace(Content, "{贴子标题}", Server.HtmlEncode(Title))
         ' Me.Content is the posted reason field; the local Content here is the result template.
         ' Renaming either would silently swap them.
-        Content = Replace(Content, "{原因}", Server.HtmlEncode(Ti & Me.Content)) : Content = Replace(Content, "{用户操作}", UserMsg)
+        Content = Replace(Content, "{原因}", Server.HtmlEncode(ReasonTitle & Me.Content)) : Content = Replace(Content, "{用户操作}", UserMsg)
         ' The board is switched only after logging, so the log keeps the source board. The result
         ' page then links to the destination board.
         If TurnToBoard = 1 Then BBS.BoardID = ToBoardID
@@ -252,12 +252,12 @@ Public Class TopicSet
     Private Sub UpdateUser(ByVal UserName As String)
         UserMsg = "没有对用户进行分值操作"
         Me.Moneys = CInt(Request.Form("Moneys")) : Me.Charm = CInt(Request.Form("Charm"))
-        Me.Remark = CInt(Request.Form("Remark")) : Content = Request.Form("Content") : Ti = Request.Form("Title")
+        Me.Remark = CInt(Request.Form("Remark")) : Content = Request.Form("Content") : ReasonTitle = Request.Form("Title")
         Checkbox = Request.Form("checkbox")
         ' At least one of the reason title or reason text must be given.
-        If Ti = "" And Content = "" Then BBS.GoToErr(62)
+        If ReasonTitle = "" And Content = "" Then BBS.GoToErr(62)
         ' The log text is plain: Admin_SystemLog encodes it when it shows it.
-        InContent = Msg & "《" & Title & "》 原因：" & Ti & Content & "，用户操作："
+        InContent = Msg & "《" & Title & "》 原因：" & ReasonTitle & Content & "，用户操作："
         ' An empty checkbox means the amounts are applied. Any posted value skips the change and
         ' keeps the default message.
         If Checkbox = "" Then
