@@ -47,7 +47,7 @@ Public Class Result
         Dim Time, AllCount As Integer
         Dim Result() As DataRow
         Dim Announce, UserName As String
-        Dim i, Temp, Temp1, Temp2, Curr As Integer
+        Dim i, Temp, IsBoard, TitleOnly, TopicOnly As Integer
         Dim Special() As String
         Dim Icon, Face, Img, BoardList As String
         Dim SearchValue As Integer
@@ -130,16 +130,16 @@ Public Class Result
                         Exit For
                     End If
                 Next
-                ' "all" leaves Temp1 at 0. Otherwise the commas are dropped only for the digit
+                ' "all" leaves IsBoard at 0. Otherwise the commas are dropped only for the digit
                 ' check, so "3,5,12" is tested as "3512", and BoardID itself keeps its commas.
                 If BoardID <> "all" Then
                     BoardList = Replace(BoardID, ",", "")
                     If Not Text.IsNumeric(BoardList) Then BBS.GoToErr(1)
-                    Temp1 = 1
+                    IsBoard = 1
                 End If
-                ' Temp2 is 1 for a title-only search and 0 for title and content.
-                If SearchType = "Title" Then Temp2 = 1 Else Temp2 = 0
-                If TopicType = "1" Then Curr = 1
+                ' TitleOnly is 1 for a title-only search and 0 for title and content.
+                If SearchType = "Title" Then TitleOnly = 1 Else TitleOnly = 0
+                If TopicType = "1" Then TopicOnly = 1
                 ' Only a positive integer sets Time. Anything else leaves it 0.
                 If DateType <> "" Then
                     If Text.IsNumeric(DateType) Then
@@ -165,9 +165,9 @@ Public Class Result
             "&DateType=" & Server.UrlEncode(DateType) & "&BoardID=" & Server.UrlEncode(BoardID)
         ' The count and the page query must receive the same filter arguments, or RecordCount will
         ' not match the rows shown.
-        AllCount = BBS.SearchReCount(UserName, KeyWord, BoardID, SearchValue, Temp1, Curr, Time, Temp2)
+        AllCount = BBS.SearchReCount(UserName, KeyWord, BoardID, SearchValue, IsBoard, TopicOnly, Time, TitleOnly)
         BBS.Pages.RecordCount = AllCount
-        Result = BBS.SearchResult(UserName, KeyWord, BoardID, SearchValue, Temp1, Curr, Time, Temp2, BBS.Pages.PageIndex, BBS.Pages.PageSize, 0)
+        Result = BBS.SearchResult(UserName, KeyWord, BoardID, SearchValue, IsBoard, TopicOnly, Time, TitleOnly, BBS.Pages.PageIndex, BBS.Pages.PageSize, 0)
 
         ' Both checks are needed because a page index past the last page returns no rows while
         ' AllCount is still positive.
