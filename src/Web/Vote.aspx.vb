@@ -34,7 +34,7 @@ Public Class Vote
         Dim ID As Integer
         Dim VoteOption As String
         Dim VoteUser() As DataRow
-        Dim VoteTotalNum As Integer
+        Dim MultiChoice As Integer
         Dim VoteNumArr() As String
         Dim VoteNumStr As String
         Dim VoteUserStr As String
@@ -73,11 +73,11 @@ Public Class Vote
             BBS.GoToErr(1)
         End If
 
-        VoteTotalNum = CInt(VoteUser(0)(2))
+        MultiChoice = CInt(VoteUser(0)(2))
         VoteNumArr = Split(VoteUser(0)(1), "|")
         UserNum = 0
 
-        If VoteTotalNum = 0 Then
+        If MultiChoice = 0 Then
 
             For Count = 0 To VoteNumArr.Length - 1
 
@@ -126,7 +126,7 @@ Public Class Vote
         Dim Output As String
         Dim LoopStr As String
         Dim VoteUser() As DataRow
-        Dim TestStr As String
+        Dim VoterList As String
         Dim Temp As String
         Dim NextTemp As String
 
@@ -141,7 +141,7 @@ Public Class Vote
         Temp = BBS.Top()
 
         BBS.Template.PageName = "BBSDisp"
-        TestStr = BBS.Template.ReadTemplate("参与投票会员")
+        VoterList = BBS.Template.ReadTemplate("参与投票会员")
         NextTemp = BBS.Template.ReadTemplate("循环参与投票会员")
         VoteUser = BBS.Vote(ID)
         For Count = 0 To VoteUser.Length - 1
@@ -151,8 +151,8 @@ Public Class Vote
         Next
 
         BBS.Stats = "查看投票会员"
-        TestStr = Replace(TestStr, "{循环参与投票会员}", LoopStr)
-        Temp = Temp + TestStr
+        VoterList = Replace(VoterList, "{循环参与投票会员}", LoopStr)
+        Temp = Temp + VoterList
         BBS.Dispose()
 
         ShowVoteUser = Temp
