@@ -131,11 +131,11 @@ Namespace Web
 
         Private Function ListTitle() As String
             Dim Title As String
-            Dim TopicID As String
+            Dim CacheName As String
             Dim Rs() As DataRow
-            Dim TopID As String = Request.QueryString("Page")
-            If Model.Text.IsNumeric(TopID) = True Then
-                BBS.Pages.PageIndex = CInt(TopID)
+            Dim PageStr As String = Request.QueryString("Page")
+            If Model.Text.IsNumeric(PageStr) = True Then
+                BBS.Pages.PageIndex = CInt(PageStr)
             Else
                 BBS.Pages.PageIndex = 1
             End If
@@ -144,16 +144,16 @@ Namespace Web
                 If CInt(BBS.ClassSetting(2)) = 0 Then
                     BBS.GoToErr(7)
                 End If
-                TopicID = "BBSList_Digest_" & BBS.BoardID
+                CacheName = "BBSList_Digest_" & BBS.BoardID
                 PURL = "BoardID=" & BBS.BoardID & "&Type=Digest"
             Else
-                TopicID = "BBSList_" & BBS.BoardID
+                CacheName = "BBSList_" & BBS.BoardID
                 PURL = "BoardID=" & BBS.BoardID
             End If
             BBS.Pages.PageSize = 20
             BBS.Pages.Other = PURL
             BBS.Pages.PageJs = "Pages"
-            BBS.Cache.Name = TopicID
+            BBS.Cache.Name = CacheName
             BBS.Cache.Reloadtime = 20
             If BBS.Cache.IsEmpty = False Then
                 RecordCount = BBS.Cache.Value
