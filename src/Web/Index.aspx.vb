@@ -48,7 +48,7 @@ Public Class Index
     Private Function ListBoard() As String
         Dim BigBoard As DataRow() '从缓存中读出的BigBoard值
         Dim SmallBoard As DataRow() '从缓存中读出的SamllBoard值
-        Dim SubOnlineNum As String
+        Dim BoardImg As String
         Dim ListBoardAllStr As String '存放遍循环版块数据的变量
         Dim ListTopicAllStr As String '存放遍循环主题数据的变量
         Dim ListBoardStr As String '循环论坛版块
@@ -57,10 +57,10 @@ Public Class Index
         Dim LastTopicStr As String '临时存放最后一帖的字符串
         Dim LastTopictitle As String '现在变量
         Dim LastTopicInfo As String '列表主体
-        Dim Rss As String
+        Dim LastReplyTemplate As String
         Dim SplitStr As String()
         Dim BoardStats As String
-        Rss = BBS.Template.ReadTemplate("最后回贴")
+        LastReplyTemplate = BBS.Template.ReadTemplate("最后回贴")
         ListBoardStr = BBS.Template.ReadTemplate("循环论坛版块")
         BigBoardStr = BBS.Template.ReadTemplate("分区版块")
         BBS.Cache.Name = "BigBoard"
@@ -74,7 +74,7 @@ Public Class Index
                 SmallBoard = BBS.Cache.Value
                 ListBoardAllStr = ""
                 For SmallBoard_LoopID As Integer = 0 To SmallBoard.Length - 1
-                    SubOnlineNum = ""
+                    BoardImg = ""
                     ListTopicStr = Replace(ListBoardStr, "{版块名称}", SmallBoard(SmallBoard_LoopID).Item(2))
                     If CInt(Split(SmallBoard(SmallBoard_LoopID).Item(10), ",")(0)) = 1 Then
                         ListTopicStr = Replace(ListTopicStr, "{状态图片}", "Lock_forum.gif")
@@ -82,9 +82,9 @@ Public Class Index
                         ListTopicStr = Replace(ListTopicStr, "{状态图片}", "Red_forum.gif")
                     End If
                     If Not SmallBoard(SmallBoard_LoopID).Item(4) = "" Then
-                        SubOnlineNum = "<img src='" & SmallBoard(SmallBoard_LoopID).Item(4) & "' border='0' align=left>"
+                        BoardImg = "<img src='" & SmallBoard(SmallBoard_LoopID).Item(4) & "' border='0' align=left>"
                     End If
-                    ListTopicStr = Replace(ListTopicStr, "{版块图片}", SubOnlineNum)
+                    ListTopicStr = Replace(ListTopicStr, "{版块图片}", BoardImg)
                     ListTopicStr = Replace(ListTopicStr, "{版块ID}", SmallBoard(SmallBoard_LoopID).Item(1))
                     ListTopicStr = Replace(ListTopicStr, "{版主名单}", SmallBoard(SmallBoard_LoopID).Item(6))
                     ListTopicStr = Replace(ListTopicStr, "{版块说明}", SmallBoard(SmallBoard_LoopID).Item(5))
@@ -102,7 +102,7 @@ Public Class Index
                             If Text.Length(LastTopictitle) >= 18 Then
                                 LastTopictitle = Text.Left(LastTopictitle, 18)
                             End If
-                            LastTopicStr = Replace(Rss, "{最后回复帖子标题}", Text.HTMLEnCode(LastTopictitle))
+                            LastTopicStr = Replace(LastReplyTemplate, "{最后回复帖子标题}", Text.HTMLEnCode(LastTopictitle))
                             LastTopicStr = Replace(LastTopicStr, "{版块ID}", SmallBoard(SmallBoard_LoopID).Item(1))
                             LastTopicStr = Replace(LastTopicStr, "{最后回复人名}", SplitStr(1))
                             LastTopicStr = Replace(LastTopicStr, "{最后回复时间}", SplitStr(2))
@@ -161,10 +161,10 @@ Public Class Index
     ''' 显示在线角色
     ''' </summary>
     Private Function ShowOnline() As String
-        Dim OnlineNum As String
-        OnlineNum = BBS.Template.ReadTemplate("在线用户")
-        OnlineNum = Replace(OnlineNum, "{在线总数}", BBS.OnlineCount)
-        Return OnlineNum
+        Dim OnlineBlock As String
+        OnlineBlock = BBS.Template.ReadTemplate("在线用户")
+        OnlineBlock = Replace(OnlineBlock, "{在线总数}", BBS.OnlineCount)
+        Return OnlineBlock
     End Function
     ''' <summary>
     ''' 友情链接
