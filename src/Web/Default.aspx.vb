@@ -46,16 +46,16 @@ Public Class BBSCount
     End Sub
 
     Private Function StyleData()
-        Dim BoardID, TopicCount, HotTopic, Express, ViewCount, ViewBoard, BoardTopics, BoardReplies As Integer
+        Dim ManagerCount, PosterCount, HotTopic, HotBoard, ViewTopicID, ViewBoard, BoardTopics, BoardReplies As Integer
         Dim ReplyTopic, ViewTopic As String
         Dim str As String
         Dim DR As DataRow()
         Dim Dr1 As DataRow()
         Dim i, j As Integer
-        Dim dbgs As Integer = 0
-        Dim dbg As Integer = 0
-        Dim dbg1 As String = ""
-        Dim H As Integer = 0
+        Dim MostTopics As Integer = 0
+        Dim BoardCount As Integer = 0
+        Dim BusiestBoardName As String = ""
+        Dim BusiestBoardID As Integer = 0
         ' One cache object is retargeted by Name, so every IsEmpty or Value call must follow its
         ' own Name assignment.
         BBS.Cache.Name = "BigBoard"
@@ -71,16 +71,16 @@ Public Class BBSCount
                 End If
                 Dr1 = BBS.Cache.Value
                 For j = 0 To Dr1.Length - 1
-                    ' dbg counts every small board under every big board and is shown as the board
+                    ' BoardCount counts every small board under every big board and is shown as the board
                     ' total.
-                    dbg = dbg + 1
+                    BoardCount = BoardCount + 1
                     ' The busiest board is the one with the most topics in column 7; the strict
                     ' comparison keeps the first board on ties and never picks a board with 0
-                    ' topics, leaving H at 0 and dbg1 empty.
-                    If dbgs < Dr1(j).Item(7) Then
-                        dbgs = Dr1(j).Item(7)
-                        H = Dr1(j).Item(1)
-                        dbg1 = Dr1(j).Item(2)
+                    ' topics, leaving BusiestBoardID at 0 and BusiestBoardName empty.
+                    If MostTopics < Dr1(j).Item(7) Then
+                        MostTopics = Dr1(j).Item(7)
+                        BusiestBoardID = Dr1(j).Item(1)
+                        BusiestBoardName = Dr1(j).Item(2)
                         BoardTopics = Dr1(j).Item(7)
                         BoardReplies = Dr1(j).Item(8)
                     End If
@@ -98,12 +98,12 @@ Public Class BBSCount
             DR = BBS.Cache.Value
         End If
 
-        BoardID = DR(0).Item(0)
-        TopicCount = DR(0).Item(1)
+        ManagerCount = DR(0).Item(0)
+        PosterCount = DR(0).Item(1)
         HotTopic = DR(0).Item(2)
-        Express = DR(0).Item(3)
+        HotBoard = DR(0).Item(3)
         ReplyTopic = DR(0).Item(4)
-        ViewCount = DR(0).Item(5)
+        ViewTopicID = DR(0).Item(5)
         ViewBoard = DR(0).Item(6)
         ViewTopic = DR(0).Item(7)
 
@@ -113,26 +113,26 @@ Public Class BBSCount
         str = Replace(str, "{页面名称}", BBS.Stats)
         str = Replace(str, "{会员总数}", BBS.UserCount)
         str = Replace(str, "{新会员}", BBS.NewUser)
-        str = Replace(str, "{管理成员}", BoardID)
-        str = Replace(str, "{发帖会员}", TopicCount)
-        str = Replace(str, "{未发帖会员}", BBS.UserCount - TopicCount)
+        str = Replace(str, "{管理成员}", ManagerCount)
+        str = Replace(str, "{发帖会员}", PosterCount)
+        str = Replace(str, "{未发帖会员}", BBS.UserCount - PosterCount)
         ' Share of members who have posted, as a percentage: 30 posters out of 120 members gives
         ' 25.00.
-        str = Replace(str, "{发帖会员占总数}", FormatNumber(CDbl(TopicCount / BBS.UserCount) * 100, 2))
-        str = Replace(str, "{平均每人发帖数}", FormatNumber(CDbl(BBS.AllReplyCount / BBS.UserCount), 2))
-        str = Replace(str, "{论坛数}", dbg)
+        str = Replace(str, "{发帖会员占总数}", FormatNumber(PosterCount / BBS.UserCount * 100, 2))
+        str = Replace(str, "{平均每人发帖数}", FormatNumber(BBS.AllReplyCount / BBS.UserCount, 2))
+        str = Replace(str, "{论坛数}", BoardCount)
         str = Replace(str, "{主题总数}", BBS.AllTopicCount)
         str = Replace(str, "{贴子总数}", BBS.AllReplyCount)
-        str = Replace(str, "{平均回复次数}", FormatNumber(CDbl(BBS.AllReplyCount / Math.Max(1, BBS.AllTopicCount)), 2))
-        str = Replace(str, "{版块名称}", Server.HtmlEncode(dbg1))
-        str = Replace(str, "{版块ID}", H)
+        str = Replace(str, "{平均回复次数}", FormatNumber(BBS.AllReplyCount / Math.Max(1, BBS.AllTopicCount), 2))
+        str = Replace(str, "{版块名称}", Server.HtmlEncode(BusiestBoardName))
+        str = Replace(str, "{版块ID}", BusiestBoardID)
         str = Replace(str, "{主题数}", BoardTopics)
         str = Replace(str, "{贴子数}", BoardReplies)
-        str = Replace(str, "{HOT版块ID}", Express)
+        str = Replace(str, "{HOT版块ID}", HotBoard)
         str = Replace(str, "{HOT贴子ID}", HotTopic)
         str = Replace(str, "{回复最多的主题}", Server.HtmlEncode(ReplyTopic))
         str = Replace(str, "{VIEW版块ID}", ViewBoard)
-        str = Replace(str, "{VIEW贴子ID}", ViewCount)
+        str = Replace(str, "{VIEW贴子ID}", ViewTopicID)
         str = Replace(str, "{人气最强的主题}", Server.HtmlEncode(ViewTopic))
         str = Replace(str, "{循环发贴情况}", ListReply())
         str = Replace(str, "{循环管理员}", ListAdmin())
@@ -205,8 +205,8 @@ Public Class BBSCount
     Private Function ListReply() As String
 
         Dim i As Integer
-        Dim temp As String, reader As SqlClient.SqlDataReader, dfgdd As DateTime
-        Dim str1 As String = BBS.Template.ReadTemplate("循环发贴情况")
+        Dim temp As String, reader As SqlClient.SqlDataReader, RowDate As DateTime
+        Dim RowTemplate As String = BBS.Template.ReadTemplate("循环发贴情况")
         Dim ReplyCount(9) As Integer
         Dim m As Integer = 1
 
@@ -239,8 +239,8 @@ Public Class BBSCount
 
         ' Row i is the day i days before today, labelled with month, day and weekday name.
         For i = 0 To 9
-            dfgdd = System.DateTime.Now.AddDays(-i)
-            temp = Replace(str1, "{日期}", Month(dfgdd) & "月" & Day(dfgdd) & "日&nbsp;[" & WeekdayName(Weekday(dfgdd), False, FirstDayOfWeek.Sunday) & "]")
+            RowDate = System.DateTime.Now.AddDays(-i)
+            temp = Replace(RowTemplate, "{日期}", Month(RowDate) & "月" & Day(RowDate) & "日&nbsp;[" & WeekdayName(Weekday(RowDate), False, FirstDayOfWeek.Sunday) & "]")
             ' Bars are scaled so the busiest of the ten days is 430 wide, with the ratio rounded
             ' to two places first: 50 posts against a peak of 200 gives 0.25 * 430 = 107.5.
             temp = Replace(temp, "{图长}", CDbl(FormatNumber(ReplyCount(i) / m, 2)) * 430)
