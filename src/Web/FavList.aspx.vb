@@ -135,11 +135,11 @@ Public Class FavList
     Private Function Main() As String
         Dim TempStr As String
         Dim UserName As String
-        Dim RootID As Integer
+        Dim FavCount As Integer
         Dim Temp As String
         Dim TempModel As String
-        Dim TempModel1 As String
-        Dim TempModel2 As String
+        Dim RowModel As String
+        Dim NavBar As String
         Dim MyDataRow() As DataRow
         Dim i As Integer
 
@@ -149,11 +149,11 @@ Public Class FavList
 
 
         BBS.Template.PageName = "Main"
-        TempModel2 = BBS.Template.ReadTemplate("控制面版导航")
+        NavBar = BBS.Template.ReadTemplate("控制面版导航")
         BBS.Template.PageName = "FavList"
         TempModel = BBS.Template.ReadTemplate("收藏夹列表")
-        TempModel1 = BBS.Template.ReadTemplate("循环收藏夹列表")
-        TempModel = Replace(TempModel, "{控制面版导航}", TempModel2)
+        RowModel = BBS.Template.ReadTemplate("循环收藏夹列表")
+        TempModel = Replace(TempModel, "{控制面版导航}", NavBar)
         TempModel = Replace(TempModel, "{论坛名称}", BBS.BBSName)
         TempModel = Replace(TempModel, "{页面名称}", BBS.Stats)
         TempModel = Replace(TempModel, "{动作名称}", BBS.Action)
@@ -168,13 +168,13 @@ Public Class FavList
         End If
         BBS.Pages.PageSize = 20
         BBS.Pages.PageJs = "Pages"
-        RootID = BBS.FavListCount(UserName)
-        BBS.Pages.RecordCount = RootID
+        FavCount = BBS.FavListCount(UserName)
+        BBS.Pages.RecordCount = FavCount
         MyDataRow = BBS.FavListData(UserName, BBS.Pages.PageIndex, BBS.Pages.PageSize)
-        If RootID <= 0 Or MyDataRow.Length = 0 Then
+        If FavCount <= 0 Or MyDataRow.Length = 0 Then
         Else
             For i = 0 To MyDataRow.Length - 1
-                Temp = Replace(TempModel1, "{贴子标题}", MyDataRow(i).Item(1))
+                Temp = Replace(RowModel, "{贴子标题}", MyDataRow(i).Item(1))
                 Temp = Replace(Temp, "{版块ID}", MyDataRow(i).Item(2))
                 Temp = Replace(Temp, "{贴子ID}", MyDataRow(i).Item(3))
                 Temp = Replace(Temp, "{收藏ID}", MyDataRow(i).Item(0))
@@ -186,7 +186,7 @@ Public Class FavList
 
         Dim Pages As String
         Pages = ""
-        If RootID > 0 Then
+        If FavCount > 0 Then
             Pages = BBS.Pages.ShowPage
         End If
         TempModel = Replace(TempModel, "{循环收藏夹列表}", TempStr)
