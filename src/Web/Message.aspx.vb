@@ -5,7 +5,7 @@ Public Class Message
     Private designerPlaceholderDeclaration As System.Object
     Public HTML As String
     Dim BoxType, Num As Integer
-    Dim Action, ActStr, Where, Aon As String
+    Dim Action, ActStr, Where, DelAction As String
     Dim BBS As New ObvoTor.Forum.Components.Publics
     Dim UserName As String
 
@@ -39,17 +39,17 @@ Public Class Message
                 ActStr = "收件箱"
                 Num = 1
                 BoxType = 1
-                Aon = "DelInbox"
+                DelAction = "DelInbox"
             Case "Outbox"
                 ActStr = "发件箱"
                 Num = 2
                 BoxType = 2
-                Aon = "DelOutbox"
+                DelAction = "DelOutbox"
             Case "Delbox"
                 ActStr = "垃圾箱"
                 Num = 3
                 BoxType = 3
-                Aon = "Del"
+                DelAction = "Del"
             Case "Send"
                 ActStr = "发短信"
                 Num = 4
@@ -69,7 +69,7 @@ Public Class Message
                 ActStr = "收件箱"
                 Num = 1
                 BoxType = 1
-                Aon = "DelInbox"
+                DelAction = "DelInbox"
         End Select
         BBS.Action = ActStr
         BBS.Nav()
@@ -144,7 +144,7 @@ Public Class Message
         '取查询结果的分页代码
         PageNumHTMLCode = ""
         If TotalNum > 0 Then PageNumHTMLCode = BBS.Pages.ShowPage()
-        TempStr = Replace(TempStr, "{删除动作}", Aon)
+        TempStr = Replace(TempStr, "{删除动作}", DelAction)
         TempStr = Replace(TempStr, "{循环短信例表}", TempStr2)
         TempStr = Replace(TempStr, "{翻页}", PageNumHTMLCode)
         Return TempStr
@@ -164,11 +164,11 @@ Public Class Message
     Private Function ViewMsg() As String
         Dim TempStr, TempStr1, TempStr2, TempStr3, SendFrom, SendTo, SendTime As String
         Dim Content, Title As String
-        Dim Num As Integer
+        Dim MessageID As Integer
         Dim CurrentData() As System.Data.DataRow
-        If ObvoTor.Forum.Model.Text.IsNumeric(Request.QueryString("ID")) Then Num = CLng(Request.QueryString("ID"))
+        If ObvoTor.Forum.Model.Text.IsNumeric(Request.QueryString("ID")) Then MessageID = CLng(Request.QueryString("ID"))
         TempStr = BBS.Template.ReadTemplate("短信内容")
-        CurrentData = BBS.MessageView(UserName, Num)
+        CurrentData = BBS.MessageView(UserName, MessageID)
         If CurrentData(0).Item(0) = 1 Then BBS.GoToErr(39)
         Title = ObvoTor.Forum.Model.Text.HTMLEnCode(CurrentData(0).Item("Title"))
         Content = ObvoTor.Forum.Model.Text.HTMLEnCode(CurrentData(0).Item("Content"))
@@ -231,7 +231,7 @@ Public Class Message
     End Sub
     Private Function SendMessage() As String
         If CInt(BBS.ClassSetting(10)) = 0 Then BBS.GoToErr(27)
-        Dim i, TitleLen, FoundErr As Integer
+        Dim i, MessageSize, FoundErr As Integer
         Dim SendTo, Title, Content As String
         Dim SendToArray() As String
         Dim Temp As String
@@ -242,11 +242,11 @@ Public Class Message
         If ObvoTor.Forum.Model.Text.Length(Title) > 25 Then BBS.GoToErr(41)
         If ObvoTor.Forum.Model.Text.Length(Content) > 150 Then BBS.GoToErr(42)
         SendToArray = Split(SendTo, ",")
-        TitleLen = ObvoTor.Forum.Model.Text.Length(Content)
+        MessageSize = ObvoTor.Forum.Model.Text.Length(Content)
 
         If SendToArray.Length > CInt(BBS.ClassSetting(11)) Then BBS.GoToErr(43)
         For i = 0 To SendToArray.Length - 1
-            FoundErr = BBS.MessageUpdate(UserName, SendToArray(i), Title, Content, TitleLen, BBS.UserIP)
+            FoundErr = BBS.MessageUpdate(UserName, SendToArray(i), Title, Content, MessageSize, BBS.UserIP)
             If FoundErr = 1 Then BBS.GoToErr(44)
         Next
 
