@@ -27,7 +27,7 @@ Namespace Web
             BBS.Nav()
             HTML = BBS.Head
             HTML += ConfigTop()
-            HTML += FindWord()
+            HTML += ConfigContent()
             HTML += ConfigButtom()
             HTML += BBS.Footer
             BBS.Dispose()
@@ -63,11 +63,9 @@ Namespace Web
         End Function
 
         Private Function ConfigButtom() As String
-            Dim key As String
-            key = BBS.Template.ReadTemplate("控制面版底部")
-            Return key
+            Return BBS.Template.ReadTemplate("控制面版底部")
         End Function
-        Private Function FindWord() As String
+        Private Function ConfigContent() As String
             BBS.Template.PageName = "Config"
             Dim key As String
             key = BBS.Template.ReadTemplate("控制面版内容")
