@@ -39,9 +39,9 @@ Public Class UserInfo
         If Not BBS.FoundUser Then BBS.GoToErr(9)
         Dim UserName As String = Model.Text.CheckStr(Request.QueryString("UserName"))
         If UserName = "" Then BBS.GoToErr(1)
-        Dim Site, Birthday, Sex, Company As String
+        Dim Site, Birthday, Sex, HomePage As String
         Dim MSN As String
-        Dim Oicq, Email, Sq, Face, UserClass As String
+        Dim ICQ, Email, OICQ, Face, UserClass As String
         Dim Logins, Topics, Jinghua, Replies, Deleted As Integer
 
         Dim RegDate, LastDate As Date
@@ -57,9 +57,9 @@ Public Class UserInfo
         Sex = oReader(0)(1)
         Birthday = oReader(0)(2)
         Email = oReader(0)(3)
-        Sq = oReader(0)(4)
+        OICQ = oReader(0)(4)
         MSN = oReader(0)(5)
-        Company = oReader(0)(6)
+        HomePage = oReader(0)(6)
         RegDate = oReader(0)(7)
         LastDate = oReader(0)(8)
         Logins = oReader(0)(9)
@@ -73,7 +73,7 @@ Public Class UserInfo
         Number = oReader(0)(16)
         UserMoney = oReader(0)(17)
         Face = oReader(0)(18)
-        Oicq = oReader(0)(19)
+        ICQ = oReader(0)(19)
 
         Content = Replace(Content, "{论坛名称}", BBS.BBSName)
         Content = Replace(Content, "{页面名称}", BBS.Stats)
@@ -94,11 +94,11 @@ Public Class UserInfo
         Content = Replace(Content, "{来自}", Site)
         Content = Replace(Content, "{生日}", Birthday)
         Content = Replace(Content, "{头像}", Face)
-        Content = Replace(Content, "{主页}", Company)
-        Content = Replace(Content, "{QQ}", Sq)
+        Content = Replace(Content, "{主页}", HomePage)
+        Content = Replace(Content, "{QQ}", OICQ)
         Content = Replace(Content, "{MSN}", MSN)
         Content = Replace(Content, "{Email}", Email)
-        Content = Replace(Content, "{ICQ}", Oicq)
+        Content = Replace(Content, "{ICQ}", ICQ)
         Return Content
     End Function
 
