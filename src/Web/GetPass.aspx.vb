@@ -80,9 +80,7 @@ Public Class GetPass
 
     '''''''''''''''''''''''''''普通输入用户名''''''''''''''''''''''''''''
     Private Function Normal() As String
-        Dim Temp As String
-        Temp = BBS.Template.ReadTemplate("输入用户名")
-        Return Temp
+        Return BBS.Template.ReadTemplate("输入用户名")
     End Function
 
     '''''''''''''''''''''''''''检查用户名''''''''''''''''''''''''''''
@@ -128,15 +126,15 @@ Public Class GetPass
     '''''''''''''''''''''''''''重设密码''''''''''''''''''''''''''''
     Private Function ChangePass() As String
         Dim Password As String
-        Dim Temp As String
+        Dim ChkPassword As String
 
         Dim MD5 As New MD5
         MD5.Length = 32
 
         If UserName = "" Then BBS.GoToErr(2)
         Password = Text.CheckStr(Request.Form("Password"))
-        Temp = Text.CheckStr(Request.Form("ChkPassword"))
-        If Password <> Temp Or Password = "" Then BBS.GoToErr(31)
+        ChkPassword = Text.CheckStr(Request.Form("ChkPassword"))
+        If Password <> ChkPassword Or Password = "" Then BBS.GoToErr(31)
         Password = MD5.HEXMD5(Password)
 
         Question = Text.CheckStr(Request.Form("Question"))
