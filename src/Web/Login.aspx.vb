@@ -113,7 +113,7 @@ Public Class Login
                     BBS.Cookies("CookieDate") = "0"
             End Select
             Response.Cookies.Add(BBS.Cookies)
-            Response.Cookies("IsHidden").Value = CInt(IsHidden)
+            Response.Cookies("IsHidden").Value = IsHidden
             Dim Site As New Pubsql
             Try
                 If Not Site.Format_Time(Request.Cookies("BBS")("UlastLoginDate"), 2) = Site.Format_Time(Now.Date, 2) Then
@@ -130,7 +130,7 @@ Public Class Login
         Dim TempIsHidden As String
         Dim CookiesDate As String
         Dim Temp As String
-        Dim MyLastLoginTime As String
+        Dim ResultMsg As String
         Dim MD5 As New MD5
         MD5.Length = 32
         Dim UserName As String = Text.CheckStr(Request.Form("UserName"))
@@ -147,16 +147,16 @@ Public Class Login
         End If
         BBS.Template.PageName = "Login"
         If ChkLogin(UserName, Password, IsHidden, CookiesDate, ValidateCode) Then
-            MyLastLoginTime = BBS.Template.ReadTemplate("登录成功")
-            MyLastLoginTime = Replace(MyLastLoginTime, "{用户名}", UserName)
+            ResultMsg = BBS.Template.ReadTemplate("登录成功")
+            ResultMsg = Replace(ResultMsg, "{用户名}", UserName)
         Else
-            MyLastLoginTime = BBS.Template.ReadTemplate("登录失败")
+            ResultMsg = BBS.Template.ReadTemplate("登录失败")
         End If
         BBS.Template.PageName = "Main"
         Temp = BBS.Template.ReadTemplate("提示信息")
         Temp = Replace(Temp, "{论坛名称}", BBS.BBSName)
         Temp = Replace(Temp, "{页面名称}", BBS.Stats)
-        Temp = Replace(Temp, "{提示内容}", MyLastLoginTime)
+        Temp = Replace(Temp, "{提示内容}", ResultMsg)
         Return Temp
     End Function
 End Class
