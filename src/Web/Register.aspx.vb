@@ -57,7 +57,7 @@ Public Class Register
         Dim Face As String = Request.Form("UserFace")
         Dim Width As Integer                '头像宽度
         Dim Height As Integer                '头像高度
-        Dim k As Integer
+        Dim NewUserID As Integer
         '判断用户头像
         If Face <> "" Then
             If Request.Form("width") = "" Or Request.Form("height") = "" Then
@@ -141,13 +141,13 @@ Public Class Register
         If rst(0).Item(0) = -1 Then       '注册失败
             BBS.GoToErr(35)
         Else
-            k = rst(0).Item(1)
+            NewUserID = rst(0).Item(1)
             '注册成功
             BBS.Cache.DelCache("SysConfig")
         End If
         Dim cookie As HttpCookie       '声明cookie
         cookie = New HttpCookie(BBS.CookiesName)
-        cookie.Item("UserID") = k
+        cookie.Item("UserID") = NewUserID
         cookie.Item("ClassID") = 4       '用户权限
         cookie.Item("UserName") = UserName
         cookie.Item("Password") = Password
@@ -156,7 +156,7 @@ Public Class Register
         BBS.Cache.DelCache("SysOnline")
         '发送系统消息
         Dim Pub As New Pubsql
-        Pub.SendSiteMessage(k, 1, "欢迎您加入" & Pub.GetSiteInfo("Webname") & "！", "欢迎您加入" & Pub.GetSiteInfo("Webname") & "论坛，同时您可以使用此用户登陆" & Pub.GetSiteInfo("Webname") & "进行游戏！<BR><BR>我们将竭尽全力为您提供更好更周到的服务！^_^")
+        Pub.SendSiteMessage(NewUserID, 1, "欢迎您加入" & Pub.GetSiteInfo("Webname") & "！", "欢迎您加入" & Pub.GetSiteInfo("Webname") & "论坛，同时您可以使用此用户登陆" & Pub.GetSiteInfo("Webname") & "进行游戏！<BR><BR>我们将竭尽全力为您提供更好更周到的服务！^_^")
 
         BBS.Template.PageName = "Register"
         Dim TStr As String = BBS.Template.ReadTemplate("注册成功信息")
