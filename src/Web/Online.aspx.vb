@@ -35,7 +35,7 @@ Public Class Online
     '读取在线用户数据
     Private Function ReadOnlineData() As String
         Dim i, j, FirstUserID, PageCount, PageSize, OnlineCount As Integer
-        Dim CurrentCount() As System.Data.DataRow
+        Dim OnlineRows() As System.Data.DataRow
         Dim HTMLCode, jss, WHERESTR As String
         Dim TempUserOnlineList As String = ""
         Dim PageNow As Integer
@@ -49,8 +49,8 @@ Public Class Online
 
         '检测是否破会员新高
         '获取实际时间顺序表
-        CurrentCount = BBS.OnlineData(BBS.BoardID, PageNow, 30, 0)
-        If CLng(BBS.MaxOnline) < CLng(OnlineCount) Then
+        OnlineRows = BBS.OnlineData(BBS.BoardID, PageNow, PageSize, 0)
+        If BBS.MaxOnline < OnlineCount Then
             BBS.Update_SysConfig_MaxOnlineData(OnlineCount)
 
             '重新读缓存
@@ -63,10 +63,10 @@ Public Class Online
         '清空在线统计的缓存
         BBS.Cache.DelCache("OnlineCount")
         BBS.Cache.DelCache("SysOnline")
-        If OnlineCount > 0 And CurrentCount.Length > 0 Then
-            For i = 0 To CurrentCount.Length - 1
+        If OnlineCount > 0 And OnlineRows.Length > 0 Then
+            For i = 0 To OnlineRows.Length - 1
                 For j = 0 To 7
-                    TempUserOnlineList = TempUserOnlineList & CurrentCount(i)(j) & "^&%&"
+                    TempUserOnlineList = TempUserOnlineList & OnlineRows(i)(j) & "^&%&"
                 Next
                 TempUserOnlineList = TempUserOnlineList & "%#!&"
             Next
