@@ -79,39 +79,39 @@ Public Class Message
     End Sub
 
     Private Function Main() As String
-        Dim TempStr, TempStr1, TempStr2 As String
+        Dim TempStr, NavBar, MiddleContent As String
         If BBS.FoundUser = False Then
             BBS.GoToErr(9)
         End If
 
         BBS.Template.PageName = "Main"
-        TempStr1 = BBS.Template.ReadTemplate("控制面版导航")
+        NavBar = BBS.Template.ReadTemplate("控制面版导航")
         BBS.Template.PageName = "Message"
         TempStr = BBS.Template.ReadTemplate("短信部分")
-        TempStr = Replace(TempStr, "{控制面版导航}", TempStr1)
+        TempStr = Replace(TempStr, "{控制面版导航}", NavBar)
         TempStr = Replace(TempStr, "{论坛名称}", BBS.BBSName)
         TempStr = Replace(TempStr, "{页面名称}", BBS.Stats)
         TempStr = Replace(TempStr, "{动作名称}", BBS.Action)
         Select Case Num
             Case 1, 2, 3
-                TempStr2 = View()
+                MiddleContent = View()
             Case 4
-                TempStr2 = SendMsg()
+                MiddleContent = SendMsg()
             Case 5
-                TempStr2 = ViewMsg()
+                MiddleContent = ViewMsg()
             Case 6
                 TempStr = SendMessage()
         End Select
-        TempStr = Replace(TempStr, "{中间内容}", TempStr2)
+        TempStr = Replace(TempStr, "{中间内容}", MiddleContent)
         Return TempStr
     End Function
     Private Function View() As String
-        Dim TempStr, TempStr1, TempStr2, TempStr3, PageNumHTMLCode As String
+        Dim TempStr, RowModel, ListStr, RowStr, PageNumHTMLCode As String
         Dim TotalNum, i As Integer
         Dim Temp As String
         Dim CurrentData() As System.Data.DataRow
         TempStr = BBS.Template.ReadTemplate("短信例表")
-        TempStr1 = BBS.Template.ReadTemplate("循环短信例表")
+        RowModel = BBS.Template.ReadTemplate("循环短信例表")
         Dim PageStr As String
         PageStr = Request.QueryString("Page")
         If ObvoTor.Forum.Model.Text.IsNumeric(PageStr) Then
@@ -133,11 +133,11 @@ Public Class Message
             For i = 0 To CurrentData.Length - 1
                 Temp = ObvoTor.Forum.Model.Text.HTMLEnCode(CurrentData(i)(2))
                 If CurrentData(i)(4) = 0 Then Temp = "<b>" & Temp & "</b>"
-                TempStr3 = Replace(TempStr1, "{短信标题}", Temp)
-                TempStr3 = Replace(TempStr3, "{短信ID}", CurrentData(i)(0))
-                TempStr3 = Replace(TempStr3, "{发送者}", CurrentData(i)(1))
-                TempStr3 = Replace(TempStr3, "{发送时间}", CurrentData(i)(3))
-                TempStr2 = TempStr2 & TempStr3
+                RowStr = Replace(RowModel, "{短信标题}", Temp)
+                RowStr = Replace(RowStr, "{短信ID}", CurrentData(i)(0))
+                RowStr = Replace(RowStr, "{发送者}", CurrentData(i)(1))
+                RowStr = Replace(RowStr, "{发送时间}", CurrentData(i)(3))
+                ListStr = ListStr & RowStr
             Next
         End If
 
@@ -145,7 +145,7 @@ Public Class Message
         PageNumHTMLCode = ""
         If TotalNum > 0 Then PageNumHTMLCode = BBS.Pages.ShowPage()
         TempStr = Replace(TempStr, "{删除动作}", DelAction)
-        TempStr = Replace(TempStr, "{循环短信例表}", TempStr2)
+        TempStr = Replace(TempStr, "{循环短信例表}", ListStr)
         TempStr = Replace(TempStr, "{翻页}", PageNumHTMLCode)
         Return TempStr
     End Function
