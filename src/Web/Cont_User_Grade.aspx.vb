@@ -37,7 +37,7 @@ Public Class Admin_UserGrade
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim Action As String
-        Dim GradeID As Integer
+        Dim i As Integer
 
         Dim Rows() As DataRow
 
@@ -48,8 +48,8 @@ Public Class Admin_UserGrade
         Select Case Action
             Case "Add"
                 Rows = BBS.Admin_UserClass_Get.Select()
-                For GradeID = 0 To Rows.Length - 1
-                    ClassID.Items.Add(New ListItem(CStr(Rows(GradeID)("ClassName")), CStr(Rows(GradeID)("ClassID"))))
+                For i = 0 To Rows.Length - 1
+                    ClassID.Items.Add(New ListItem(CStr(Rows(i)("ClassName")), CStr(Rows(i)("ClassID"))))
                 Next
 
             Case "Update"
@@ -131,10 +131,8 @@ Public Class Admin_UserGrade
         Dim GradeIDs() As String
         Dim Rows() As DataRow
 
-        Dim temp_GradeIDs As String
         Dim i As Integer
-        temp_GradeIDs = Replace(Request.Form("GradeID"), " ", "")
-        GradeIDs = Split(temp_GradeIDs, ",")
+        GradeIDs = Split(Replace(Request.Form("GradeID"), " ", ""), ",")
 
         For i = 0 To GradeIDs.Length - 1
             GradeID = GradeIDs(i)
@@ -161,7 +159,6 @@ Public Class Admin_UserGrade
         Dim Template_Top As String
         Dim Template_Each As String
         Dim Template_Foot As String
-        Dim Tmp_Output As String
         Dim i As Integer
         Dim Rows() As DataRow
 
@@ -215,9 +212,7 @@ Public Class Admin_UserGrade
             Tmp_All &= Tmp
         Next
 
-        Tmp_Output = Template_Top & Tmp_All & Template_Foot
-
-        Return Tmp_Output
+        Return Template_Top & Tmp_All & Template_Foot
     End Function
 
 End Class
