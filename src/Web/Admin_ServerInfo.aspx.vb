@@ -116,7 +116,7 @@ Public Class Admin_ServerInfo
         ' GetSystemInfo fills CpuInfo through the ByRef pointer. The labels below only read what
         ' it wrote.
         GetSystemInfo(CpuInfo)      'Cpu 内存管理的信息
-        Cpu_Count.Text = CpuInfo.dwNumberOrfProcessors.ToString    'CPU 处理器数
+        Cpu_Count.Text = CpuInfo.dwNumberOfProcessors.ToString    'CPU 处理器数
         Cpu_Type.Text = CpuInfo.dwProcessorType.ToString           '当前处理器类型
         Cpu_Level.Text = CpuInfo.wProcessorLevel.ToString          '系统的处理器的级别
         Cpu_OEMID.Text = CpuInfo.dwOemId.ToString                  '处理器体系结构
@@ -355,7 +355,7 @@ Public Class Admin_ServerInfo
         Public lpMinAppAddress As IntPtr          '指向最低内存地址的指针，一般为0x10000
         Public lpMaxAppAddress As IntPtr        '内存地址上址
         Public dwActiveProcessorMask As UIntPtr  '对称多处理器（SMP）系统中被配置处理器的有效掩码
-        Public dwNumberOrfProcessors As UInt32  '处理器数
+        Public dwNumberOfProcessors As UInt32  '处理器数
         Public dwProcessorType As UInt32        '当前处理器类型 386=386 486=486 Pentium=586
         Public dwAllocationGranularity As UInt32    '操作系统分配开始内存地址时使用的粒度
         Public wProcessorLevel As UInt16           '系统的处理器的级别
