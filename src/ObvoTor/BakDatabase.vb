@@ -64,7 +64,7 @@ Public Class BakDatabase
     '数据库恢复函数
     Function DbRestore(ByVal BakPath As String) As String
         ' If ending the other connections fails, the restore is not attempted.
-        If (exepro() = False) Then Return "操作失败"
+        If (EndDatabaseSessions() = False) Then Return "操作失败"
         Dim DRestore As New SQLDMO.RestoreClass()
         Dim SQLS As New SQLDMO.SQLServerClass()
         Try
@@ -97,7 +97,7 @@ Public Class BakDatabase
     ''' database while sessions use it. The killspid procedure is given the database name to end
     ''' those sessions.
     ''' </summary>
-    Private Function exepro() As Boolean
+    Private Function EndDatabaseSessions() As Boolean
         Dim conn1 As New SqlClient.SqlConnection("server=" + server + ";uid=" + uid + ";pwd=" + pwd + ";database=master")
 
         Dim cmd As New SqlClient.SqlCommand("killspid", conn1)
