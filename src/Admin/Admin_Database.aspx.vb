@@ -66,13 +66,11 @@ Namespace Admin
         Private Sub Submit1_ServerClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Submit1.ServerClick
             Dim connstr As String = ConfigurationSettings.AppSettings("ConnectionString")
             Dim dataname As String = cut(connstr, "database=", ";")
-            Dim myparams() As SqlParameter
             Try
                 Dim data As New database()
                 Dim Parm1(0) As SqlParameter
                 Parm1(0) = data.MakeInParam("@DataName", SqlDbType.VarChar, 100, dataname)
-                myparams = Parm1
-                data.RunProc("ZipData", myparams)
+                data.RunProc("ZipData", Parm1)
                 data = Nothing
                 BBS.InsertLog("数据库压缩")
                 BBS.SuccMsg = "数据库压缩成功。"
