@@ -21,11 +21,11 @@ Public Class Admin_BoardClassSetting
 #End Region
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         BBS.Head(7)
-        If Request("Action") = "BoardSeting" Then BoardSettingT()
+        If Request("Action") = "BoardSeting" Then SaveBoardSetting()
 
     End Sub
     '保存设置
-    Public Sub BoardSettingT()
+    Public Sub SaveBoardSetting()
         Dim BoardID As String = Request.Form("BoardID")
         Dim ClassID As String = Request.Form("ClassID")
 
@@ -44,7 +44,7 @@ Public Class Admin_BoardClassSetting
         Dim BoardRow As String
         Dim BoardRows As String = ""
         Dim ClassRow As String
-        Dim ClassRows As String
+        Dim ChildBoardRows As String
         Dim ChildBoardRow As String
 
         Dim i As Integer
@@ -62,7 +62,7 @@ Public Class Admin_BoardClassSetting
         Dim BoardTemp As String
         Dim ChildBoardTemp As String
         Dim ClassTemp As String
-        Dim Class_Checked As String
+        Dim ClassOptions As String
         Dim Temp As String
 
 
@@ -91,10 +91,10 @@ Public Class Admin_BoardClassSetting
 
         For i = 0 To BoardRowV_Length
             ChildBoardRowV = BBS.Admin_Board(BoardRowV(i)(0)).Select()
-            ClassRows = ""
+            ChildBoardRows = ""
             ChildBoardRowV_Length = ChildBoardRowV.Length - 1
             For s = 0 To ChildBoardRowV_Length
-                Class_Checked = ""
+                ClassOptions = ""
                 ClassRowV_Length = ClassRowV.Length - 1
                 For y = 0 To ClassRowV_Length
                     ClassRow = Replace(ClassTemp, "{值}", ClassRowV(y)(0))
@@ -105,17 +105,17 @@ Public Class Admin_BoardClassSetting
                     Else
                         ClassRow = Replace(ClassRow, "{选中}", "")
                     End If
-                    Class_Checked = Class_Checked & ClassRow & vbCrLf
+                    ClassOptions = ClassOptions & ClassRow & vbCrLf
                 Next
                 ChildBoardRow = Replace(ChildBoardTemp, "{版块名称}", ChildBoardRowV(s)(1))
                 ChildBoardRow = Replace(ChildBoardRow, "{版块ID}", ChildBoardRowV(s)(0))
-                ChildBoardRow = Replace(ChildBoardRow, "{用户组}", Class_Checked)
-                ClassRows = ClassRows & ChildBoardRow
+                ChildBoardRow = Replace(ChildBoardRow, "{用户组}", ClassOptions)
+                ChildBoardRows = ChildBoardRows & ChildBoardRow
             Next
             BoardRow = Replace(BoardTemp, "{版块ID}", BoardRowV(i)(0))
             BoardRow = Replace(BoardRow, "{版块名称}", BoardRowV(i)(1))
             BoardRow = Replace(BoardRow, "{子版个数}", BoardRowV(i)(2))
-            BoardRows = BoardRows & BoardRow & ClassRows
+            BoardRows = BoardRows & BoardRow & ChildBoardRows
         Next
 
         BoardSetting = Temp & BoardRows & "</table>"
