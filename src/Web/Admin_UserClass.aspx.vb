@@ -117,18 +117,18 @@ Public Class Admin_UserClass
     Private Sub MakeEdit()
         ' CInt throws on a missing or non-numeric ClassID in the query string.
         Dim ClassID As Integer = CInt(Request("ClassID"))
-        Dim udrayUserClass As DataRow() = BBS.Admin_UserClass_GetByClassID(ClassID)
+        Dim UserClassRows As DataRow() = BBS.Admin_UserClass_GetByClassID(ClassID)
         ' Row 0 is read below, so an unknown ClassID has to end the request at BBS_Error.
-        If udrayUserClass.Length = 0 Then
+        If UserClassRows.Length = 0 Then
             BBS.ErrMsg = "没有此用户组。"
             BBS.BBS_Error()
         End If
         ' The ID is kept in a hidden field so that the save button posts it back.
         ' EditUserClass_ServerClick reads it from there, not from the query string.
         Me.ClassID.Value = ClassID
-        Me.ClassName.Value = udrayUserClass(0)("ClassName")
+        Me.ClassName.Value = UserClassRows(0)("ClassName")
         '用户组设置，以逗号分割
-        Dim ClassSetting() As String = Split(udrayUserClass(0)("ClassSetting"), ",")
+        Dim ClassSetting() As String = Split(UserClassRows(0)("ClassSetting"), ",")
         If ClassSetting(0) = "1" Then
             Me.CanViewUserInfo.Items(0).Selected = True
         Else
@@ -305,11 +305,11 @@ Public Class Admin_UserClass
             BBS.BBS_Error()
         End If
         Dim i As Integer
-        Dim DeluserClass As DataRow() = BBS.Admin_UserClass_GetUser(CInt(ClassID))
+        Dim ClassUsers As DataRow() = BBS.Admin_UserClass_GetUser(CInt(ClassID))
         ' Members are moved off the group before it is deleted, so the two steps must stay in this
         ' order. Columns 1 and 0 of each member row are passed in that order.
-        For i = 0 To DeluserClass.Length - 1
-            BBS.Admin_UseClass_Delupdate(DeluserClass(i)(1), DeluserClass(i)(0))
+        For i = 0 To ClassUsers.Length - 1
+            BBS.Admin_UseClass_Delupdate(ClassUsers(i)(1), ClassUsers(i)(0))
         Next
         BBS.Admin_UserClass_Del(CInt(ClassID))
         BBS.InsertLog("用户组删除成功。")
