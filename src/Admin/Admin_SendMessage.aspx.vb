@@ -129,8 +129,8 @@ Public Class Admin_SendMessage
                 SqlStr = "Delete FROM UserMessage WHERE DATEDIFF(D, Sendtime, getdate()) > 180" & ReadStr
         End Select
         Dim rowsAffected As Integer = db.ExecuteUpdate(SqlStr)
-        BBS.InsertLog("操作删除" & CType(rowsAffected, String) & "条论坛短信成功")
-        BBS.SuccMsg = "操作删除" & CType(rowsAffected, String) & "条论坛短信成功！请继续别的操作。"
+        BBS.InsertLog("操作删除" & rowsAffected & "条论坛短信成功")
+        BBS.SuccMsg = "操作删除" & rowsAffected & "条论坛短信成功！请继续别的操作。"
         BBS.BBS_Success()
     End Sub
 
@@ -146,8 +146,8 @@ Public Class Admin_SendMessage
             SqlStr = "delete from UserMessage where Content like '%" & Replace(KeyWord.Value, "'", "''") & "%'"
         End If
         Dim rowsAffected As Integer = db.ExecuteUpdate(SqlStr)
-        BBS.InsertLog("操作删除" & CType(rowsAffected, String) & "条论坛短信成功")
-        BBS.SuccMsg = "操作删除" & CType(rowsAffected, String) & "条论坛短信成功！请继续别的操作。"
+        BBS.InsertLog("操作删除" & rowsAffected & "条论坛短信成功")
+        BBS.SuccMsg = "操作删除" & rowsAffected & "条论坛短信成功！请继续别的操作。"
         BBS.BBS_Success()
     End Sub
 End Class
