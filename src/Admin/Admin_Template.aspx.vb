@@ -89,8 +89,8 @@ Public Class Admin_Template
             ' DataItem is only set during DataBind. When items are rebuilt from view state on
             ' postback it is Nothing, and the labels keep their saved values.
             If Not drv Is Nothing Then
-                Dim llContentTitle As Label = CType(e.Item.FindControl("TemplateName"), Label)
-                llContentTitle.Text = CType(drv("TemplateName"), String)
+                Dim NameLabel As Label = CType(e.Item.FindControl("TemplateName"), Label)
+                NameLabel.Text = CType(drv("TemplateName"), String)
                 Dim [Default] As Label = CType(e.Item.FindControl("DefaultUse"), Label)
                 Dim DelLink As HyperLink = CType(e.Item.FindControl("DelLink"), HyperLink)
 
