@@ -42,12 +42,12 @@ Public Class Admin_BoardAdd
 
         If IsPostBack = False Then
             Dim Rowv As DataRow() = BBS.Admin_Board().Select()
-            Dim Rows As Integer
+            Dim i As Integer
 
             ParentID.Items.Add(New ListItem("做为论坛分类", 0))
-            For Rows = 0 To Rowv.Length - 1
-                ParentID.Items.Add(New ListItem(Rowv(Rows)(1), Rowv(Rows)(0)))
-                If CurParentID = Rowv(Rows)(0) Then ParentID.Items(Rows + 1).Selected = True
+            For i = 0 To Rowv.Length - 1
+                ParentID.Items.Add(New ListItem(Rowv(i)(1), Rowv(i)(0)))
+                If CurParentID = Rowv(i)(0) Then ParentID.Items(i + 1).Selected = True
             Next
         End If
 
