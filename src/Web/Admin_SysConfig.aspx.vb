@@ -39,19 +39,19 @@ Namespace Web
             ' The fields are filled only on first load. Refilling them on postback would overwrite
             ' the admin's edits before Submit1_ServerClick reads them.
             If Not IsPostBack Then
-                Dim mstr() As DataRow
-                mstr = BBS.SysConfigData()
-                BBSName.Value = mstr(0)("BBSName")
-                BBSLogo.Value = mstr(0)("BBSLogo")
-                Copyright.Value = mstr(0)("Copyright")
+                Dim ConfigRows() As DataRow
+                ConfigRows = BBS.SysConfigData()
+                BBSName.Value = ConfigRows(0)("BBSName")
+                BBSLogo.Value = ConfigRows(0)("BBSLogo")
+                Copyright.Value = ConfigRows(0)("Copyright")
                 ' An IsOpen value of 1 checks Radio2 and any other value checks Radio1. The save
                 ' handler maps Radio2 back to 1 and everything else to 0.
-                If mstr(0)("IsOpen") = 1 Then
+                If ConfigRows(0)("IsOpen") = 1 Then
                     Radio2.Checked = True
                 Else
                     Radio1.Checked = True
                 End If
-                BadWords.Value = mstr(0)("BadWords")
+                BadWords.Value = ConfigRows(0)("BadWords")
             End If
         End Sub
 
