@@ -48,7 +48,7 @@ Namespace Web
             MsgStr = MsgStr & "     <td height='23' class='Forumrow' align='center'><input type='checkbox' name='checkbox' value='{$ID}'></td>"
             MsgStr = MsgStr & "</tr>"
             Dim sType As Integer
-            Dim i As Integer, mstr() As DataRow
+            Dim i As Integer, LogRows() As DataRow
             Dim tmpstr As String
             tmpstr = Request.QueryString("Page")
             ' A missing or non-numeric Page value falls back to page 1.
@@ -70,19 +70,19 @@ Namespace Web
             ' The count call and the page call must both follow the PageIndex and PageSize
             ' settings above.
             BBS.Pages.RecordCount = BBS.Admin_SystemLog(sType)
-            mstr = BBS.Admin_SystemLog(sType, BBS.Pages.PageIndex, BBS.Pages.PageSize)
-            If mstr.Length = 0 Then
+            LogRows = BBS.Admin_SystemLog(sType, BBS.Pages.PageIndex, BBS.Pages.PageSize)
+            If LogRows.Length = 0 Then
                 MakeSearch = "<tr align='left'><td height='23' colspan='5' class='Forumrow' align='center'>无相关记录。</td></tr>"
 
             Else
-                For i = 0 To mstr.Length - 1
+                For i = 0 To LogRows.Length - 1
                     ' Column positions are 0 ID, 1 content, 2 time, 4 user name and 6 IP. If the
                     ' returned column order changes, the wrong values land in these cells.
-                    tmpstr = Replace(MsgStr, "{$ID}", CStr(mstr(i)(0)))
-                    tmpstr = Replace(tmpstr, "{$LogContent}", Server.HtmlEncode(CStr(mstr(i)(1))))
-                    tmpstr = Replace(tmpstr, "{$AddTime}", CStr(mstr(i)(2)))
-                    tmpstr = Replace(tmpstr, "{$LogIP}", Server.HtmlEncode(CStr(mstr(i)(6))))
-                    tmpstr = Replace(tmpstr, "{$UserName}", Server.HtmlEncode(CStr(mstr(i)(4))))
+                    tmpstr = Replace(MsgStr, "{$ID}", CStr(LogRows(i)(0)))
+                    tmpstr = Replace(tmpstr, "{$LogContent}", Server.HtmlEncode(CStr(LogRows(i)(1))))
+                    tmpstr = Replace(tmpstr, "{$AddTime}", CStr(LogRows(i)(2)))
+                    tmpstr = Replace(tmpstr, "{$LogIP}", Server.HtmlEncode(CStr(LogRows(i)(6))))
+                    tmpstr = Replace(tmpstr, "{$UserName}", Server.HtmlEncode(CStr(LogRows(i)(4))))
                     MakeSearch = MakeSearch & tmpstr
 
                 Next
