@@ -122,19 +122,19 @@ Namespace Web
             Dim ErrBoo As Boolean = False
             '判断序号是否重复
             Dim ID As String = Replace(Request.Form("ID"), " ", "")
-            Dim strS As String = "," & ID & ","
-            Dim strW() As String = Split(ID, ",")
-            Dim strSW As String
-            For I = 0 To strW.Length - 1
-                If Not Forum.Model.Text.IsNumeric(strW(I)) Then
-                    ErrMsg = "序号只能是数字：" & Server.HtmlEncode(strW(I)) & ",请返回仔细检查。"
+            Dim DelimitedIDs As String = "," & ID & ","
+            Dim IDs() As String = Split(ID, ",")
+            Dim DelimitedID As String
+            For I = 0 To IDs.Length - 1
+                If Not Forum.Model.Text.IsNumeric(IDs(I)) Then
+                    ErrMsg = "序号只能是数字：" & Server.HtmlEncode(IDs(I)) & ",请返回仔细检查。"
                     ErrBoo = True
                     Exit For
                 End If
-                strSW = "," & strW(I) & ","
-                If InStr(strS, strSW) > 0 Then
-                    If InStr(Len(strSW) - 1 + InStr(strS, strSW), strS, strSW) > 0 Then
-                        ErrMsg = "发现相同的序号：" & strW(I) & ",请返回仔细检查。"
+                DelimitedID = "," & IDs(I) & ","
+                If InStr(DelimitedIDs, DelimitedID) > 0 Then
+                    If InStr(Len(DelimitedID) - 1 + InStr(DelimitedIDs, DelimitedID), DelimitedIDs, DelimitedID) > 0 Then
+                        ErrMsg = "发现相同的序号：" & IDs(I) & ",请返回仔细检查。"
                         ErrBoo = True
                         Exit For
                     End If
@@ -145,13 +145,13 @@ Namespace Web
                 BBS.BBS_Error()
             End If
             BBS.Admin_Link_Del()
-            For I = 0 To strW.Length - 1
+            For I = 0 To IDs.Length - 1
 
                 Dim strLinkName As String = Request.Form("LinkName" & I)
                 Dim strLinkURL As String = Request.Form("LinkURL" & I)
                 Dim strLogo As String = Request.Form("Logo" & I)
                 Dim strIntroduce As String = Request("Introduce" & I)
-                BBS.Admin_Link_Insert(CInt(strW(I)), strLinkName, strLinkURL, strLogo, strIntroduce)
+                BBS.Admin_Link_Insert(CInt(IDs(I)), strLinkName, strLinkURL, strLogo, strIntroduce)
             Next
             BBS.Cache.DelCache("Link")
             BBS.InsertLog("批量更新友情连接")
