@@ -306,7 +306,7 @@ Public Class Admin_ServerInfo
             Repeater1.DataSource = dt
             Repeater1.DataBind()
         Catch ex As Exception
-            Response.Write("<script>alert('" & ex.Message.ToString & "')</script>")
+            Response.Write("<script>alert('" & ex.Message & "')</script>")
             Return
         End Try
     End Sub
