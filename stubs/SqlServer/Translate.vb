@@ -4,17 +4,17 @@
 Imports System.Text
 
 Public Class Tk
-    Public K As Char ' w word, n quoted name, s string, d number, o operator, " " space, g group
-    Public T As String
+    Public Kind As Char ' w word, n quoted name, s string, d number, o operator, " " space, g group
+    Public Text As String
     Public Kids As List(Of Tk)
-    Public Sub New(k As Char, t As String)
-        Me.K = k : Me.T = t
+    Public Sub New(kind As Char, text As String)
+        Me.Kind = kind : Me.Text = text
     End Sub
-    Public Function U() As String
-        Return If(T, "").ToUpperInvariant()
+    Public Function Upper() As String
+        Return If(Text, "").ToUpperInvariant()
     End Function
-    Public Function IsW(ParamArray ws As String()) As Boolean
-        Return K = "w"c AndAlso ws.Contains(U())
+    Public Function IsWord(ParamArray ws As String()) As Boolean
+        Return Kind = "w"c AndAlso ws.Contains(Upper())
     End Function
 End Class
 
@@ -81,11 +81,11 @@ Public Module Translator
         While i < toks.Count
             Dim t = toks(i)
             i += 1
-            If t.K = "o"c AndAlso t.T = "(" Then
+            If t.Kind = "o"c AndAlso t.Text = "(" Then
                 Dim g As New Tk("g"c, "")
                 g.Kids = Tree(toks, i, depth + 1)
                 l.Add(g)
-            ElseIf t.K = "o"c AndAlso t.T = ")" Then
+            ElseIf t.Kind = "o"c AndAlso t.Text = ")" Then
                 If depth = 0 Then Throw New Exception("Incorrect syntax near ')'.")
                 Return l
             Else
@@ -97,36 +97,36 @@ Public Module Translator
     End Function
 
     Function Sig(l As List(Of Tk), i As Integer) As Integer
-        While i < l.Count AndAlso l(i).K = " "c : i += 1 : End While
+        While i < l.Count AndAlso l(i).Kind = " "c : i += 1 : End While
         Return i
     End Function
     Function PrevSig(l As List(Of Tk), i As Integer) As Tk
         i -= 1
-        While i >= 0 AndAlso l(i).K = " "c : i -= 1 : End While
+        While i >= 0 AndAlso l(i).Kind = " "c : i -= 1 : End While
         Return If(i >= 0, l(i), Nothing)
     End Function
     Function Sigs(l As List(Of Tk)) As List(Of Tk)
-        Return l.Where(Function(t) t.K <> " "c).ToList()
+        Return l.Where(Function(t) t.Kind <> " "c).ToList()
     End Function
     Function Unquote(t As Tk) As String
         If t Is Nothing Then Return ""
-        If t.K = "n"c Then Return t.T.Substring(1, t.T.Length - 2).Replace("""""", """")
-        If t.K = "s"c Then Return t.T.Substring(1, t.T.Length - 2).Replace("''", "'")
-        Return t.T
+        If t.Kind = "n"c Then Return t.Text.Substring(1, t.Text.Length - 2).Replace("""""", """")
+        If t.Kind = "s"c Then Return t.Text.Substring(1, t.Text.Length - 2).Replace("''", "'")
+        Return t.Text
     End Function
 
     ' Splits a batch into statements on ';' at top level (the forum writes "...; Select SCOPE_IDENTITY()").
     Function SplitStmts(top As List(Of Tk)) As List(Of List(Of Tk))
         Dim res As New List(Of List(Of Tk)), cur As New List(Of Tk)
         For Each t In top
-            If t.K = "o"c AndAlso t.T = ";" Then
-                If cur.Any(Function(x) x.K <> " "c) Then res.Add(cur)
+            If t.Kind = "o"c AndAlso t.Text = ";" Then
+                If cur.Any(Function(x) x.Kind <> " "c) Then res.Add(cur)
                 cur = New List(Of Tk)
             Else
                 cur.Add(t)
             End If
         Next
-        If cur.Any(Function(x) x.K <> " "c) Then res.Add(cur)
+        If cur.Any(Function(x) x.Kind <> " "c) Then res.Add(cur)
         Return res
     End Function
 
@@ -138,18 +138,18 @@ Public Module Translator
 
     Function TranslateStmt(l As List(Of Tk)) As Stmt
         Dim s = Sigs(l), st As New Stmt()
-        Dim h = s(0).U(), s2 = If(s.Count > 1, s(1), Nothing)
+        Dim h = s(0).Upper(), s2 = If(s.Count > 1, s(1), Nothing)
         st.Head = h
         Select Case h
             Case "BACKUP", "RESTORE" ' stubs/SQLDMO: BACKUP DATABASE [db] TO DISK = N'path' ..., RESTORE DATABASE [db] FROM DISK = N'path' ...
-                If s2 Is Nothing OrElse s2.U() <> "DATABASE" Then Throw New Exception(h & " " & s2?.T & " is not supported by the SQL Server stand-in.")
+                If s2 Is Nothing OrElse s2.Upper() <> "DATABASE" Then Throw New Exception(h & " " & s2?.Text & " is not supported by the SQL Server stand-in.")
                 st.Kind = h.ToLowerInvariant() : st.Arg1 = Unquote(s(2))
-                Dim k = s.FindIndex(Function(x) x.IsW("DISK"))
-                Dim p = s.Skip(k + 1).FirstOrDefault(Function(x) x.K = "s"c)
+                Dim k = s.FindIndex(Function(x) x.IsWord("DISK"))
+                Dim p = s.Skip(k + 1).FirstOrDefault(Function(x) x.Kind = "s"c)
                 If k < 0 OrElse p Is Nothing Then Throw New Exception(h & " needs DISK = N'path'.")
                 st.Arg2 = Unquote(p)
             Case "CREATE"
-                st.Sql = If(s2 IsNot Nothing AndAlso s2.U() = "TABLE", CreateTable(l), R(l))
+                st.Sql = If(s2 IsNot Nothing AndAlso s2.Upper() = "TABLE", CreateTable(l), R(l))
             Case Else
                 st.Sql = R(l)
         End Select
@@ -159,7 +159,7 @@ Public Module Translator
     Function SplitArgs(l As List(Of Tk)) As List(Of List(Of Tk))
         Dim res As New List(Of List(Of Tk)), cur As New List(Of Tk)
         For Each t In l
-            If t.K = "o"c AndAlso t.T = "," Then res.Add(cur) : cur = New List(Of Tk) Else cur.Add(t)
+            If t.Kind = "o"c AndAlso t.Text = "," Then res.Add(cur) : cur = New List(Of Tk) Else cur.Add(t)
         Next
         res.Add(cur)
         Return res
@@ -171,25 +171,25 @@ Public Module Translator
         While i < l.Count
             Dim t = l(i), j = Sig(l, i + 1)
             Dim nx = If(j < l.Count, l(j), Nothing)
-            Select Case t.K
+            Select Case t.Kind
                 Case "w"c
-                    Dim u = t.U()
-                    If nx IsNot Nothing AndAlso nx.K = "g"c AndAlso Funcs.Contains(u) Then
+                    Dim u = t.Upper()
+                    If nx IsNot Nothing AndAlso nx.Kind = "g"c AndAlso Funcs.Contains(u) Then
                         Dim f = Func(u, nx.Kids)
                         ' a column's DEFAULT getdate() in the schema: SQLite wants an expression default in parentheses
                         Dim pv = PrevSig(l, i)
-                        If pv IsNot Nothing AndAlso pv.IsW("DEFAULT") Then f = "(" & f & ")"
+                        If pv IsNot Nothing AndAlso pv.IsWord("DEFAULT") Then f = "(" & f & ")"
                         sb.Append(f) : i = j + 1 : Continue While
                     End If
                     If u = "TOP" AndAlso nx IsNot Nothing Then
                         limit = R(New List(Of Tk) From {nx})
                         i = j + 1 : Continue While
                     End If
-                    sb.Append(If(t.T.StartsWith("@"), t.T.ToLowerInvariant(), t.T))
+                    sb.Append(If(t.Text.StartsWith("@"), t.Text.ToLowerInvariant(), t.Text))
                 Case "g"c
                     sb.Append("(").Append(R(t.Kids)).Append(")")
                 Case Else
-                    sb.Append(t.T)
+                    sb.Append(t.Text)
             End Select
             i += 1
         End While
@@ -229,20 +229,20 @@ Public Module Translator
     ' CREATE TABLE as src/Database/ObvoTorForum.sql writes it: "[Col] type[(n)] [NOT NULL] [DEFAULT x]" per column,
     ' "[ID] int IDENTITY(1,1) PRIMARY KEY" for the identity column; COLLATE NOCASE on the text types.
     Function CreateTable(l As List(Of Tk)) As String
-        Dim gi = l.FindIndex(Function(t) t.K = "g"c)
+        Dim gi = l.FindIndex(Function(t) t.Kind = "g"c)
         Dim defs = SplitArgs(l(gi).Kids).Select(Function(d) Sigs(d)).Where(Function(d) d.Count > 0).ToList()
         Dim parts As New List(Of String), dates As New List(Of Tk)
         For Each d In defs
             Dim f = d(0)
-            If d.Any(Function(t) t.IsW("IDENTITY")) Then
-                parts.Add(f.T & " INTEGER PRIMARY KEY AUTOINCREMENT")
+            If d.Any(Function(t) t.IsWord("IDENTITY")) Then
+                parts.Add(f.Text & " INTEGER PRIMARY KEY AUTOINCREMENT")
                 Continue For
             End If
-            Dim typ = Unquote(d(1)).ToUpperInvariant(), typText = d(1).T, rest = 2
-            If d.Count > 2 AndAlso d(2).K = "g"c Then typText &= "(" & R(d(2).Kids) & ")" : rest = 3
+            Dim typ = Unquote(d(1)).ToUpperInvariant(), typText = d(1).Text, rest = 2
+            If d.Count > 2 AndAlso d(2).Kind = "g"c Then typText &= "(" & R(d(2).Kids) & ")" : rest = 3
             Dim coll = If(typ = "NVARCHAR" OrElse typ = "NTEXT", " COLLATE NOCASE", "")
             If typ = "DATETIME" Then dates.Add(f)
-            parts.Add((f.T & " " & typText & coll & " " & Spaced(d.Skip(rest).ToList())).Trim())
+            parts.Add((f.Text & " " & typText & coll & " " & Spaced(d.Skip(rest).ToList())).Trim())
         Next
         Dim sql = R(l.Take(gi).ToList()) & "(" & vbLf & "  " & String.Join("," & vbLf & "  ", parts) & vbLf & ")" & R(l.Skip(gi + 1).ToList())
         ' SQL Server converts a date sent as text in another form (e.g. '2025/1/2 13:04:05') on the way in:
