@@ -138,20 +138,20 @@ Public Module Translator
 
     Function TranslateStmt(l As List(Of Tk)) As Stmt
         Dim s = Sigs(l), st As New Stmt()
-        Dim h = s(0).Upper(), s2 = If(s.Count > 1, s(1), Nothing)
-        st.Head = h
-        Select Case h
+        Dim head = s(0).Upper(), second = If(s.Count > 1, s(1), Nothing)
+        st.Head = head
+        Select Case head
             Case "BACKUP", "RESTORE" ' stubs/SQLDMO: BACKUP DATABASE [db] TO DISK = N'path' ..., RESTORE DATABASE [db] FROM DISK = N'path' ...
-                If s2 Is Nothing OrElse s2.Upper() <> "DATABASE" Then Throw New Exception(h & " " & s2?.Text & " is not supported by the SQL Server stand-in.")
-                st.Kind = h.ToLowerInvariant() : st.Arg1 = Unquote(s(2))
+                If second Is Nothing OrElse second.Upper() <> "DATABASE" Then Throw New Exception(head & " " & second?.Text & " is not supported by the SQL Server stand-in.")
+                st.Kind = head.ToLowerInvariant() : st.Arg1 = Unquote(s(2))
                 Dim k = s.FindIndex(Function(x) x.IsWord("DISK"))
                 Dim p = s.Skip(k + 1).FirstOrDefault(Function(x) x.Kind = "s"c)
-                If k < 0 OrElse p Is Nothing Then Throw New Exception(h & " needs DISK = N'path'.")
+                If k < 0 OrElse p Is Nothing Then Throw New Exception(head & " needs DISK = N'path'.")
                 st.Arg2 = Unquote(p)
             Case "CREATE"
-                st.Sql = If(s2 IsNot Nothing AndAlso s2.Upper() = "TABLE", CreateTable(l), R(l))
+                st.Sql = If(second IsNot Nothing AndAlso second.Upper() = "TABLE", CreateTable(l), Render(l))
             Case Else
-                st.Sql = R(l)
+                st.Sql = Render(l)
         End Select
         Return st
     End Function
@@ -166,7 +166,7 @@ Public Module Translator
     End Function
 
     ' Renders a token list as SQLite text.
-    Function R(l As List(Of Tk)) As String
+    Function Render(l As List(Of Tk)) As String
         Dim sb As New StringBuilder(), limit As String = Nothing, i = 0
         While i < l.Count
             Dim t = l(i), j = Sig(l, i + 1)
@@ -182,12 +182,12 @@ Public Module Translator
                         sb.Append(f) : i = j + 1 : Continue While
                     End If
                     If u = "TOP" AndAlso nx IsNot Nothing Then
-                        limit = R(New List(Of Tk) From {nx})
+                        limit = Render(New List(Of Tk) From {nx})
                         i = j + 1 : Continue While
                     End If
                     sb.Append(If(t.Text.StartsWith("@"), t.Text.ToLowerInvariant(), t.Text))
                 Case "g"c
-                    sb.Append("(").Append(R(t.Kids)).Append(")")
+                    sb.Append("(").Append(Render(t.Kids)).Append(")")
                 Case Else
                     sb.Append(t.Text)
             End Select
@@ -199,7 +199,7 @@ Public Module Translator
 
     Function Func(u As String, kids As List(Of Tk)) As String
         Dim raw = SplitArgs(kids)
-        Dim a = raw.Select(Function(x) R(x).Trim()).ToList()
+        Dim a = raw.Select(Function(x) Render(x).Trim()).ToList()
         Dim need = Sub(n As Integer)
                        If a.Count < n Then Throw New Exception("The " & u.ToLower() & " function requires " & n & " argument(s).")
                    End Sub
@@ -239,12 +239,12 @@ Public Module Translator
                 Continue For
             End If
             Dim typ = Unquote(d(1)).ToUpperInvariant(), typText = d(1).Text, rest = 2
-            If d.Count > 2 AndAlso d(2).Kind = "g"c Then typText &= "(" & R(d(2).Kids) & ")" : rest = 3
+            If d.Count > 2 AndAlso d(2).Kind = "g"c Then typText &= "(" & Render(d(2).Kids) & ")" : rest = 3
             Dim coll = If(typ = "NVARCHAR" OrElse typ = "NTEXT", " COLLATE NOCASE", "")
             If typ = "DATETIME" Then dates.Add(f)
             parts.Add((f.Text & " " & typText & coll & " " & Spaced(d.Skip(rest).ToList())).Trim())
         Next
-        Dim sql = R(l.Take(gi).ToList()) & "(" & vbLf & "  " & String.Join("," & vbLf & "  ", parts) & vbLf & ")" & R(l.Skip(gi + 1).ToList())
+        Dim sql = Render(l.Take(gi).ToList()) & "(" & vbLf & "  " & String.Join("," & vbLf & "  ", parts) & vbLf & ")" & Render(l.Skip(gi + 1).ToList())
         ' SQL Server converts a date sent as text in another form (e.g. '2025/1/2 13:04:05') on the way in:
         ' triggers store such values as 'yyyy-MM-dd HH:mm:ss' so that they sort and compare alike.
         Dim tbl = Unquote(Sigs(l.Take(gi).ToList()).Last())
@@ -265,6 +265,6 @@ Public Module Translator
             If l.Count > 0 Then l.Add(New Tk(" "c, " "))
             l.Add(t)
         Next
-        Return R(l)
+        Return Render(l)
     End Function
 End Module
