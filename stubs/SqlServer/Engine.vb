@@ -87,8 +87,8 @@ Partial Public Class Session
 
     Sub RunStmt(st As Stmt, ps As List(Of KeyValuePair(Of String, Object)), tok As Byte, more As Integer)
         Select Case st.Kind
-            Case "backup" : Backup(st.Arg1, st.Arg2)
-            Case "restore" : Restore(st.Arg1, st.Arg2)
+            Case "backup" : Backup(st.DbName, st.DiskPath)
+            Case "restore" : Restore(st.DbName, st.DiskPath)
             Case "sql"
                 Dim sets As New List(Of ResultSet), affected = -1
                 Using cmd = GetConn().CreateCommand()

@@ -20,7 +20,7 @@ End Class
 
 Public Class Stmt
     Public Kind As String = "sql" ' sql, backup, restore
-    Public Sql, Head, Arg1, Arg2 As String
+    Public Sql, Head, DbName, DiskPath As String
 End Class
 
 Public Module Translator
@@ -143,11 +143,11 @@ Public Module Translator
         Select Case head
             Case "BACKUP", "RESTORE" ' stubs/SQLDMO: BACKUP DATABASE [db] TO DISK = N'path' ..., RESTORE DATABASE [db] FROM DISK = N'path' ...
                 If second Is Nothing OrElse second.Upper() <> "DATABASE" Then Throw New Exception(head & " " & second?.Text & " is not supported by the SQL Server stand-in.")
-                st.Kind = head.ToLowerInvariant() : st.Arg1 = Unquote(s(2))
+                st.Kind = head.ToLowerInvariant() : st.DbName = Unquote(s(2))
                 Dim k = s.FindIndex(Function(x) x.IsWord("DISK"))
                 Dim p = s.Skip(k + 1).FirstOrDefault(Function(x) x.Kind = "s"c)
                 If k < 0 OrElse p Is Nothing Then Throw New Exception(head & " needs DISK = N'path'.")
-                st.Arg2 = Unquote(p)
+                st.DiskPath = Unquote(p)
             Case "CREATE"
                 st.Sql = If(second IsNot Nothing AndAlso second.Upper() = "TABLE", CreateTable(l), Render(l))
             Case Else
