@@ -52,8 +52,8 @@ Partial Public Class Session
         Catch ex As Exception
             Console.Error.WriteLine("session " & Spid & ": " & ex.ToString())
         Finally
-            Dim me2 As Session = Nothing
-            All.TryRemove(Spid, me2)
+            Dim removed As Session = Nothing
+            All.TryRemove(Spid, removed)
             CloseDb()
             Kill()
         End Try
@@ -243,10 +243,10 @@ Partial Public Class Session
         Catch ex As Exception
             SendError(ex.Message, If(ex.Message.StartsWith("Could not find"), 2812, 50000)) : ok = False
         End Try
-        If ok Then Tok2(&H79, 0)
+        If ok Then TokInt(&H79, 0)
         Done(&HFE, If(ok, 0, 2), 0, 0)
     End Sub
-    Sub Tok2(token As Byte, v As Integer)
+    Sub TokInt(token As Byte, v As Integer)
         w.Write(token) : w.Write(v)
     End Sub
 
