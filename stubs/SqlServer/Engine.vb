@@ -142,8 +142,7 @@ Partial Public Class Session
     ' kind in an int column (a big integer or a real number given as text), which goes out as INTN8 or FLTN8.
     Sub WriteSet(rs As ResultSet, tok As Byte, more As Integer)
         Dim n = rs.Names.Length, kinds(n - 1) As Integer
-        For ci = 0 To n - 1
-            Dim c = ci
+        For c = 0 To n - 1
             Dim big = False, hasReal = False, hasText = False, allDate = True, maxLen = 0, any = False
             Dim d = rs.Decls(c)
             Dim dateDecl = d.Contains("date")
