@@ -7,8 +7,8 @@ Public Class AdminTests
     Const Denied = "本页面为管理员专用", S As RegexOptions = RegexOptions.Singleline
     Private Shared ReadOnly RunDir As String = IO.Path.GetFullPath(AppContext.BaseDirectory & "../../../../run")   ' the forum's working folder
 
-    Private Shared Function U(P As String) As String
-        Return P & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private Shared Function Unique(Prefix As String) As String
+        Return Prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     ''' <summary>Name/value pairs of Html's text and hidden inputs (not __*), F (name, value, ...) replacing or added.</summary>
@@ -37,7 +37,7 @@ Public Class AdminTests
 
     ''' <summary>A member (password pw1234) registered on the front page Register.aspx: his name, and Id his UserID.</summary>
     Private Shared Function NewMember(ByRef Id As String) As String
-        Dim M As New Browser(), Name = U("m")
+        Dim M As New Browser(), Name = Unique("m")
         Dim Html = M.Post("Register.aspx?Action=Save", "UserName", Name, "Password", "pw1234", "ChkPassword", "pw1234", "Email", Name & "@x.cn", "Question", "q", "Answer", "a", "Width", "32", "Height", "32")
         Id = Regex.Match(M.Cookies.GetCookieHeader(New Uri(Browser.Base)), "UserID=(\d+)").Groups(1).Value
         Assert.True(Id <> "", Html)
@@ -84,7 +84,7 @@ Public Class AdminTests
     <Fact>
     Public Sub SysConfig_ShownFromTable_Saved_FrontCacheDropped()
         Dim B = Browser.Admin(), Front As New Browser(), Html = B.GetPage("Admin_SysConfig.aspx")
-        Dim OldName = Value(Html, "BBSName"), NewName = U("论坛")
+        Dim OldName = Value(Html, "BBSName"), NewName = Unique("论坛")
         Assert.Matches("value=""Radio2""[^>]*checked", Html)
         Assert.Contains("- " & OldName & "</title>", Front.GetPage("FAQ.aspx"))
         Try
@@ -114,14 +114,14 @@ Public Class AdminTests
         Assert.True(Not Listed(Old) AndAlso Listed(Old2) AndAlso Listed(Kept))   ' Kept, of the last two days, stays
         Assert.Contains("成功删除日志", B.PostBack(Url & 2, P1, "Submit", "清空事件"))
         Assert.True(Not Listed(Old2) AndAlso Listed(Kept))
-        Dim Link = U("甲<乙")
+        Dim Link = Unique("甲<乙")
         Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Link, "LinkURL", "http://x/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加")
         Assert.Contains("站名为：" & WebUtility.HtmlEncode(Link) & "<", B.GetPage(Url & 2))
     End Sub
 
     <Fact>
     Public Sub Boards_CategoriesWithCounts_AddAndDelete()
-        Dim B = Browser.Admin(), Cat = U("分类"), Child = U("版块"), Url = "Admin_Board.aspx"
+        Dim B = Browser.Admin(), Cat = Unique("分类"), Child = Unique("版块"), Url = "Admin_Board.aspx"
         Dim CatID = AddBoard(B, 0, Cat), ChildID = AddBoard(B, CatID, Child)
         Dim Html = B.GetPage(Url)
         Assert.Matches(Cat & "</span></b>（下属论坛：<span[^>]*>1<", Html)
@@ -144,7 +144,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub BoardClassSetting_SetsTheClassABoardTakes()
-        Dim B = Browser.Admin(), Id = AddBoard(B, 1, U("版块"))
+        Dim B = Browser.Admin(), Id = AddBoard(B, 1, Unique("版块"))
         Dim Row = Function() Regex.Match(B.GetPage("Admin_BoardClassSetting.aspx"), "name='BoardID' value='" & Id & "'>.*?</select>", S).Value
         Assert.Contains("<option value='5' selected>", Row())
         Assert.Contains("设置成功", B.Post("Admin_BoardClassSetting.aspx?action=BoardSeting", "BoardID", Id, "ClassID", "4", "submit", "设置"))
@@ -153,7 +153,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Links_ListAddBatchEditDelete()
-        Dim B = Browser.Admin(), Name = U("链接")
+        Dim B = Browser.Admin(), Name = Unique("链接")
         Dim Form = Function() Regex.Match(B.GetPage("Admin_Link.aspx"), "action='Admin_Link.aspx\?action=SaveEdit'.*?</form>", S).Value
         Assert.Contains("更新成功", Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Name, "LinkURL", "http://x/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加"))
         Dim I = Regex.Match(Form(), "LinkName(\d+)' size='30' value='" & Name).Groups(1).Value
@@ -165,8 +165,8 @@ Public Class AdminTests
 
     <Fact>
     Public Sub BoardsAndLinks_UnknownManager_DeleteWithSubBoards_EmptyLinkField_RepeatedSerial_Refused()
-        Dim B = Browser.Admin(), Name = U("版块"), Cat = U("分类")
-        Assert.Contains("还未注册或已被删除", Submit(B, "Admin_BoardAdd.aspx", "ParentID", "1", "BoardName", Name, "Introduce", "i", "Manager", "admin," & U("n"), "Button1", "添加论坛"))
+        Dim B = Browser.Admin(), Name = Unique("版块"), Cat = Unique("分类")
+        Assert.Contains("还未注册或已被删除", Submit(B, "Admin_BoardAdd.aspx", "ParentID", "1", "BoardName", Name, "Introduce", "i", "Manager", "admin," & Unique("n"), "Button1", "添加论坛"))
         Assert.DoesNotContain(Name, B.GetPage("Admin_Board.aspx"))
         Dim CatID = AddBoard(B, 0, Cat)
         AddBoard(B, CatID, Name)
@@ -188,7 +188,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub UserClasses_ListWithCounts_AddWithGrade_Edit_DeleteMovesMembersOff()
-        Dim B = Browser.Admin(), Name = U("组"), MemberID As String = Nothing
+        Dim B = Browser.Admin(), Name = Unique("组"), MemberID As String = Nothing
         Dim Row = Function(N As String) Regex.Match(B.GetPage("Admin_UserClass.aspx"), N & "</span></td>\s*<td[^>]*><span[^>]*>(\d+)</span>.*?ClassID=(\d+)", S).Groups
         Assert.NotEqual("0", Row("注册会员")(1).Value)
         Assert.Contains("用户组添加成功", Submit(B, "Admin_UserClass.aspx", "ClassName", Name, "AddUserClass", "添加用户组"))
@@ -210,7 +210,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub UserGrades_ListWithCounts_AddBatchUpdateDelete()
-        Dim B = Browser.Admin(), Name = U("等级") & "'s", Url = "Admin_UserGrade.aspx"
+        Dim B = Browser.Admin(), Name = Unique("等级") & "'s", Url = "Admin_UserGrade.aspx"
         Dim Row = Function(N As String) Regex.Match(B.GetPage(Url), "value='(\d+)'><input name='GradeName(\d+)' type='text' size='13' value='" & WebUtility.HtmlEncode(N) & "'>.*?</tr>", S)
         Assert.Matches("'Forumrow'>[1-9]\d*</td>", Row("新手上路").Value)
         Assert.Contains("添加成功", Submit(B, Url & "?Action=Add", "GradeName", Name, "GradeNum", "7", "GradePic", "l.gif", "UserMinPostNum", "50", "ClassID", "4", "Submit1", "添加等级"))
@@ -238,7 +238,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub UserEdit_ShowsAndSavesAMember()
-        Dim B = Browser.Admin(), Id As String = Nothing, City = U("城")
+        Dim B = Browser.Admin(), Id As String = Nothing, City = Unique("城")
         Dim Name = NewMember(Id), Url = "Admin_UserEdit.aspx?UserID=" & Id
         Assert.Equal(Name, Value(B.GetPage(Url), "UserName"))
         Assert.Contains("修改成功", Submit(B, Url, "City", City, "Moneys", "77", "Submit1", "保存修改"))
@@ -260,7 +260,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub SendMessage_ToAGroup_InMembersInboxAndUnreadCount()
-        Dim B = Browser.Admin(), Id As String = Nothing, Title = U("通知")
+        Dim B = Browser.Admin(), Id As String = Nothing, Title = Unique("通知")
         Dim M = Browser.Member(NewMember(Id), "pw1234")
         Dim Unread = Function() CInt(Regex.Match(M.GetPage("Config.aspx"), "短消息\((\d+)\)").Groups(1).Value)
         Dim Before = Unread()
@@ -271,7 +271,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub SendMessage_DeleteBySenderReceiverAgeAndKeyword()
-        Dim B = Browser.Admin(), Id As String = Nothing, T0 = U("丁"), T1 = U("甲"), T2 = U("乙"), T3 = U("丙"), Body = U("内容")
+        Dim B = Browser.Admin(), Id As String = Nothing, T0 = Unique("丁"), T1 = Unique("甲"), T2 = Unique("乙"), T3 = Unique("丙"), Body = Unique("内容")
         Dim Name = NewMember(Id), M = Browser.Member(Name, "pw1234")
         Dim Post = Function(F As String()) Submit(B, "Admin_SendMessage.aspx", F)
         Dim Send = Sub(T As String, C As String) Post({"SType", "4", "MessageTitle", T, "Message", C, "Submit4", "发送"})
@@ -292,7 +292,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Database_Compress_BackupToThePathShown_ExistingFileRefused()
-        Dim B = Browser.Admin(), Url = "Admin_Database.aspx?Action=BackupData", Typed = "D:/DataBak/BBS/" & U("t") & ".bak"
+        Dim B = Browser.Admin(), Url = "Admin_Database.aspx?Action=BackupData", Typed = "D:/DataBak/BBS/" & Unique("t") & ".bak"
         Assert.Contains("数据库压缩成功", Submit(B, "Admin_Database.aspx?Action=CompressData", "Submit1", "压缩数据库"))
         Dim Html = B.GetPage(Url), File = IO.Path.Combine(RunDir, Typed)
         Assert.Matches("^D:/DataBak/BBS/\d{12,14}\.bak$", Value(Html, "txtpath"))   ' shown, and the admin may type another
@@ -308,7 +308,7 @@ Public Class AdminTests
 
     <Fact>
     Public Sub Templates_NewCloneRenameSetDefaultDelete()
-        Dim B = Browser.Admin(), Name = U("模板"), Page = "Admin_Template.aspx"
+        Dim B = Browser.Admin(), Name = Unique("模板"), Page = "Admin_Template.aspx"
         Dim Row = Function(N As String) Regex.Match(B.GetPage(Page), ">(\d+)</td>\s*<td[^>]*>&nbsp;<span[^>]*>" & N & "</span></td>\s*<td[^>]*><span[^>]*>(.)<").Groups
         Assert.Equal({"1", "√"}, {Row("默认模板")(1).Value, Row("默认模板")(2).Value})
         Assert.Contains("新模板创建成功", Submit(B, Page, "New_TemplateName", Name, "Submit1", "新建"))

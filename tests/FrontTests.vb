@@ -6,8 +6,8 @@ Imports System.Text.RegularExpressions
 Public Class FrontTests
     Private Const Pw As String = "pw1234"
 
-    Private Shared Function U(Optional P As String = "f") As String
-        Return P & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private Shared Function Unique(Optional Prefix As String = "f") As String
+        Return Prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     ''' <summary>The ErrNum of the error page the last request ended on (0: none).</summary>
@@ -48,7 +48,7 @@ Public Class FrontTests
     ''' <summary>A member registered through Register.aspx, in the browser the page signed in; Name is set to the new name.</summary>
     Private Shared Function NewMember(ByRef Name As String, ParamArray Over() As String) As Browser
         Dim B As New Browser()
-        Name = If(Name, U())
+        Name = If(Name, Unique())
         Assert.Contains("恭喜您注册成功", Reg(B, Name, Over))
         Return B
     End Function
@@ -108,11 +108,11 @@ Public Class FrontTests
 
     <Fact>
     Public Sub Home_BoardsWithCountsAndLastPost_Totals_Links_Online_HeaderByVisitor()
-        Dim A = Browser.Admin(), Board = U("版"), Name As String = Nothing, Title = U("题")
+        Dim A = Browser.Admin(), Board = Unique("版"), Name As String = Nothing, Title = Unique("题")
         Assert.Contains("论坛添加成功", A.PostBack("Admin_BoardAdd.aspx", A.GetPage("Admin_BoardAdd.aspx"), "ParentID", "1", "BoardName", Board,
                                                "Introduce", "说明", "Manager", "", "BoardImg", "", "Button1", "添加论坛"))
         Dim Id = CInt(Regex.Match(A.GetPage("Admin_Board.aspx"), Board & "</span>.*?BoardID=(\d+)", RegexOptions.Singleline).Groups(1).Value)
-        Dim M = NewMember(Name), Link = U("Tom's ")
+        Dim M = NewMember(Name), Link = Unique("Tom's ")
         Post(M, Id, Title)
         A.PostBack("Admin_Link.aspx?Action=Add", A.GetPage("Admin_Link.aspx?Action=Add"), "LinkName", Link, "LinkURL", "http://x.cn/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加")
         Dim Html = New Browser().GetPage("Index.aspx")
@@ -132,7 +132,7 @@ Public Class FrontTests
     Public Sub Statistics_TotalsShares_BusiestBoard_TopTopics_Staff_TenDayChart()
         Dim Name As String = Nothing, Html = ""
         Dim M = NewMember(Name)
-        Post(M, 2, U("题"))
+        Post(M, 2, Unique("题"))
         AdminEdit(IdOf(M), "ClassID", "3")
         Dim A = Browser.Admin() ' figures and staff lists are kept up to 500 s: setting the default template again clears the caches
         Assert.Contains("成功设置模认模版", A.PostBack("Admin_Template.aspx", A.GetPage("Admin_Template.aspx"), "Default_ID", "1", "Submit3", "设为默认"))
@@ -202,7 +202,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub Register_RefusesWhatThePageChecks_TakenName35()
-        Dim B As New Browser(), Refused = U()
+        Dim B As New Browser(), Refused = Unique()
         Dim Err = Function(Name As String, Over As String()) As Integer
                       Reg(B, Name, Over)
                       Return ErrOf(B)
@@ -211,23 +211,23 @@ Public Class FrontTests
         For Each Bad In {"a'b", "x<y", "xAdMiNx", "系统公告"}
             Assert.Equal(28, Err(Bad, {}))
         Next
-        Assert.Equal(61, Err(U(), {"Answer", ""}))
-        Assert.Equal(30, Err(U(), {"Email", "a@b.c"}))
+        Assert.Equal(61, Err(Unique(), {"Answer", ""}))
+        Assert.Equal(30, Err(Unique(), {"Email", "a@b.c"}))
         Assert.Equal(31, Err(Refused, {"ChkPassword", "other"}))
-        Assert.Equal(33, Err(U(), {"UserFace", "http://x.cn/a.gif", "width", "121"}))
-        Assert.Equal(34, Err(U(), {"UserFace", "ftp://x.cn/a.gif"}))
+        Assert.Equal(33, Err(Unique(), {"UserFace", "http://x.cn/a.gif", "width", "121"}))
+        Assert.Equal(34, Err(Unique(), {"UserFace", "ftp://x.cn/a.gif"}))
         Assert.Equal(35, Err("test", {}))
         For Each Referer In {"http://elsewhere.example/", Nothing}
-            B.PostFrom(Referer, "Register.aspx?Action=Save", "UserName", U(), "Password", Pw, "ChkPassword", Pw, "Email", "m@x.cn", "Question", "q", "Answer", "a")
+            B.PostFrom(Referer, "Register.aspx?Action=Save", "UserName", Unique(), "Password", Pw, "ChkPassword", Pw, "Email", "m@x.cn", "Question", "q", "Answer", "a")
             Assert.Equal(4, ErrOf(B))
         Next
         Assert.Equal(36, ErrGet(Test(), "UserInfo.aspx?UserName=" & Refused))
-        Assert.Contains("恭喜您注册成功", Reg(New Browser(), "中" & U())) ' a Chinese character counts 2 of 12
+        Assert.Contains("恭喜您注册成功", Reg(New Browser(), "中" & Unique())) ' a Chinese character counts 2 of 12
     End Sub
 
     <Fact>
     Public Sub Register_ClosedInSiteSettings_PageSaysSoAndSavesNothing()
-        Dim Name = U(), B As New Browser()
+        Dim Name = Unique(), B As New Browser()
         Browser.RunSql("UPDATE [SiteInfo] SET [InfoValue] = N'0' WHERE [InfoName] = N'site_regclose'")
         Try
             Assert.Contains("网站暂停用户注册", B.GetPage("Register.aspx"))
@@ -294,7 +294,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub UserInfo_ShowsAMembersFigures_Unknown36_Guest9()
-        Dim Name As String = Nothing, City = U("O'城"), B = Test()
+        Dim Name As String = Nothing, City = Unique("O'城"), B = Test()
         NewMember(Name, "From", City, "Email", "i@x.cn", "OICQ", "12345", "Homepage", "x.cn/x", "Sex", "女", "Year", "1990")
         Dim Html = B.GetPage("UserInfo.aspx?UserName=" & Name)
         Dim Want = {"用户名", Name, "性别", "女", "生日", "1990-2-3", "来自", City, "QQ", "12345", "等级", "新手上路", "积分", "0", "帖子", "0（平均每日发帖 0.00）", "登陆次数", "1"}
@@ -303,14 +303,14 @@ Public Class FrontTests
         Next
         Assert.Contains("<a href=""mailto:i@x.cn"">", Html)
         Assert.Contains("<a href=""http://x.cn/x"" target=""_blank"">", Html)
-        Assert.Equal(36, ErrGet(B, "UserInfo.aspx?UserName=" & U()))
+        Assert.Equal(36, ErrGet(B, "UserInfo.aspx?UserName=" & Unique()))
         Assert.Equal(1, ErrGet(B, "UserInfo.aspx?UserName="))
         Assert.Equal(9, ErrGet(New Browser(), "UserInfo.aspx?UserName=" & Name))
     End Sub
 
     <Fact>
     Public Sub UserList_EachSortOrder_Keyword_Paging()
-        Dim K = U("k"), All = Enumerable.Range(0, 21).Select(Function(i) K & i.ToString("00")).ToList(), B = Test()
+        Dim K = Unique("k"), All = Enumerable.Range(0, 21).Select(Function(i) K & i.ToString("00")).ToList(), B = Test()
         For i = 0 To 20
             NewMember(All(i), "Sex", If(i Mod 3 = 0, "女", "男"))
         Next
@@ -332,7 +332,7 @@ Public Class FrontTests
     <Fact>
     Public Sub UserList_Guest9_ClassWithoutTheRight27()
         Assert.Equal(9, ErrGet(New Browser(), "UserList.aspx"))
-        Dim A = Browser.Admin(), Cls = U("组"), Html = A.GetPage("Admin_UserClass.aspx"), Name As String = Nothing
+        Dim A = Browser.Admin(), Cls = Unique("组"), Html = A.GetPage("Admin_UserClass.aspx"), Name As String = Nothing
         Assert.Contains("用户组添加成功", A.PostBack("Admin_UserClass.aspx", Html, Inputs(Html, "ClassName", Cls, "CanViewUserInfo", "0", "AddUserClass", "添加用户组")))
         Dim ClassID = Regex.Match(A.GetPage("Admin_UserClass.aspx"), Cls & "</span>.*?ClassID=(\d+)", RegexOptions.Singleline).Groups(1).Value
         Dim M = NewMember(Name)
@@ -347,7 +347,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub ControlPanel_OwnFigures_LastFiveMessages_OwnRecentTopics()
-        Dim Name As String = Nothing, Title = U("题"), S = Test()
+        Dim Name As String = Nothing, Title = Unique("题"), S = Test()
         Dim M = NewMember(Name)
         Post(M, 2, Title)
         For i = 1 To 6
@@ -383,7 +383,7 @@ Public Class FrontTests
         Dim Name As String = Nothing, B As New Browser()
         NewMember(Name, "Question", "q", "Answer", "right")
         Dim F = {"UserName", Name, "Question", "q", "Answer", "right", "Password", "np", "ChkPassword", "np"}
-        For Each C In {({"ChkUserName", "UserName", U(), "3"}), ({"ChkAnswer", "Answer", "wrong", "38"}), ({"ChangePass", "Answer", "wrong", "38"}), ({"ChangePass", "ChkPassword", "x", "31"})}
+        For Each C In {({"ChkUserName", "UserName", Unique(), "3"}), ({"ChkAnswer", "Answer", "wrong", "38"}), ({"ChangePass", "Answer", "wrong", "38"}), ({"ChangePass", "ChkPassword", "x", "31"})}
             B.Post("GetPass.aspx?action=" & C(0), Merge(F, {C(1), C(2)}))
             Assert.Equal(CInt(C(3)), ErrOf(B))
         Next
@@ -394,7 +394,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub UserModify_FormFromTheRecord_SavesWithOldPassword_NewPasswordResignsCookie()
-        Dim Name As String = Nothing, City = U("城"), City2 = U("O'城")
+        Dim Name As String = Nothing, City = Unique("城"), City2 = Unique("O'城")
         Dim M = NewMember(Name, "From", City, "Email", "u@x.cn", "Question", "q7", "OICQ", "777", "Year", "1985")
         Dim Html = M.GetPage("UserModify.aspx"), F = "&" & String.Join("&", Inputs(Html)) & "&"
         Assert.All({"&From&" & City & "&", "&Email&u@x.cn&", "&Question&q7&", "&OICQ&777&", "&Year&1985&Month&2&Day&3&"}, Sub(Pair) Assert.Contains(Pair, F))

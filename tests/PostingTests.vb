@@ -4,8 +4,8 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>Topic lists, posting, moderation, search, votes, favourites and messages: a test a job, then the rules.</summary>
 Public Class PostingTests
-    Private Shared Function U(P As String) As String
-        Return P & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private Shared Function Unique(Prefix As String) As String
+        Return Prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
     End Function
 
     Private Shared Function Rx(S As String, Pattern As String) As String
@@ -28,7 +28,7 @@ Public Class PostingTests
 
     ''' <summary>A member registered through Register.aspx, signed in by the cookie it gives.</summary>
     Private Shared Function NewMember() As (B As Browser, Name As String, ID As String)
-        Dim Name = U("m"), B As New Browser()
+        Dim Name = Unique("m"), B As New Browser()
         B.Post("Register.aspx?Action=Save", "UserName", Name, "Password", "pw1234", "ChkPassword", "pw1234", "Email", Name & "@x.org",
                "Question", "q", "Answer", "a", "Sex", "男", "face", "", "UserFace", "", "width", "32", "height", "32")
         Dim Id = Rx(B.Cookies.GetCookies(New Uri(Browser.Base))("BBS")?.Value, "UserID=(\d+)")
@@ -95,7 +95,7 @@ Public Class PostingTests
     End Function
 
     Private Shared Function AddBoard(A As Browser, Optional Manager As String = "") As Integer
-        Dim Name = U("版块")
+        Dim Name = Unique("版块")
         A.PostBack("Admin_BoardAdd.aspx", A.GetPage("Admin_BoardAdd.aspx"), "ParentID", "1", "BoardName", Name, "Introduce", "i", "Manager", Manager, "BoardImg", "", "Button1", "添加论坛")
         Return CInt(Rx(A.GetPage("Admin_Board.aspx"), Name & "</span>.*?BoardID=(\d+)"))
     End Function
@@ -106,7 +106,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub TopicList_PinnedFirst_TwentyAPage_QuickPost()
-        Dim A = Browser.Admin(), M = NewMember(), T = U("t"), Board = AddBoard(A), Ids As New List(Of Integer)
+        Dim A = Browser.Admin(), M = NewMember(), T = Unique("t"), Board = AddBoard(A), Ids As New List(Of Integer)
         For i = 0 To 21 : Ids.Add(NewTopic(M.B, T & "_" & i, Board)) : Next
         Manage(AF, "Top", Board, Ids(0), 0, Quiet)
         Dim AllTop = NewTopic(M.B, T & "_all")
@@ -130,7 +130,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub TopicList_FolderByState_Digest_BadWords_NoBoard1()
-        Dim A = Browser.Admin(), M = NewMember(), T = U("f")
+        Dim A = Browser.Admin(), M = NewMember(), T = Unique("f")
         Dim Hot = NewTopic(M.B, T & "hot"), Dig = NewTopic(M.B, T & "dig"), Lck = NewTopic(M.B, T & "lock")
         NewTopic(M.B, T & "poll", Vote:="a" & vbCrLf & "b")
         For i = 1 To 11 : Save(M.B, "Reply", 2, "ID", Hot, "Content", "r" & i) : Next
@@ -147,7 +147,7 @@ Public Class PostingTests
         Assert.Equal({"Folder.gif", "Folder.gif"}, {Folder(L, T & "dig"), Folder(L, T & "lock")})
         Assert.DoesNotContain(T & "dig", List(M.B, 2, "&Type=Digest"))
 
-        Dim Html = A.GetPage("Admin_SysConfig.aspx"), Bad = U("坏"), Old = Rx(Html, "name=""BadWords""[^>]*value=""([^""]*)")
+        Dim Html = A.GetPage("Admin_SysConfig.aspx"), Bad = Unique("坏"), Old = Rx(Html, "name=""BadWords""[^>]*value=""([^""]*)")
         NewTopic(M.B, "a" & Bad & "b")
         Try
             A.PostBack("Admin_SysConfig.aspx", Html, Inputs(Html, "BadWords", Old & "|" & Bad, "IsOpen", "Radio2", "Submit1", "保存设置"))
@@ -163,7 +163,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub PostForm_Forms_QuoteForYReply_OwnTextForEdit()
-        Dim M = NewMember(), T = U("p") & " ""q"" <i>", Body = U("b") & " </textarea> &lt;"
+        Dim M = NewMember(), T = Unique("p") & " ""q"" <i>", Body = Unique("b") & " </textarea> &lt;"
         Dim Tid = NewTopic(M.B, T, 2, Body), First = PostID(Body), Form = Function(Q As String) M.B.GetPage("Post.aspx?BoardID=2&Action=" & Q)
         Assert.True(Has(Form("New"), "action=""SavePost.aspx?Action=New&BoardID=2""", "!name=""vote""", "!name=""FontC"""))
         Assert.Contains("name=""FontC""", AF.GetPage("Post.aspx?Action=New&BoardID=2"))
@@ -177,7 +177,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub PostForm_Checks_9_1_10_23_24_25()
-        Dim M = NewMember(), O = NewMember(), Body = U("own"), Tid = NewTopic(O.B, U("p"), 2, Body)
+        Dim M = NewMember(), O = NewMember(), Body = Unique("own"), Tid = NewTopic(O.B, Unique("p"), 2, Body)
         Dim Edit = $"Post.aspx?Action=Edit&BoardID=2&ID={Tid}&ReplyID={PostID(Body)}"
         For Each C In {(New Browser(), "Post.aspx?Action=New&BoardID=2", 9), (M.B, "Post.aspx?Action=New", 1), (M.B, "Post.aspx?Action=New&BoardID=999999", 10),
                        (M.B, "Post.aspx?Action=Other&BoardID=2", 1), (M.B, "Post.aspx?Action=Reply&BoardID=2", 1), (M.B, "Post.aspx?Action=Edit&BoardID=2&ID=" & Tid, 1),
@@ -192,7 +192,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub SavePost_Topic_Reply_QuotedReply_Edit()
-        Dim M = NewMember(), O = NewMember(), T = U("s"), Body = U("b"), Re = U("re"), Q = U("q")
+        Dim M = NewMember(), O = NewMember(), T = Unique("s"), Body = Unique("b"), Re = Unique("re"), Q = Unique("q")
         Assert.Contains("发表贴子成功", Save(M.B, "New", 2, "Title", T, "Content", Body))
         Dim Tid = Rx(List(M.B), "ID=(\d+)"">" & T & "<"), First = CStr(PostID(Body))
         Assert.Contains("回复贴子成功", Save(O.B, "Reply", 2, "ID", Tid, "Content", Re))
@@ -210,7 +210,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub SavePost_Rules_26_13_19_25_4_EditOthersNeedsRight()
-        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = U("r"), Body = U("b"), Tid = CStr(NewTopic(M.B, T, 2, Body)), First = CStr(PostID(Body))
+        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = Unique("r"), Body = Unique("b"), Tid = CStr(NewTopic(M.B, T, 2, Body)), First = CStr(PostID(Body))
         For Each C In {(M.B, "New", {"Title", "x", "Content", ""}, 26), (New Browser(), "New", {"Title", "x", "Content", "c"}, 9),
                        (M.B, "New", {"Title", "x", "Content", New String("y"c, 50001)}, 13), (M.B, "New", {"Title", New String("汉"c, 51), "Content", "c"}, 13),
                        (M.B, "Reply", {"ID", "999999", "Content", "c"}, 18), (M.B, "Vote", {"Title", "x", "Content", "c", "vote", vbCrLf & " " & vbCrLf}, 14),
@@ -227,7 +227,7 @@ Public Class PostingTests
         Assert.Equal(19, Err(O.B))
         Save(M.B, "Edit", 2, "ID", Tid, "ReplyID", First, "Title", "t", "Content", "c")
         Assert.Equal(25, Err(M.B))
-        Dim Mo = NewMember(), Board = AddBoard(A, Mo.Name), Tid2 = NewTopic(M.B, U("r"), Board, Body & "2")
+        Dim Mo = NewMember(), Board = AddBoard(A, Mo.Name), Tid2 = NewTopic(M.B, Unique("r"), Board, Body & "2")
         Assert.Contains("编辑贴子成功", Save(Mo.B, "Edit", Board, "ID", Tid2, "ReplyID", PostID(Body & "2"), "Title", T & "mod", "Content", "c"))
         Assert.Contains(">" & T & "mod<", List(M.B, Board))
         DelBoard(A, Board)
@@ -236,7 +236,7 @@ Public Class PostingTests
     <Fact>
     Public Sub SavePost_Poll_OptionALine_TwelveAtMost()
         Dim M = NewMember(), V = NewMember(), W = NewMember()
-        Dim Tid = NewTopic(M.B, U("poll"), Vote:=String.Join(vbCrLf, Enumerable.Range(1, 14).Select(Function(i) If(i = 2, "", "o" & i))))
+        Dim Tid = NewTopic(M.B, Unique("poll"), Vote:=String.Join(vbCrLf, Enumerable.Range(1, 14).Select(Function(i) If(i = 2, "", "o" & i))))
         V.B.Post("Vote.aspx?BoardID=2", "ID", Tid, "Vote", "10")   ' 12 lines read, the empty one skipped: 11 options
         W.B.Post("Vote.aspx?BoardID=2", "ID", Tid, "Vote", "11")
         Dim Show = M.B.GetPage("Vote.aspx?Action=Show&BoardID=2&ID=" & Tid)
@@ -246,7 +246,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub TopicSet_ConfirmSave_PointsUnlessTicked_Logged()
-        Dim A = Browser.Admin(), M = NewMember(), T = U("ts"), Why = U("因"), Tid = NewTopic(M.B, T), P0 = Points(M.Name)
+        Dim A = Browser.Admin(), M = NewMember(), T = Unique("ts"), Why = Unique("因"), Tid = NewTopic(M.B, T), P0 = Points(M.Name)
         Dim Form = AF.GetPage("TopicSet.aspx?Action=Top&BoardID=2&ID=" & Tid)
         Assert.True(Has(Form, $"action=""TopicSet.aspx?Action=SaveTop&BoardID=2&ID={Tid}&ReplyID=0""", "name=""Remark"" size=""5"" value=""20"""), Form)
         Dim R = Manage(AF, "Top", 2, Tid, 0, "Content", Why)
@@ -262,7 +262,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub TopicSet_DeleteReply_Move_DeleteTopic()
-        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = U("d"), Re = U("re"), Board = AddBoard(A), Tid = NewTopic(M.B, T)
+        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = Unique("d"), Re = Unique("re"), Board = AddBoard(A), Tid = NewTopic(M.B, T)
         Save(O.B, "Reply", 2, "ID", Tid, "Content", Re)
         Dim Rid = PostID(Re), P0 = Points(O.Name)
         Assert.Contains("删除贴子《" & T & "》成功", Manage(AF, "DelArticle", 2, Tid, Rid, "Title", "广告贴"))
@@ -284,7 +284,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub TopicSet_Errors_27_58_62_63_64_65_66()
-        Dim A = Browser.Admin(), M = NewMember(), Mo = NewMember(), Board = AddBoard(A, Mo.Name), T = U("e"), Tid = NewTopic(M.B, T), Own = NewTopic(M.B, U("e"), Board)
+        Dim A = Browser.Admin(), M = NewMember(), Mo = NewMember(), Board = AddBoard(A, Mo.Name), T = Unique("e"), Tid = NewTopic(M.B, T), Own = NewTopic(M.B, Unique("e"), Board)
         Dim Check = Sub(B As Browser, N As Integer, Action As String, Bd As Integer, ID As Integer, F As String())
                         Manage(B, Action, Bd, ID, 0, F)
                         Assert.True(N = Err(B), Action & " " & N & " -> " & B.LastUrl)
@@ -322,7 +322,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub Search_TitleOrContent_Boards_Days_TopicType()
-        Dim M = NewMember(), K = U("kw"), C = U("cw"), R = U("rw"), Tid = NewTopic(M.B, "x " & K & " y", 2, "body " & C)
+        Dim M = NewMember(), K = Unique("kw"), C = Unique("cw"), R = Unique("rw"), Tid = NewTopic(M.B, "x " & K & " y", 2, "body " & C)
         Save(M.B, "Reply", 2, "ID", Tid, "Content", "reply " & R)
         Dim S = M.B.GetPage("Search.aspx"), Cat = Rx(S, "<option value=""([\d,]*\b2,[\d,]*0)"">╋")
         Assert.True(S.Contains("<option value=""2"">") AndAlso Cat <> "", S)
@@ -336,9 +336,9 @@ Public Class PostingTests
 
     <Fact>
     Public Sub Search_TodayMineDigest_Paging_47_69()
-        Dim M = NewMember(), O = NewMember(), K = U("pg"), G As New Browser()
+        Dim M = NewMember(), O = NewMember(), K = Unique("pg"), G As New Browser()
         For i = 0 To 20 : NewTopic(M.B, K & "_" & i) : Next
-        Dim Other = NewTopic(O.B, U("o")), Count = Function(H As String) Regex.Matches(H, ">" & K & "_\d+<").Count
+        Dim Other = NewTopic(O.B, Unique("o")), Count = Function(H As String) Regex.Matches(H, ">" & K & "_\d+<").Count
         Save(M.B, "Reply", 2, "ID", Other, "Content", "mine too")
         Dim P1 = M.B.GetPage("Result.aspx?KeyWord=" & K & "&SearchType=Title&TopicType=1&DateType=0&BoardID=all")
         Assert.True(P1.Contains("共 <b>21</b> 条记录") AndAlso Count(P1) = 20, P1)
@@ -361,7 +361,7 @@ Public Class PostingTests
     <Fact>
     Public Sub Vote_SingleMultiple_Once16_Voters()
         Dim M = NewMember(), V = NewMember(), G As New Browser(), Abc = "a" & vbCrLf & "b" & vbCrLf & "c"
-        Dim S = NewTopic(M.B, U("v"), Vote:=Abc), Mu = NewTopic(M.B, U("v"), Vote:=Abc, VoteType:="1")
+        Dim S = NewTopic(M.B, Unique("v"), Vote:=Abc), Mu = NewTopic(M.B, Unique("v"), Vote:=Abc, VoteType:="1")
         Dim Vote = Function(B As Browser, ID As Integer, C As String)
                        B.Post("Vote.aspx?BoardID=2", "ID", ID, "Vote", C)
                        Return Err(B)
@@ -376,7 +376,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub FavList_Add67_Paged_DeleteOwnOnly()
-        Dim M = NewMember(), O = NewMember(), T = U("fav")
+        Dim M = NewMember(), O = NewMember(), T = Unique("fav")
         Dim Ids = Enumerable.Range(0, 21).Select(Function(i) NewTopic(M.B, T & "_" & i)).ToList()
         For Each Id In Ids
             Assert.Contains("已经把这个贴子加入收藏夹", M.B.GetPage("FavList.aspx?Action=Add&BoardID=2&ID=" & Id))
@@ -399,7 +399,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub Message_Send_UnreadBold_Read_Trash_Purge()
-        Dim S = NewMember(), R1 = NewMember(), R2 = NewMember(), T = U("msg"), Body = U("body"), Box = Function(B As Browser, N As String) B.GetPage("Message.aspx?Action=" & N)
+        Dim S = NewMember(), R1 = NewMember(), R2 = NewMember(), T = Unique("msg"), Body = Unique("body"), Box = Function(B As Browser, N As String) B.GetPage("Message.aspx?Action=" & N)
         Assert.Contains("短信已经发送成功", S.B.Post("Message.aspx?Action=SendMessage", "SendTo", R1.Name & "," & R2.Name, "Title", T, "Content", Body))
         Dim Out = Box(S.B, "Outbox")
         Assert.Matches(">" & T & "</a></td><td><a[^>]*>" & R1.Name & "<", Out)
@@ -420,7 +420,7 @@ Public Class PostingTests
 
     <Fact>
     Public Sub Message_Paging_ClearBoxes_40_43_44_39()
-        Dim S = NewMember(), R = NewMember(), X = NewMember(), T = U("pm"), Box = Function(B As Browser, N As String) B.GetPage("Message.aspx?Action=" & N)
+        Dim S = NewMember(), R = NewMember(), X = NewMember(), T = Unique("pm"), Box = Function(B As Browser, N As String) B.GetPage("Message.aspx?Action=" & N)
         Dim Send = Sub(B As Browser, N As String, Title As String) B.Post("Message.aspx?Action=SendMessage", "SendTo", N, "Title", Title, "Content", "c")
         For i = 0 To 10 : Send(S.B, R.Name, T & "_" & i) : Next
         Dim P1 = Box(R.B, "Inbox")   ' 11 and the welcome message
@@ -436,7 +436,7 @@ Public Class PostingTests
         Assert.NotEqual("", Id)
         Box(X.B, "View&ID=" & Id)
         Assert.Equal(39, Err(X.B))
-        For Each C In {(R.Name, "", 40), ("", "t", 40), (U("nobody"), "t", 44), ($"{R.Name},{X.Name},{S.Name},{R.Name}", "t", 43)}
+        For Each C In {(R.Name, "", 40), ("", "t", 40), (Unique("nobody"), "t", 44), ($"{R.Name},{X.Name},{S.Name},{R.Name}", "t", 43)}
             Send(S.B, C.Item1, C.Item2)
             Assert.Equal(C.Item3, Err(S.B))
         Next
@@ -444,8 +444,8 @@ Public Class PostingTests
 
     <Fact>
     Public Sub ClassRights_7_27_23_20_21_17_12()
-        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), Cls = U("组")
-        Dim Others = NewTopic(O.B, U("c")), Body = U("b"), Own = NewTopic(M.B, U("c"), 2, Body), Poll = NewTopic(O.B, U("cv"), Vote:="a" & vbCrLf & "b")
+        Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), Cls = Unique("组")
+        Dim Others = NewTopic(O.B, Unique("c")), Body = Unique("b"), Own = NewTopic(M.B, Unique("c"), 2, Body), Poll = NewTopic(O.B, Unique("cv"), Vote:="a" & vbCrLf & "b")
         Dim First = PostID(Body), Edit = $"Post.aspx?Action=Edit&BoardID=2&ID={Own}&ReplyID={First}"
         A.PostBack("Admin_UserClass.aspx", A.GetPage("Admin_UserClass.aspx"), "ClassName", Cls, "SendMaxCount", "1", "SendMessageMaxSize", "1", "MessageMaxSize", "1", "AddUserClass", "添加",
                    "CanViewTopicDigest", "0", "CanNewTopicVote", "0", "CanPostTopicVote", "0", "CanPostMyTopic", "0", "CanPostOrtherTopic", "0", "CanSendMessage", "0", "CanEditMyTopic", "0")
