@@ -22,7 +22,7 @@ Public Class PostingTests
         Return Parts.All(Function(P) If(P.StartsWith("!"), Not Html.Contains(P.Substring(1)), Html.Contains(P)))
     End Function
 
-    Private Shared Function AF() As Browser
+    Private Shared Function AdminMember() As Browser
         Return Browser.Member("admin", "admin888")
     End Function
 
@@ -69,7 +69,7 @@ Public Class PostingTests
 
     ''' <summary>The ID of the post with this (unique) content, read off the quote that Post.aspx?Action=YReply shows.</summary>
     Private Shared Function PostID(Content As String) As Integer
-        Dim A = AF(), Count = CInt(Rx(A.GetPage("Index.aspx"), "贴子：(\d+)"))
+        Dim A = AdminMember(), Count = CInt(Rx(A.GetPage("Index.aspx"), "贴子：(\d+)"))
         For r = Math.Max(1, Count - 30) To Count + 3000
             If A.GetPage("Post.aspx?Action=YReply&BoardID=2&ID=0&ReplyID=" & r).Contains(WebUtility.HtmlEncode(Content) & "[/QUOTE]") Then Return r
         Next
@@ -86,7 +86,7 @@ Public Class PostingTests
     Private Shared ReadOnly Quiet As String() = {"Title", "好文章！", "checkbox", "1"}
 
     Private Shared Function Points(Name As String) As Integer
-        Return CInt(Rx(AF().GetPage("UserInfo.aspx?UserName=" & Name), "积分</td><td[^>]*>(-?\d+)<"))
+        Return CInt(Rx(AdminMember().GetPage("UserInfo.aspx?UserName=" & Name), "积分</td><td[^>]*>(-?\d+)<"))
     End Function
 
     ''' <summary>The folder picture of the row titled Title in a topic list.</summary>
@@ -108,10 +108,10 @@ Public Class PostingTests
     Public Sub TopicList_PinnedFirst_TwentyAPage_QuickPost()
         Dim A = Browser.Admin(), M = NewMember(), T = Unique("t"), Board = AddBoard(A), Ids As New List(Of Integer)
         For i = 0 To 21 : Ids.Add(NewTopic(M.B, T & "_" & i, Board)) : Next
-        Manage(AF, "Top", Board, Ids(0), 0, Quiet)
+        Manage(AdminMember, "Top", Board, Ids(0), 0, Quiet)
         Dim AllTop = NewTopic(M.B, T & "_all")
         Try
-            Manage(AF, "AllTop", 2, AllTop, 0, Quiet)
+            Manage(AdminMember, "AllTop", 2, AllTop, 0, Quiet)
             Dim P1 = List(M.B, Board), Pos = Function(S As String) P1.IndexOf(">" & T & S & "<")
             Assert.True(Pos("_all") > 0 AndAlso Pos("_all") < Pos("_0") AndAlso Pos("_0") < Pos("_21") AndAlso Pos("_21") < Pos("_2") AndAlso Pos("_1") = -1, P1)
             Assert.Equal({"AllTop_Folder.gif", "Top_Folder.gif", "Folder.gif"}, {Folder(P1, T & "_all"), Folder(P1, T & "_0"), Folder(P1, T & "_21")})
@@ -123,7 +123,7 @@ Public Class PostingTests
             P1 = List(M.B, Board)
             Assert.InRange(Pos("_q"), Pos("_0"), Pos("_21"))
         Finally
-            Manage(AF, "DelTopic", 2, AllTop, 0, Quiet)
+            Manage(AdminMember, "DelTopic", 2, AllTop, 0, Quiet)
             DelBoard(A, Board)
         End Try
     End Sub
@@ -134,15 +134,15 @@ Public Class PostingTests
         Dim Hot = NewTopic(M.B, T & "hot"), Dig = NewTopic(M.B, T & "dig"), Lck = NewTopic(M.B, T & "lock")
         NewTopic(M.B, T & "poll", Vote:="a" & vbCrLf & "b")
         For i = 1 To 11 : Save(M.B, "Reply", 2, "ID", Hot, "Content", "r" & i) : Next
-        Manage(AF, "Digest", 2, Dig, 0, Quiet)
-        Manage(AF, "Lock", 2, Lck, 0, Quiet)
+        Manage(AdminMember, "Digest", 2, Dig, 0, Quiet)
+        Manage(AdminMember, "Lock", 2, Lck, 0, Quiet)
         Dim L = List(M.B)
         Assert.Equal({"Hot_Folder.gif", "BEST_Folder.gif", "Lock_Folder.gif", "VOTE_Folder.gif"}, {"hot", "dig", "lock", "poll"}.Select(Function(S) Folder(L, T & S)))
         Assert.Contains(">" & T & "poll</a>&nbsp;&nbsp;票数:0", L)
         Dim D = List(M.B, 2, "&Type=Digest")
         Assert.True(Has(D, ">" & T & "dig<", "!" & T & "hot"), D)
-        Manage(AF, "UnDigest", 2, Dig, 0, Quiet)
-        Manage(AF, "UnLock", 2, Lck, 0, Quiet)
+        Manage(AdminMember, "UnDigest", 2, Dig, 0, Quiet)
+        Manage(AdminMember, "UnLock", 2, Lck, 0, Quiet)
         L = List(M.B)
         Assert.Equal({"Folder.gif", "Folder.gif"}, {Folder(L, T & "dig"), Folder(L, T & "lock")})
         Assert.DoesNotContain(T & "dig", List(M.B, 2, "&Type=Digest"))
@@ -166,7 +166,7 @@ Public Class PostingTests
         Dim M = NewMember(), T = Unique("p") & " ""q"" <i>", Body = Unique("b") & " </textarea> &lt;"
         Dim Tid = NewTopic(M.B, T, 2, Body), First = PostID(Body), Form = Function(Q As String) M.B.GetPage("Post.aspx?BoardID=2&Action=" & Q)
         Assert.True(Has(Form("New"), "action=""SavePost.aspx?Action=New&BoardID=2""", "!name=""vote""", "!name=""FontC"""))
-        Assert.Contains("name=""FontC""", AF.GetPage("Post.aspx?Action=New&BoardID=2"))
+        Assert.Contains("name=""FontC""", AdminMember.GetPage("Post.aspx?Action=New&BoardID=2"))
         Assert.True(Has(Form("Vote"), "action=""SavePost.aspx?Action=Vote&BoardID=2""", "name=""vote""", "name=""VoteType"" value=""1"""))
         Assert.True(Has(Form("Reply&ID=" & Tid), "action=""SavePost.aspx?Action=Reply&BoardID=2""", "name=""ID"" value=""" & Tid & """"))
         Assert.Matches("<textarea name=""Content""[^>]*>\[QUOTE\]\[B\]以下是引用\[I\]" & M.Name & "在[^\[]+\[/I\]的发言：\[/B\]\s*" & Regex.Escape(WebUtility.HtmlEncode(Body)) & "\[/QUOTE\]</textarea>",
@@ -181,11 +181,11 @@ Public Class PostingTests
         Dim Edit = $"Post.aspx?Action=Edit&BoardID=2&ID={Tid}&ReplyID={PostID(Body)}"
         For Each C In {(New Browser(), "Post.aspx?Action=New&BoardID=2", 9), (M.B, "Post.aspx?Action=New", 1), (M.B, "Post.aspx?Action=New&BoardID=999999", 10),
                        (M.B, "Post.aspx?Action=Other&BoardID=2", 1), (M.B, "Post.aspx?Action=Reply&BoardID=2", 1), (M.B, "Post.aspx?Action=Edit&BoardID=2&ID=" & Tid, 1),
-                       (M.B, Edit, 23), (AF(), Edit, 0), (AF(), Edit & "0000", 24), (AF(), Edit.Replace("ID=" & Tid, "ID=999999"), 24)}
+                       (M.B, Edit, 23), (AdminMember(), Edit, 0), (AdminMember(), Edit & "0000", 24), (AdminMember(), Edit.Replace("ID=" & Tid, "ID=999999"), 24)}
             C.Item1.GetPage(C.Item2)
             Assert.True(C.Item3 = Err(C.Item1), C.Item2 & " -> " & C.Item1.LastUrl)
         Next
-        Manage(AF, "Lock", 2, Tid, 0, Quiet)
+        Manage(AdminMember, "Lock", 2, Tid, 0, Quiet)
         O.B.GetPage(Edit)
         Assert.Equal(25, Err(O.B))
     End Sub
@@ -198,7 +198,7 @@ Public Class PostingTests
         Assert.Contains("回复贴子成功", Save(O.B, "Reply", 2, "ID", Tid, "Content", Re))
         Dim Quote = Rx(O.B.GetPage($"Post.aspx?Action=YReply&BoardID=2&ID={Tid}&ReplyID={First}"), "<textarea name=""Content""[^>]*>([^<]*)</textarea>")
         Assert.Contains("回复贴子成功", Save(O.B, "YReply", 2, "ID", Tid, "ReplyID", First, "Content", WebUtility.HtmlDecode(Quote) & Q))
-        Assert.Contains(Body & "[/QUOTE]" & Q & "[/QUOTE]", AF.GetPage("Post.aspx?Action=YReply&BoardID=2&ID=0&ReplyID=" & PostID(Q)))
+        Assert.Contains(Body & "[/QUOTE]" & Q & "[/QUOTE]", AdminMember.GetPage("Post.aspx?Action=YReply&BoardID=2&ID=0&ReplyID=" & PostID(Q)))
         Dim Row = Rx(List(M.B), "(>" & T & "<.*?</tr>)")
         Assert.True(Has(Row, ">2/", "by " & O.Name), Row)
         Dim Rid = PostID(Re)
@@ -215,14 +215,14 @@ Public Class PostingTests
                        (M.B, "New", {"Title", "x", "Content", New String("y"c, 50001)}, 13), (M.B, "New", {"Title", New String("汉"c, 51), "Content", "c"}, 13),
                        (M.B, "Reply", {"ID", "999999", "Content", "c"}, 18), (M.B, "Vote", {"Title", "x", "Content", "c", "vote", vbCrLf & " " & vbCrLf}, 14),
                        (O.B, "Edit", {"ID", Tid, "ReplyID", First, "Title", "hack", "Content", "hack"}, 23),
-                       (AF(), "Edit", {"ID", Tid, "ReplyID", First, "Title", "", "Content", Body}, 0)}
+                       (AdminMember(), "Edit", {"ID", Tid, "ReplyID", First, "Title", "", "Content", Body}, 0)}
             Save(C.Item1, C.Item2, 2, C.Item3)
             Assert.True(C.Item4 = Err(C.Item1), C.Item2 & " " & C.Item4 & " -> " & C.Item1.LastUrl)
         Next
         Assert.Equal("无标题", Rx(List(M.B), "ID=" & Tid & """>([^<]*)<"))
         M.B.PostFrom("http://elsewhere.example/", "SavePost.aspx?Action=Reply&BoardID=2", "ID", Tid, "Content", "c")
         Assert.Equal(4, Err(M.B))
-        Manage(AF, "Lock", 2, Tid, 0, Quiet)
+        Manage(AdminMember, "Lock", 2, Tid, 0, Quiet)
         Save(O.B, "Reply", 2, "ID", Tid, "Content", "c")
         Assert.Equal(19, Err(O.B))
         Save(M.B, "Edit", 2, "ID", Tid, "ReplyID", First, "Title", "t", "Content", "c")
@@ -247,14 +247,14 @@ Public Class PostingTests
     <Fact>
     Public Sub TopicSet_ConfirmSave_PointsUnlessTicked_Logged()
         Dim A = Browser.Admin(), M = NewMember(), T = Unique("ts"), Why = Unique("因"), Tid = NewTopic(M.B, T), P0 = Points(M.Name)
-        Dim Form = AF.GetPage("TopicSet.aspx?Action=Top&BoardID=2&ID=" & Tid)
+        Dim Form = AdminMember.GetPage("TopicSet.aspx?Action=Top&BoardID=2&ID=" & Tid)
         Assert.True(Has(Form, $"action=""TopicSet.aspx?Action=SaveTop&BoardID=2&ID={Tid}&ReplyID=0""", "name=""Remark"" size=""5"" value=""20"""), Form)
-        Dim R = Manage(AF, "Top", 2, Tid, 0, "Content", Why)
+        Dim R = Manage(AdminMember, "Top", 2, Tid, 0, "Content", Why)
         Assert.True(Has(R, "固顶贴子《" & T & "》成功", "金钱25，积分20，魅力15"), R)
         Assert.Equal(P0 + 20, Points(M.Name))
         Assert.Equal("Top_Folder.gif", Folder(List(M.B), T))
         Assert.Contains($"固顶贴子《{T}》 原因：{Why}，用户操作：金钱25，积分20，魅力15", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
-        Assert.Contains("取消固顶《" & T & "》成功", Manage(AF, "UnTop", 2, Tid, 0, "Content", Why, "Remark", "-7", "checkbox", "1"))
+        Assert.Contains("取消固顶《" & T & "》成功", Manage(AdminMember, "UnTop", 2, Tid, 0, "Content", Why, "Remark", "-7", "checkbox", "1"))
         Assert.Equal(P0 + 20, Points(M.Name))
         Assert.Equal("Folder.gif", Folder(List(M.B), T))
         Assert.Contains($"取消固顶《{T}》 原因：{Why}，用户操作：没有对用户进行分值操作", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
@@ -265,18 +265,18 @@ Public Class PostingTests
         Dim A = Browser.Admin(), M = NewMember(), O = NewMember(), T = Unique("d"), Re = Unique("re"), Board = AddBoard(A), Tid = NewTopic(M.B, T)
         Save(O.B, "Reply", 2, "ID", Tid, "Content", Re)
         Dim Rid = PostID(Re), P0 = Points(O.Name)
-        Assert.Contains("删除贴子《" & T & "》成功", Manage(AF, "DelArticle", 2, Tid, Rid, "Title", "广告贴"))
+        Assert.Contains("删除贴子《" & T & "》成功", Manage(AdminMember, "DelArticle", 2, Tid, Rid, "Title", "广告贴"))
         Assert.Equal(P0 - 20, Points(O.Name))
-        Assert.DoesNotContain(Re, AF.GetPage("Post.aspx?Action=YReply&BoardID=2&ID=0&ReplyID=" & Rid))
+        Assert.DoesNotContain(Re, AdminMember.GetPage("Post.aspx?Action=YReply&BoardID=2&ID=0&ReplyID=" & Rid))
         Assert.Contains(">0/", Rx(List(M.B), "(>" & T & "<.*?</tr>)"))
 
-        Assert.Contains("<option value=""" & Board & """>", AF.GetPage("TopicSet.aspx?Action=MoveTopic&BoardID=2&ID=" & Tid))
-        Dim R = AF.Post("TopicSet.aspx?Action=SaveMoveTopic&BoardID=2&ID=" & Tid, "ToBoardID", Board)
+        Assert.Contains("<option value=""" & Board & """>", AdminMember.GetPage("TopicSet.aspx?Action=MoveTopic&BoardID=2&ID=" & Tid))
+        Dim R = AdminMember.Post("TopicSet.aspx?Action=SaveMoveTopic&BoardID=2&ID=" & Tid, "ToBoardID", Board)
         Assert.True(R.Contains("转移贴子《" & T & "》成功") AndAlso R.Contains("BBSList.aspx?BoardID=" & Board & """"), R)
         Assert.True(List(M.B, Board).Contains(">" & T & "<") AndAlso Not List(M.B).Contains(">" & T & "<"))
         Assert.Contains("转移贴子《" & T & "》", A.GetPage("Admin_SystemLog.aspx?LogType=1"))
         P0 = Points(M.Name)
-        Assert.Contains("删除主题《" & T & "》成功", Manage(AF, "DelTopic", Board, Tid, 0, "Title", "重复发贴"))
+        Assert.Contains("删除主题《" & T & "》成功", Manage(AdminMember, "DelTopic", Board, Tid, 0, "Title", "重复发贴"))
         Assert.Equal(P0 - 20, Points(M.Name))
         Assert.DoesNotContain(">" & T & "<", List(M.B, Board))
         DelBoard(A, Board)
@@ -292,23 +292,23 @@ Public Class PostingTests
         Check(Mo.B, 27, "Top", 2, Tid, Quiet)
         Check(Mo.B, 0, "Top", Board, Own, Quiet)
         Check(Mo.B, 27, "AllTop", Board, Own, Quiet)
-        Check(AF, 62, "DelTopic", Board, Own, {"Title", "", "Content", ""})
-        Check(AF, 63, "Top", Board, Own, Quiet)
-        Check(AF, 63, "UnLock", Board, Own, Quiet)
-        Check(AF, 64, "AllTop", Board, Own, Quiet)
-        Check(AF, 5, "Top", 2, 999999, Quiet)
-        Check(AF, 0, "AllTop", 2, Tid, Quiet)
+        Check(AdminMember, 62, "DelTopic", Board, Own, {"Title", "", "Content", ""})
+        Check(AdminMember, 63, "Top", Board, Own, Quiet)
+        Check(AdminMember, 63, "UnLock", Board, Own, Quiet)
+        Check(AdminMember, 64, "AllTop", Board, Own, Quiet)
+        Check(AdminMember, 5, "Top", 2, 999999, Quiet)
+        Check(AdminMember, 0, "AllTop", 2, Tid, Quiet)
         Try
-            Check(AF, 65, "Top", 2, Tid, Quiet)
-            Check(AF, 63, "AllTop", 2, Tid, Quiet)
+            Check(AdminMember, 65, "Top", 2, Tid, Quiet)
+            Check(AdminMember, 63, "AllTop", 2, Tid, Quiet)
         Finally
-            Check(AF, 0, "UnAllTop", 2, Tid, Quiet)
+            Check(AdminMember, 0, "UnAllTop", 2, Tid, Quiet)
         End Try
-        Dim E = AF()
+        Dim E = AdminMember()
         E.PostFrom("http://elsewhere.example/", "TopicSet.aspx?Action=SaveLock&BoardID=2&ID=" & Tid, "Title", "x")
         Assert.Equal(4, Err(E))
         For Each C In {(2, 58), (0, 66), (1, 66)}
-            Dim B = AF()
+            Dim B = AdminMember()
             B.Post("TopicSet.aspx?Action=SaveMoveTopic&BoardID=2&ID=" & Tid, "ToBoardID", C.Item1)
             Assert.Equal(C.Item2, Err(B))
         Next
@@ -346,10 +346,10 @@ Public Class PostingTests
         Assert.True(P2.Contains(">" & K & "_0<") AndAlso Count(P2) = 1, P2)
         Assert.Contains("共 <b>22</b> 条记录", M.B.GetPage("Result.aspx?Group=Myself"))
         Assert.Contains(">" & K & "_20<", M.B.GetPage("Result.aspx?Group=Today"))
-        Manage(AF, "Digest", 2, Other, 0, Quiet)
+        Manage(AdminMember, "Digest", 2, Other, 0, Quiet)
         Dim Dig = M.B.GetPage("Result.aspx?Group=IsDigest")
         Assert.True(Dig.Contains("ID=" & Other & """") AndAlso Count(Dig) = 0, Dig)
-        Manage(AF, "UnDigest", 2, Other, 0, Quiet)
+        Manage(AdminMember, "UnDigest", 2, Other, 0, Quiet)
         For Each Q In {("", 47), ("the", 69), ("ガ" & K, 69)}
             M.B.GetPage("Result.aspx?SearchType=Title&BoardID=all&KeyWord=" & Uri.EscapeDataString(Q.Item1))
             Assert.Equal(Q.Item2, Err(M.B))
