@@ -53,7 +53,7 @@ Public Class FrontTests
         Return B
     End Function
 
-    Private Shared Function Test() As Browser
+    Private Shared Function TestMember() As Browser
         Return Browser.Member("test", "test888")
     End Function
 
@@ -221,7 +221,7 @@ Public Class FrontTests
             B.PostFrom(Referer, "Register.aspx?Action=Save", "UserName", Unique(), "Password", Pw, "ChkPassword", Pw, "Email", "m@x.cn", "Question", "q", "Answer", "a")
             Assert.Equal(4, ErrOf(B))
         Next
-        Assert.Equal(36, ErrGet(Test(), "UserInfo.aspx?UserName=" & Refused))
+        Assert.Equal(36, ErrGet(TestMember(), "UserInfo.aspx?UserName=" & Refused))
         Assert.Contains("恭喜您注册成功", Reg(New Browser(), "中" & Unique())) ' a Chinese character counts 2 of 12
     End Sub
 
@@ -235,7 +235,7 @@ Public Class FrontTests
         Finally
             Browser.RunSql("UPDATE [SiteInfo] SET [InfoValue] = N'1' WHERE [InfoName] = N'site_regclose'")
         End Try
-        Assert.Equal(36, ErrGet(Test(), "UserInfo.aspx?UserName=" & Name))
+        Assert.Equal(36, ErrGet(TestMember(), "UserInfo.aspx?UserName=" & Name))
         Assert.Contains("name=""UserName""", B.GetPage("Register.aspx"))
     End Sub
 
@@ -294,7 +294,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub UserInfo_ShowsAMembersFigures_Unknown36_Guest9()
-        Dim Name As String = Nothing, City = Unique("O'城"), B = Test()
+        Dim Name As String = Nothing, City = Unique("O'城"), B = TestMember()
         NewMember(Name, "From", City, "Email", "i@x.cn", "OICQ", "12345", "Homepage", "x.cn/x", "Sex", "女", "Year", "1990")
         Dim Html = B.GetPage("UserInfo.aspx?UserName=" & Name)
         Dim Want = {"用户名", Name, "性别", "女", "生日", "1990-2-3", "来自", City, "QQ", "12345", "等级", "新手上路", "积分", "0", "帖子", "0（平均每日发帖 0.00）", "登陆次数", "1"}
@@ -310,7 +310,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub UserList_EachSortOrder_Keyword_Paging()
-        Dim K = Unique("k"), All = Enumerable.Range(0, 21).Select(Function(i) K & i.ToString("00")).ToList(), B = Test()
+        Dim K = Unique("k"), All = Enumerable.Range(0, 21).Select(Function(i) K & i.ToString("00")).ToList(), B = TestMember()
         For i = 0 To 20
             NewMember(All(i), "Sex", If(i Mod 3 = 0, "女", "男"))
         Next
@@ -347,7 +347,7 @@ Public Class FrontTests
 
     <Fact>
     Public Sub ControlPanel_OwnFigures_LastFiveMessages_OwnRecentTopics()
-        Dim Name As String = Nothing, Title = Unique("题"), S = Test()
+        Dim Name As String = Nothing, Title = Unique("题"), S = TestMember()
         Dim M = NewMember(Name)
         Post(M, 2, Title)
         For i = 1 To 6
