@@ -4,7 +4,7 @@ Imports System.Text.RegularExpressions
 
 ''' <summary>The admin pages through the started forum: a test a job of the admin menu, then the rules they rest on.</summary>
 Public Class AdminTests
-    Const Denied = "本页面为管理员专用", S As RegexOptions = RegexOptions.Singleline
+    Const Denied = "本页面为管理员专用", Singleline As RegexOptions = RegexOptions.Singleline
     Private Shared ReadOnly RunDir As String = IO.Path.GetFullPath(AppContext.BaseDirectory & "../../../../run")   ' the forum's working folder
 
     Private Shared Function Unique(Prefix As String) As String
@@ -47,7 +47,7 @@ Public Class AdminTests
     ''' <summary>Adds a board under ParentID (0: a category): its BoardID as Admin_Board lists it.</summary>
     Private Shared Function AddBoard(B As Browser, ParentID As String, Name As String) As String
         Assert.Contains("论坛添加成功", Submit(B, "Admin_BoardAdd.aspx", "ParentID", ParentID, "BoardName", Name, "Introduce", "i", "Manager", "admin", "Button1", "添加论坛"))
-        Return Regex.Match(B.GetPage("Admin_Board.aspx"), Name & "</span>.*?BoardID=(\d+)", S).Groups(1).Value
+        Return Regex.Match(B.GetPage("Admin_Board.aspx"), Name & "</span>.*?BoardID=(\d+)", Singleline).Groups(1).Value
     End Function
 
     <Fact>
@@ -106,7 +106,7 @@ Public Class AdminTests
         Assert.True(P1.Contains("原编号为" & (Tag + 20) & "<") AndAlso Not P1.Contains("原编号为" & Tag & "<") AndAlso P1.Contains("Page=2&amp;LogType=2"))
         Assert.Contains("原编号为" & Tag & "<", B.GetPage(Url & "2&Page=2"))
         Assert.DoesNotContain("原编号为" & Tag, B.GetPage(Url & 1))
-        Dim Id = Function(N As Integer) Regex.Match(P1, "原编号为" & (Tag + N) & "<.*?value='(\d+)'", S).Groups(1).Value
+        Dim Id = Function(N As Integer) Regex.Match(P1, "原编号为" & (Tag + N) & "<.*?value='(\d+)'", Singleline).Groups(1).Value
         Dim Old = Id(20), Old2 = Id(19), Kept = Id(18), Listed = Function(I As String) B.GetPage(Url & 2).Contains("value='" & I & "'")
         Browser.RunSql("UPDATE [SystemLog] SET [AddTime] = '" & Now.AddDays(-3).ToString("yyyy-MM-dd HH:mm:ss") & "' WHERE [ID] IN (" & Old & ", " & Old2 & ")")
         Assert.Contains("请指定相关事件", B.PostBack(Url & 2, P1, "Submit", "删除"))
@@ -145,7 +145,7 @@ Public Class AdminTests
     <Fact>
     Public Sub BoardClassSetting_SetsTheClassABoardTakes()
         Dim B = Browser.Admin(), Id = AddBoard(B, 1, Unique("版块"))
-        Dim Row = Function() Regex.Match(B.GetPage("Admin_BoardClassSetting.aspx"), "name='BoardID' value='" & Id & "'>.*?</select>", S).Value
+        Dim Row = Function() Regex.Match(B.GetPage("Admin_BoardClassSetting.aspx"), "name='BoardID' value='" & Id & "'>.*?</select>", Singleline).Value
         Assert.Contains("<option value='5' selected>", Row())
         Assert.Contains("设置成功", B.Post("Admin_BoardClassSetting.aspx?action=BoardSeting", "BoardID", Id, "ClassID", "4", "submit", "设置"))
         Assert.Matches("(?s)<option value='4' selected>(?!.*selected)", Row())
@@ -154,7 +154,7 @@ Public Class AdminTests
     <Fact>
     Public Sub Links_ListAddBatchEditDelete()
         Dim B = Browser.Admin(), Name = Unique("链接")
-        Dim Form = Function() Regex.Match(B.GetPage("Admin_Link.aspx"), "action='Admin_Link.aspx\?action=SaveEdit'.*?</form>", S).Value
+        Dim Form = Function() Regex.Match(B.GetPage("Admin_Link.aspx"), "action='Admin_Link.aspx\?action=SaveEdit'.*?</form>", Singleline).Value
         Assert.Contains("更新成功", Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Name, "LinkURL", "http://x/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加"))
         Dim I = Regex.Match(Form(), "LinkName(\d+)' size='30' value='" & Name).Groups(1).Value
         Assert.Contains("批量更新成功", B.Post("Admin_Link.aspx?action=SaveEdit", Inputs(Form(), "LinkName" & I, Name & "x", "Introduce" & I, "i'2").ToArray()))
@@ -176,7 +176,7 @@ Public Class AdminTests
         Assert.Contains("请输入完整友情连接信息", Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Name, "LinkURL", "http://x/", "Logo", "", "Introduce", "i", "Submit1", "添加"))
         Submit(B, "Admin_Link.aspx?Action=Add", "LinkName", Cat, "LinkURL", "http://x/", "Logo", "l.gif", "Introduce", "i", "Submit1", "添加")
         Dim List = B.GetPage("Admin_Link.aspx")
-        Dim F = Inputs(Regex.Match(List, "SaveEdit'.*?</form>", S).Value, "LinkName0", Name)
+        Dim F = Inputs(Regex.Match(List, "SaveEdit'.*?</form>", Singleline).Value, "LinkName0", Name)
         Dim Serial = F(F.IndexOf("id") + 1)
         Assert.Contains("发现相同的序号：" & Serial, B.Post("Admin_Link.aspx?action=SaveEdit", F.Concat({"id", Serial}).ToArray()))
         Assert.Equal(List, B.GetPage("Admin_Link.aspx"))
@@ -189,7 +189,7 @@ Public Class AdminTests
     <Fact>
     Public Sub UserClasses_ListWithCounts_AddWithGrade_Edit_DeleteMovesMembersOff()
         Dim B = Browser.Admin(), Name = Unique("组"), MemberID As String = Nothing
-        Dim Row = Function(N As String) Regex.Match(B.GetPage("Admin_UserClass.aspx"), N & "</span></td>\s*<td[^>]*><span[^>]*>(\d+)</span>.*?ClassID=(\d+)", S).Groups
+        Dim Row = Function(N As String) Regex.Match(B.GetPage("Admin_UserClass.aspx"), N & "</span></td>\s*<td[^>]*><span[^>]*>(\d+)</span>.*?ClassID=(\d+)", Singleline).Groups
         Assert.NotEqual("0", Row("注册会员")(1).Value)
         Assert.Contains("用户组添加成功", Submit(B, "Admin_UserClass.aspx", "ClassName", Name, "AddUserClass", "添加用户组"))
         Dim Id = Row(Name)(2).Value, Url = "Admin_UserClass.aspx?Action=Edit&ClassID=" & Id
@@ -211,12 +211,12 @@ Public Class AdminTests
     <Fact>
     Public Sub UserGrades_ListWithCounts_AddBatchUpdateDelete()
         Dim B = Browser.Admin(), Name = Unique("等级") & "'s", Url = "Admin_UserGrade.aspx"
-        Dim Row = Function(N As String) Regex.Match(B.GetPage(Url), "value='(\d+)'><input name='GradeName(\d+)' type='text' size='13' value='" & WebUtility.HtmlEncode(N) & "'>.*?</tr>", S)
+        Dim Row = Function(N As String) Regex.Match(B.GetPage(Url), "value='(\d+)'><input name='GradeName(\d+)' type='text' size='13' value='" & WebUtility.HtmlEncode(N) & "'>.*?</tr>", Singleline)
         Assert.Matches("'Forumrow'>[1-9]\d*</td>", Row("新手上路").Value)
         Assert.Contains("添加成功", Submit(B, Url & "?Action=Add", "GradeName", Name, "GradeNum", "7", "GradePic", "l.gif", "UserMinPostNum", "50", "ClassID", "4", "Submit1", "添加等级"))
         Dim R = Row(Name), I = R.Groups(2).Value
         Assert.Matches("value='50'>.*value='4'>.*'Forumrow'>0</td>", R.Value)
-        Dim Form = Regex.Match(B.GetPage(Url), "Action=Update'>.*?</form>", S).Value
+        Dim Form = Regex.Match(B.GetPage(Url), "Action=Update'>.*?</form>", Singleline).Value
         Assert.Contains("资料成功", B.Post(Url & "?Action=Update", Inputs(Form, "GradeName" & I, Name & "x", "UserMinPostNum" & I, "60").ToArray()))
         Name = Name.Replace("'", "")   ' the batch update drops quotes
         Assert.Contains("value='60'", Row(Name & "x").Value)
