@@ -212,7 +212,7 @@ Namespace Data
         End Function
 
         ''' <summary>Moves a member (of a class about to be deleted) to the new-member class 4, grade 1.</summary>
-        Public Sub Admin_UseClass_Delupdate(ByVal UserName As String, ByVal UserID As Integer)
+        Public Sub Admin_UserClass_DelUpdate(ByVal UserName As String, ByVal UserID As Integer)
             DbExecute("Update UserData Set ClassID=4, GradeID=1 Where UserID=@UserID", "@UserID", UserID)
         End Sub
 

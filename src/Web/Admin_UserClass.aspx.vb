@@ -309,7 +309,7 @@ Public Class Admin_UserClass
         ' Members are moved off the group before it is deleted, so the two steps must stay in this
         ' order. Columns 1 and 0 of each member row are passed in that order.
         For i = 0 To ClassUsers.Length - 1
-            BBS.Admin_UseClass_Delupdate(ClassUsers(i)(1), ClassUsers(i)(0))
+            BBS.Admin_UserClass_DelUpdate(ClassUsers(i)(1), ClassUsers(i)(0))
         Next
         BBS.Admin_UserClass_Del(CInt(ClassID))
         BBS.InsertLog("用户组删除成功。")
