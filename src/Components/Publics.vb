@@ -79,7 +79,7 @@ Partial Public Class Publics
     Public ClassSetting() As String
 
     ''' <summary>积分（UserData.Points）。</summary>
-    Public MyRemark As Integer
+    Public MyPoints As Integer
     Public MyGradeName As String = ""
     ''' <summary>未读短信数。</summary>
     Public MyMessageCount As Integer
@@ -242,7 +242,7 @@ Partial Public Class Publics
         ClassID = IntOf(Row("ClassID"))
         IsAdmin = (ClassID = 1)
         IsManage = (ClassID = 2 Or ClassID = 3)
-        MyRemark = IntOf(Row("Points"))
+        MyPoints = IntOf(Row("Points"))
         MyMoneys = IntOf(Row("Moneys"))
         MyCharm = IntOf(Row("Charm"))
         MyTopicNum = IntOf(Row("TopicNum"))
@@ -269,7 +269,7 @@ Partial Public Class Publics
         ClassID = GuestClassID
         IsAdmin = False
         IsManage = False
-        MyRemark = 0 : MyMoneys = 0 : MyCharm = 0 : MyTopicNum = 0 : MyPostNum = 0
+        MyPoints = 0 : MyMoneys = 0 : MyCharm = 0 : MyTopicNum = 0 : MyPostNum = 0
         MyDigestNum = 0 : MyDeletedNum = 0 : MyLoginTimes = 0 : MyMessageCount = 0
         MyGradeName = "" : MyRegistTime = "" : MyLastLoginTime = ""
         ClassSetting = LoadClassSetting(GuestClassID)

@@ -70,7 +70,7 @@ Namespace Web
             Dim key As String
             key = BBS.Template.ReadTemplate("控制面版内容")
             key = Replace(key, "{用户名}", BBS.MemberName)
-            key = Replace(key, "{用户积分}", BBS.MyRemark)
+            key = Replace(key, "{用户积分}", BBS.MyPoints)
             key = Replace(key, "{论坛等级}", BBS.MyGradeName)
             key = Replace(key, "{金钱}", BBS.MyMoneys)
             key = Replace(key, "{主题}", BBS.MyTopicNum)

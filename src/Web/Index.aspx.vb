@@ -129,7 +129,7 @@ Public Class Index
         AllTopicCount = BBS.Template.ReadTemplate("论坛主页头部")
         AllTopicCount = Replace(AllTopicCount, "{论坛名称}", BBS.BBSName)
         If BBS.FoundUser = True Then
-            AllTopicCount = Replace(AllTopicCount, "{用户积分}", BBS.MyRemark)  '用户
+            AllTopicCount = Replace(AllTopicCount, "{用户积分}", BBS.MyPoints)  '用户
             AllTopicCount = Replace(AllTopicCount, "{用户等级}", BBS.MyGradeName)
             AllTopicCount = Replace(AllTopicCount, "{短信息}", "短信息:" & BBS.MyMessageCount)
             AllTopicCount = Replace(AllTopicCount, "{现在时间}", BBS.BBSNowTime)
