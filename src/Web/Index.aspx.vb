@@ -124,30 +124,30 @@ Public Class Index
     ''' </summary>
     Private Function IndexTop() As String
         BBS.Template.PageName = "Index"
-        Dim AllTopicCount As String
+        Dim IndexHead As String
 
-        AllTopicCount = BBS.Template.ReadTemplate("论坛主页头部")
-        AllTopicCount = Replace(AllTopicCount, "{论坛名称}", BBS.BBSName)
+        IndexHead = BBS.Template.ReadTemplate("论坛主页头部")
+        IndexHead = Replace(IndexHead, "{论坛名称}", BBS.BBSName)
         If BBS.FoundUser = True Then
-            AllTopicCount = Replace(AllTopicCount, "{用户积分}", BBS.MyPoints)  '用户
-            AllTopicCount = Replace(AllTopicCount, "{用户等级}", BBS.MyGradeName)
-            AllTopicCount = Replace(AllTopicCount, "{短信息}", "短信息:" & BBS.MyMessageCount)
-            AllTopicCount = Replace(AllTopicCount, "{现在时间}", BBS.BBSNowTime)
-            AllTopicCount = Replace(AllTopicCount, "{上次访问时间}", BBS.MyLastLoginTime)
-            AllTopicCount = Replace(AllTopicCount, "{用户名}", BBS.MemberName)
+            IndexHead = Replace(IndexHead, "{用户积分}", BBS.MyPoints)  '用户
+            IndexHead = Replace(IndexHead, "{用户等级}", BBS.MyGradeName)
+            IndexHead = Replace(IndexHead, "{短信息}", "短信息:" & BBS.MyMessageCount)
+            IndexHead = Replace(IndexHead, "{现在时间}", BBS.BBSNowTime)
+            IndexHead = Replace(IndexHead, "{上次访问时间}", BBS.MyLastLoginTime)
+            IndexHead = Replace(IndexHead, "{用户名}", BBS.MemberName)
         Else
-            AllTopicCount = Replace(AllTopicCount, "{用户积分}", 0)
-            AllTopicCount = Replace(AllTopicCount, "{用户等级}", "游客")
-            AllTopicCount = Replace(AllTopicCount, "{短信息}", "")
-            AllTopicCount = Replace(AllTopicCount, "{现在时间}", BBS.BBSNowTime)
-            AllTopicCount = Replace(AllTopicCount, "{上次访问时间}", BBS.BBSNowTime)
-            AllTopicCount = Replace(AllTopicCount, "{用户名}", "")
+            IndexHead = Replace(IndexHead, "{用户积分}", 0)
+            IndexHead = Replace(IndexHead, "{用户等级}", "游客")
+            IndexHead = Replace(IndexHead, "{短信息}", "")
+            IndexHead = Replace(IndexHead, "{现在时间}", BBS.BBSNowTime)
+            IndexHead = Replace(IndexHead, "{上次访问时间}", BBS.BBSNowTime)
+            IndexHead = Replace(IndexHead, "{用户名}", "")
         End If
-        AllTopicCount = Replace(AllTopicCount, "{论坛主题}", BBS.AllTopicCount)
-        AllTopicCount = Replace(AllTopicCount, "{论坛贴子}", BBS.AllReplyCount)
-        AllTopicCount = Replace(AllTopicCount, "{论坛会员}", BBS.UserCount)
-        AllTopicCount = Replace(AllTopicCount, "{新进会员}", BBS.NewUser)
-        Return AllTopicCount
+        IndexHead = Replace(IndexHead, "{论坛主题}", BBS.AllTopicCount)
+        IndexHead = Replace(IndexHead, "{论坛贴子}", BBS.AllReplyCount)
+        IndexHead = Replace(IndexHead, "{论坛会员}", BBS.UserCount)
+        IndexHead = Replace(IndexHead, "{新进会员}", BBS.NewUser)
+        Return IndexHead
     End Function
     '''<summary>
     ''' 底部版权一行
