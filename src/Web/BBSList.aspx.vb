@@ -73,17 +73,17 @@ Namespace Web
                 BBS.Cache.Value = OnlineNum
             End If
             BBS.Template.PageName = "BBSList"
-            Dim Key As String
-            Key = BBS.Template.ReadTemplate("标题头部")
-            Key = Replace(Key, "{论坛名称}", BBS.BBSName)
-            Key = Replace(Key, "{页面名称}", BBS.BoardName)
-            Key = Replace(Key, "{动作名称}", BBS.Action)
-            Key = Replace(Key, "{版块ID}", BBS.BoardID)
-            Key = Replace(Key, "{版块名称}", BBS.BoardName)
-            Key = Replace(Key, "{版主名单}", BBS.Manager)
-            Key = Replace(Key, "{在线总数}", BBS.OnlineCount)
-            Key = Replace(Key, "{版块人数}", OnlineNum)
-            Return key
+            Dim ListHead As String
+            ListHead = BBS.Template.ReadTemplate("标题头部")
+            ListHead = Replace(ListHead, "{论坛名称}", BBS.BBSName)
+            ListHead = Replace(ListHead, "{页面名称}", BBS.BoardName)
+            ListHead = Replace(ListHead, "{动作名称}", BBS.Action)
+            ListHead = Replace(ListHead, "{版块ID}", BBS.BoardID)
+            ListHead = Replace(ListHead, "{版块名称}", BBS.BoardName)
+            ListHead = Replace(ListHead, "{版主名单}", BBS.Manager)
+            ListHead = Replace(ListHead, "{在线总数}", BBS.OnlineCount)
+            ListHead = Replace(ListHead, "{版块人数}", OnlineNum)
+            Return ListHead
         End Function
 
         '-----------------------------------------------------------------------------
