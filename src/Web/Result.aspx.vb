@@ -49,7 +49,7 @@ Public Class Result
         Dim Announce, UserName As String
         Dim i, Temp, IsBoard, TitleOnly, TopicOnly As Integer
         Dim Special() As String
-        Dim Icon, Face, Img, BoardList As String
+        Dim VoteCount, FolderImg, IconImg, BoardList As String
         Dim SearchValue As Integer
         Dim BadChar() As Integer ={91, 92, 304, 305, 430, 431, 437, 438, _
 12460, 12461, 12462, 12463, 12464, 12465, 12466, 12467, 12468, 12469, 12470, 12471, _
@@ -175,7 +175,7 @@ Public Class Result
             TopicList = BBS.Template.ReadTemplate("循环标题列表")
             Info = BBS.Template.ReadTemplate("查看贴子跳转")
             For i = 0 To Result.Length - 1
-                Icon = ""
+                VoteCount = ""
                 PageStr = ""
                 Topic = CStr(Result(i)(2))
                 ' The title is encoded before the page adds its own B and FONT tags, so only the
@@ -205,9 +205,9 @@ Public Class Result
                     PageStr = Replace(PageStr, "{跳页}", CStr(Temp))
                 End If
                 If Result(i)(15) <> "" Then
-                    Img = "<img Src='Images/Icon/" & Result(i)(15) & "'>"
+                    IconImg = "<img Src='Images/Icon/" & Result(i)(15) & "'>"
                 Else
-                    Img = ""
+                    IconImg = ""
                 End If
 
                 ' A nonzero column 10 marks a vote topic. For a locked vote the image name has no
@@ -215,31 +215,31 @@ Public Class Result
                 If Result(i)(10) = 0 Then
                     Select Case Result(i)(9)
                         Case 1
-                            Face = "BEST_Folder.gif"
+                            FolderImg = "BEST_Folder.gif"
                         Case 2
-                            Face = "Top_Folder.gif"
+                            FolderImg = "Top_Folder.gif"
                         Case 3
-                            Face = "AllTop_Folder.gif"
+                            FolderImg = "AllTop_Folder.gif"
                         Case 4
-                            Face = "Lock_Folder.gif"
+                            FolderImg = "Lock_Folder.gif"
                         Case Else
                             If Result(i)(6) > 10 Then    '回复数大于10为热点帖子
-                                Face = "Hot_Folder.gif"
+                                FolderImg = "Hot_Folder.gif"
                             Else
-                                Face = "Folder.gif"
+                                FolderImg = "Folder.gif"
                             End If
                     End Select
                 Else
-                    Face = "VOTE_Folder.gif"
-                    Icon = "&nbsp;&nbsp;票数:" & Result(i)(11)
-                    If Result(i)(9) = 4 Then Face = "LockFolder.gif"
+                    FolderImg = "VOTE_Folder.gif"
+                    VoteCount = "&nbsp;&nbsp;票数:" & Result(i)(11)
+                    If Result(i)(9) = 4 Then FolderImg = "LockFolder.gif"
                 End If
 
                 re = Replace(re, "{版块ID}", CStr(Result(i)(1)))
                 re = Replace(re, "{贴子ID}", CStr(Result(i)(0)))
-                re = Replace(re, "{投票数}", Icon)
-                re = Replace(re, "{帖子类型图片}", Face)
-                re = Replace(re, "{图标}", Img)
+                re = Replace(re, "{投票数}", VoteCount)
+                re = Replace(re, "{帖子类型图片}", FolderImg)
+                re = Replace(re, "{图标}", IconImg)
                 re = Replace(re, "{快速翻页}", PageStr)
                 re = Replace(re, "{主题发表者}", CStr(Result(i)(3)))
                 ' Dates use the server's short date and time formats.
