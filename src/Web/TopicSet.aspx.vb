@@ -5,7 +5,7 @@ Public Class TopicSet
     Private designerPlaceholderDeclaration As System.Object
 
     Private BBS As New Forum.Components.Publics '默认实例    
-    Private TID As Integer, ReplyID As Integer, Moneys As Integer, Charm As Integer, Remark As Integer
+    Private TID As Integer, ReplyID As Integer, Moneys As Integer, Charm As Integer, Points As Integer
     Private ToBoardID As Integer, Content As String, Checkbox As String, Action As String, Title As String, ReasonTitle As String
     Private UserName As String, Msg As String, InContent As String, UserMsg As String, ParentID As Integer
     Public HTML As String
@@ -57,7 +57,7 @@ Public Class TopicSet
         Dim PostAct As String, LoopBoard As String, BoardList As String
         ' These locals hide the class fields of the same names. They only fill the form's default
         ' amounts. The values actually applied are read back from the posted form in UpdateUser.
-        Dim Moneys As Integer = 25, Charm As Integer = 15, Remark As Integer = 20, Temp As String
+        Dim Moneys As Integer = 25, Charm As Integer = 15, Points As Integer = 20, Temp As String
         Dim TypeOne As Integer = 0, LoopTmp As String, BoardRow() As System.Data.DataRow, Rows() As System.Data.DataRow
         Dim j As Integer, i As Integer, Template As String, TempLate2 As String
 
@@ -65,15 +65,15 @@ Public Class TopicSet
         Template = BBS.Template.ReadTemplate("贴子操作")
         Select Case Action
             Case "Top" : PostAct = "SaveTop" : Msg = "固顶贴子"
-            Case "UnTop" : Moneys = 0 : Charm = 0 : Remark = 0 : PostAct = "SaveUnTop" : Msg = "取消固顶"
-            Case "Lock" : Moneys = -25 : Charm = -15 : Remark = -20 : PostAct = "SaveLock" : Msg = "锁定贴子"
+            Case "UnTop" : Moneys = 0 : Charm = 0 : Points = 0 : PostAct = "SaveUnTop" : Msg = "取消固顶"
+            Case "Lock" : Moneys = -25 : Charm = -15 : Points = -20 : PostAct = "SaveLock" : Msg = "锁定贴子"
             Case "UnLock" : Msg = "解除锁定" : PostAct = "SaveUnLock"
             Case "AllTop" : Msg = "总固顶主题" : PostAct = "SaveAllTop"
-            Case "UnAllTop" : Msg = "解除总固顶" : PostAct = "SaveUnAllTop" : Moneys = 0 : Charm = 0 : Remark = 0
+            Case "UnAllTop" : Msg = "解除总固顶" : PostAct = "SaveUnAllTop" : Moneys = 0 : Charm = 0 : Points = 0
             Case "Digest" : PostAct = "SaveDigest" : Msg = "设为精华"
-            Case "UnDigest" : PostAct = "SaveUnDigest" : Msg = "取消精华" : Moneys = 0 : Charm = 0 : Remark = 0
-            Case "DelTopic" : PostAct = "SaveDelTopic" : Msg = "删除主题" : Moneys = -25 : Charm = -15 : Remark = -20
-            Case "DelArticle" : PostAct = "SaveDelArticle" : Msg = "删除贴子" : Moneys = -25 : Charm = -15 : Remark = -20
+            Case "UnDigest" : PostAct = "SaveUnDigest" : Msg = "取消精华" : Moneys = 0 : Charm = 0 : Points = 0
+            Case "DelTopic" : PostAct = "SaveDelTopic" : Msg = "删除主题" : Moneys = -25 : Charm = -15 : Points = -20
+            Case "DelArticle" : PostAct = "SaveDelArticle" : Msg = "删除贴子" : Moneys = -25 : Charm = -15 : Points = -20
             Case "MoveTopic" : PostAct = "SaveMoveTopic" : TypeOne = 1
         End Select
         If TypeOne = 0 Then
@@ -82,7 +82,7 @@ Public Class TopicSet
             LoopTmp = Replace(LoopTmp, "{版块ID}", BBS.BoardID) : LoopTmp = Replace(LoopTmp, "{贴子ID}", TID)
             LoopTmp = Replace(LoopTmp, "{回复ID}", ReplyID)
             LoopTmp = Replace(LoopTmp, "{金钱}", Moneys) : LoopTmp = Replace(LoopTmp, "{魅力}", Charm)
-            LoopTmp = Replace(LoopTmp, "{积分}", Remark)
+            LoopTmp = Replace(LoopTmp, "{积分}", Points)
         Else
             LoopTmp = BBS.Template.ReadTemplate("移动贴子")
             LoopTmp = Replace(LoopTmp, "{提交动作}", PostAct) : LoopTmp = Replace(LoopTmp, "{版块ID}", BBS.BoardID)
@@ -252,7 +252,7 @@ Public Class TopicSet
     Private Sub UpdateUser(ByVal UserName As String)
         UserMsg = "没有对用户进行分值操作"
         Me.Moneys = CInt(Request.Form("Moneys")) : Me.Charm = CInt(Request.Form("Charm"))
-        Me.Remark = CInt(Request.Form("Remark")) : Content = Request.Form("Content") : ReasonTitle = Request.Form("Title")
+        Me.Points = CInt(Request.Form("Remark")) : Content = Request.Form("Content") : ReasonTitle = Request.Form("Title")
         Checkbox = Request.Form("checkbox")
         ' At least one of the reason title or reason text must be given.
         If ReasonTitle = "" And Content = "" Then BBS.GoToErr(62)
@@ -261,8 +261,8 @@ Public Class TopicSet
         ' An empty checkbox means the amounts are applied. Any posted value skips the change and
         ' keeps the default message.
         If Checkbox = "" Then
-            UserMsg = "金钱" & Moneys & "，积分" & Remark & "，魅力" & Charm
-            BBS.TopicSet_UpdateUser(UserName, Moneys, Remark, Charm)
+            UserMsg = "金钱" & Moneys & "，积分" & Points & "，魅力" & Charm
+            BBS.TopicSet_UpdateUser(UserName, Moneys, Points, Charm)
         End If
         InContent &= UserMsg
     End Sub
